@@ -1,0 +1,2 @@
+Namespace _Comunes
+End Namespace
