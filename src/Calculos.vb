@@ -144,7 +144,7 @@ Public Class cCalculo
             Dim calc As cCalculo_ValidacionDelFormulario = New cCalculo_ValidacionDelFormulario(aFormulario.MiCom, SQLValidador)
             ' A form that is not open with one updatable record fails validation, even though
             ' no SQL has been run yet.
-            If aFormulario.EstadoDecarga < cCatalogFormulario.eEstadoDeCarga.formularioAbiertoCon1RegistroActualizable Then
+            If aFormulario.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.formularioAbiertoCon1RegistroActualizable Then
                 Return False
             End If
             Dim Info As cCalculoValidacionFormularioResultado = CType(calc.ResultadoCalculo(Nothing, aFormulario.MiCatalogProceso, aFormulario, Mensaje, DgbTipo, DbgInfo), cCalculoValidacionFormularioResultado)
@@ -414,6 +414,13 @@ Public Class cCalculo_Campo
     Public Asincrono As Boolean = True
     Public Orden As Integer = 0
     Public TipoEnDefinicion As Integer = -1
+    ''' <summary>
+    ''' The stored "tipo" of a field calculation is an event kind: 1 the formula (OnChange), 3 OnLoad.
+    ''' </summary>
+    Public Enum eTipoDeCalculo
+        Tipo1 = cFormularioEventoCampo.eTipoEventoCampo.OnChange
+        Tipo3 = cFormularioEventoCampo.eTipoEventoCampo.OnLoad
+    End Enum
 
     Protected pCamposImplicados As Collection
 

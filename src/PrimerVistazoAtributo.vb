@@ -85,7 +85,7 @@ Public Class cPrimerVistazoAtributo
   ''' pFormulario are shared, not cloned.
   ''' </summary>
   Public Sub New(ByVal Copia As cPrimerVistazoAtributo)
-    MyBase.New(CType(Copia, cPrimerVistazoItem))
+    MyBase.New(Copia.MiCom, Copia.ArbolPrimerVistazo)
 
     Me.SqL4Select = Copia.SqL4Select
     Me.Sql4Count = Copia.Sql4Count

@@ -250,7 +250,7 @@ Public Class cGrupoReglaEjecucionBasica
         ' Twelve digits with minute precision; seconds are dropped, so runs in the same minute
         ' share this value.
         XMLGRENode.SetAttribute(cReglalt.ltFecha, Fecha.ToString("yyyyMMddHHmm"))
-        XMLGRENode.SetAttribute(cReglalt.ltEjecMultiple, CInt(MiReglaVersion.MiRegla.OrigenDeDatos.Tipo()).ToString)
+        XMLGRENode.SetAttribute(cReglalt.ltEjecMultiple, CInt(MiReglaVersion.MiRegla.OrigenDeDatos.Tipo).ToString)
 
 
     End Sub
@@ -448,6 +448,12 @@ Public Class cEjecucionesDeReDeglas
     Public ReglasEjecutadas As ArrayList
     Public Respuesta As cCatalogProcesoRespuesta
     Public IdHistorial As String
+
+    Public Sub New(ByVal aProceso As cProceso, ByVal aRespuesta As cCatalogProcesoRespuesta)
+        MyBase.New(aProceso.MiCom)
+        MiProceso = aProceso
+        Respuesta = aRespuesta
+    End Sub
 
     Public Sub Add(ByVal aRGEjecucion As cGrupoReglaEjecucion)
         ReglasEjecutadas.Add(aRGEjecucion)

@@ -187,7 +187,7 @@ Public Class cAgenda
         If pFormulario Is Nothing Then
           Dim NombreClave As String = MiCom.CatalogAgenda.NombreClaveParaFormularioAsociado(Me.Tipo)
           pFormulario = New cCatalogFormulario(Me.MiCom)
-          If Not pFormulario.LoadXNombre("Apunte." & NombreClave,, True, True, Me.IdAgenda,, True) Then
+          If Not pFormulario.LoadXNombre("Apunte." & NombreClave, Nothing, True, True, Me.IdAgenda, String.Empty, True) Then
             Return Nothing
           End If
         End If
@@ -596,7 +596,7 @@ Public Class cAgenda
   ''' </summary>
   Protected Function pEstablecerModoPorDefectoNuevoParticipante() As eModoAgenda
     Dim M As eModoAgenda
-    If Me.Creador.IDContrato() = MiCom.MiContratoId Then
+    If Me.Creador.IDContrato = MiCom.MiContratoId Then
       M = IIf(pProceso Is Nothing, eModoAgenda.Participante, eModoAgenda.TomaDecisiones)
     Else
       M = eModoAgenda.Mensaje
@@ -714,7 +714,7 @@ Public Class cAgenda
       If Me.Creador Is Nothing Then
         Return String.Empty
       Else
-        Return Me.Creador.Apellidos()
+        Return Me.Creador.Apellidos
       End If
     End Get
   End Property
@@ -723,7 +723,7 @@ Public Class cAgenda
       If Me.Creador Is Nothing Then
         Return String.Empty
       Else
-        Return Me.Creador.Nombre()
+        Return Me.Creador.Nombre
       End If
     End Get
   End Property

@@ -87,7 +87,7 @@ Public Class cCalculoAccionResultados
         Return False
       Else
         For Each mAccion As cAccionResultadoCalculo In pResultados
-          If mAccion.TiPoFuncion <> cAccionResultadoCalculo.eTipoFuncion.Null Then Return True
+          If mAccion.TiPoFuncion <> cAccionResultadoCalculo.eTipoFuncion.SinFuncion Then Return True
         Next
         Return False
       End If

@@ -6,7 +6,7 @@ Public Class cCalculoScriptEvaluator_AccionAlEditarCampoFormulario
         Inherits cCalculoScriptEvaluator
 
 
-        Public Sub New(ByVal aCom As _Comunes.cComunArea, ByVal aIDElementoSeleccionado As String, ByVal aForm As cCatalogFormulario, ByVal aProcess As cProceso)
+        Public Sub New(ByVal aCom As cComunArea, ByVal aIDElementoSeleccionado As String, ByVal aForm As cCatalogFormulario, ByVal aProcess As cProceso)
                 MyBase.New(aCom, aForm, aProcess)
                 ' pSys must already exist, so this follows MyBase.New.
                 pSys.idSelected = aIDElementoSeleccionado

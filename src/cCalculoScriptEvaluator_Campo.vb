@@ -7,7 +7,7 @@ Public Class cCalculoScriptEvaluator_Campo
         Private pCampo As cCalcCampoYDato
 
 
-        Public Sub New(ByVal aCom As _Comunes.cComunArea, ByVal aForm As cCatalogFormulario, ByVal aProcess As cProceso, _
+        Public Sub New(ByVal aCom As cComunArea, ByVal aForm As cCatalogFormulario, ByVal aProcess As cProceso, _
               ByVal aCampo As cCatalogProcesoCampo)
                 MyBase.New(aCom, aForm, aProcess)
                 pResult = New cCalcResultadoScript_Campo()

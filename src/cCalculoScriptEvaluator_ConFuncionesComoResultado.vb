@@ -4,7 +4,7 @@
 Public Class cCalculoScriptEvaluator_ConFuncionesComoResultado
         Inherits cCalculoScriptEvaluator
 
-        Public Sub New(ByVal aCom As _Comunes.cComunArea, ByVal aForm As cCatalogFormulario, ByVal aProcess As cProceso)
+        Public Sub New(ByVal aCom As cComunArea, ByVal aForm As cCatalogFormulario, ByVal aProcess As cProceso)
                 MyBase.New(aCom, aForm, aProcess)
                 pResult = New cCalcResultadoScript_ConFuncionesComoResultado()
         End Sub

@@ -21,7 +21,7 @@ Public Class cCalculoScriptEvaluator_ComboSQLInit
                         End If
                 End Get
         End Property
-        Public Sub New(ByVal aCom As _Comunes.cComunArea, ByVal aForm As cCatalogFormulario, ByVal aProcess As cProceso, _
+        Public Sub New(ByVal aCom As cComunArea, ByVal aForm As cCatalogFormulario, ByVal aProcess As cProceso, _
       ByVal aCampo As cCatalogProcesoCampo, ByVal IdComboPadre As String)
                 MyBase.New(aCom, aForm, aProcess, aCampo)
                 pIdComboPadre = IdComboPadre
@@ -111,8 +111,8 @@ Public Class cCalcResultadoScript_ComboSQLInit
                 Set(ByVal value As Object)
                         ' Values of any other type are ignored, and the current items stay
                         ' in place.
-                        If TypeOf value Is _Comunes.cCalcBdResult Then
-                                CargaITems(CType(value, _Comunes.cCalcBdResult))
+                        If TypeOf value Is cCalcBdResult Then
+                                CargaITems(CType(value, cCalcBdResult))
                         ElseIf TypeOf value Is Collection Then
                                 CargaITems(CType(value, Collection))
                         ElseIf TypeOf value Is System.Data.DataTable Then

@@ -5,6 +5,11 @@ Imports _Comunes
 
 
     Protected pFormulario As cCatalogFormulario
+
+    Public Sub New(ByRef aFormulario As cCatalogFormulario)
+        MyBase.New(aFormulario.MiCom)
+        pFormulario = aFormulario
+    End Sub
     ''' <summary>
     ''' The clone is bound to the given form and copies only the form name, column, calculation text
     ''' and Asincrono.

@@ -41,7 +41,7 @@ Public Class cCatalogAgenda
             End If
         End Get
     End Property
-    Protected Sub pCargarValorCatalogo(ByVal aCom As _Comunes.cComunArea)
+    Protected Sub pCargarValorCatalogo(ByVal aCom As cComunArea)
 
         Dim oRS As _Comunes.cSelect_
         Dim Tipo As eCatalogAgenda

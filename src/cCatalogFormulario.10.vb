@@ -34,6 +34,22 @@ Partial Public Class cCatalogFormulario
     Fase2_CargaElemental = 1
     Fase3_CargaDeEstructura = 2
     Fase4_CargaDeDatos = 3
+    ' Other names the callers give to the same phases.
+    Fase0_NoCargado = Fase1_Vacio
+    Fase1_Cargada = Fase2_CargaElemental
+    Sin_definir_datos = Fase2_CargaElemental
+    ContruyendoDatos = Fase2_CargaElemental
+    LeyendoPlantillaOriginal = Fase3_CargaDeEstructura
+    Estructura = Fase3_CargaDeEstructura
+    Estructura_Cargada = Fase3_CargaDeEstructura
+    Cargado = Fase3_CargaDeEstructura
+    Datos = Fase4_CargaDeDatos
+    Datos_Cargados = Fase4_CargaDeDatos
+    DatosLeidosDesdeBbDD = Fase4_CargaDeDatos
+    Rellenados_Valores = Fase4_CargaDeDatos
+    Fase3_CamposListadosCargados = Fase4_CargaDeDatos
+    RelanzandoQueryYMontandoRegistros = Fase4_CargaDeDatos
+    formularioAbiertoCon1RegistroActualizable = Fase4_CargaDeDatos
   End Enum
 
   ''' <summary>

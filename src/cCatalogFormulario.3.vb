@@ -186,7 +186,7 @@ Partial Public Class cCatalogFormulario
         Return True
     End Function
 
-	Public Overridable Function CargarDatosDelformularioXRow(ByRef SelDatos As cSelect_, ByVal CargarSoloLosCamposDeLaUnion As Boolean, ByVal ReconstruyendoElFormulario As Boolean, ByVal RefrescandoElFormulario As Boolean) As Boolean
+	Public Overridable Function CargarDatosDelformularioXRow(ByRef SelDatos As cSelect_, ByVal CargarSoloLosCamposDeLaUnion As Boolean, Optional ByVal ReconstruyendoElFormulario As Boolean = False, Optional ByVal RefrescandoElFormulario As Boolean = False) As Boolean
 		Try
 			Dim DP As cDatoProceso
 			Dim DPF As cDatoProcesoFormulario

@@ -205,7 +205,7 @@ Partial Public Class cCatalogFormulario
 
     End Function
 
-    Public Overridable Function LoadXXML__(aXml As Xml.XmlDocument, Optional CargarEstructura As Boolean = True, Optional CargarDatos As Boolean = True, _
+    Public Overridable Function LoadXXML__(aXml As System.Xml.XmlDocument, Optional CargarEstructura As Boolean = True, Optional CargarDatos As Boolean = True, _
                                          Optional ByVal aIdRegistroDatos As String = "", _
                                          Optional ByVal aIdRegistroDatosPadre As String = "" _
                                          ) As Boolean

@@ -87,11 +87,6 @@ Partial Public Class cCatalogFormulario
     Public TriggerAlter As String = String.Empty
 
     Protected pEstilo As eEstiloTabs = cCatalogFormulario.eEstiloTabs.Estilo_TabsJS
-    Enum eModoCalculo
-        ModoCalculo_SinDefinir
-        ModoCalculo_Automatico
-        ModoCalculo_Manual
-    End Enum
     ''' <summary>
     ''' New forms calculate automatically unless a stored mode says otherwise.
     ''' </summary>

@@ -680,7 +680,7 @@ Imports _Comunes.cDatosParaMenuCtx
             Return Bloquecontenedor.MiTab(ControlRecursividad)
         End Get
     End Property
-    Default Protected Overridable ReadOnly Property MiTab(ByVal ControlRecursividad As List(Of String)) As cCatalogFormularioTab
+    Protected Overridable ReadOnly Property MiTab(ByVal ControlRecursividad As List(Of String)) As cCatalogFormularioTab
         Get
             If Me.Bloquecontenedor Is Nothing Then Return Nothing
             If ControlRecursividad.Contains(Me.Id) Then

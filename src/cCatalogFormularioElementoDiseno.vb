@@ -880,7 +880,7 @@ Imports _Comunes
             ' Id, and only when the schema is stored internally; otherwise this returns False.
             ' Older schemas read the DATOS column of the element row.
             If MiCom.MiEsquemaXML.Version >= cSys_EsquemaXMLBase.eVersionEsquemaXML.V3 Then
-                If Me.MiCom.MiEsquemaXML.TipoUb = cSys_EsquemaXMLBase.eTipoUbicacionXML.Interno Then
+                If Me.MiCom.MiEsquemaXML.TipoUb = cSys_EsquemaXMLBase.eTipoUbicacion.BDplan Then
                     Return Me.BaseDatos.LeerArchivo("SYS_ESQUEMAXML_ARCHIVO", "IMAGEN", "WHERE IDESQUEMA=" & MiCom.MiEsquemaXML.Id & " AND " & "NOMBRE=" & cUtilCadena.SQL("ed" + Me.Id, True, -1), Nombre, -1)
                 Else
                     Return False

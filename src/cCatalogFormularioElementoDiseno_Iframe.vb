@@ -35,9 +35,9 @@ Public Class cCatalogFormularioElementoDiseno_Iframe
             Dim Msg = String.Empty
             ' Only process forms pass their process to the calculation. Other forms pass Nothing.
             If TypeOf (Me.MiFormularioContenedor) Is cCatalogFormulario_Proceso Then
-                Calc.ActualizarResultadoCalculo(Nothing, DirectCast(Me.MiFormularioContenedor, cCatalogFormulario_Proceso).MiCatalogProceso, Me.MiFormularioContenedor, Msg, cCalculo.eRAZCalculadora.CFDEDCalcLoad, Me.TrazaParaDebug & TRAZA_ONLOAD)
+                Calc.ActualizarResultadoCalculo(Nothing, DirectCast(Me.MiFormularioContenedor, cCatalogFormulario_Proceso).MiCatalogProceso, Me.MiFormularioContenedor, Msg, CDebugItem.eTipoCodigo.CampoCalculadoEnPuestoCliente, Me.TrazaParaDebug & TRAZA_ONLOAD)
             Else
-                Calc.ActualizarResultadoCalculo(Nothing, Nothing, Me.MiFormularioContenedor, Msg, cCalculo.eRAZCalculadora.CFDEDCalcLoad, Me.TrazaParaDebug & TRAZA_ONLOAD)
+                Calc.ActualizarResultadoCalculo(Nothing, Nothing, Me.MiFormularioContenedor, Msg, CDebugItem.eTipoCodigo.CampoCalculadoEnPuestoCliente, Me.TrazaParaDebug & TRAZA_ONLOAD)
             End If
             Return Calc.Resultado.Resultado
         Catch ex As Exception

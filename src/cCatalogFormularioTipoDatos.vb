@@ -107,6 +107,13 @@ Imports _Comunes
     MyBase.New(aCom)
     MiFormulario = Nothing
   End Sub
+  ''' <summary>
+  ''' A type that belongs to a form; it takes the form's area.
+  ''' </summary>
+  Sub New(ByVal aFormulario As cCatalogFormulario)
+    MyBase.New(aFormulario.MiCom)
+    MiFormulario = aFormulario
+  End Sub
 
 #End Region
 

@@ -17,6 +17,11 @@ Public Class cCatalogFormularioUnion
 
   Public pFormularioPrincipal As cCatalogFormulario
 
+  Public Sub New(ByVal aFormulario As cCatalogFormulario)
+    MyBase.New(aFormulario.MiCom)
+    pFormularioPrincipal = aFormulario
+  End Sub
+
   ReadOnly Property Id() As String
     Get
       Id = pId

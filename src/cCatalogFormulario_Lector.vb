@@ -15,6 +15,11 @@ Public Class cCatalogFormulario_Lector
 
   Protected MiFormulario As cCatalogFormulario
 
+  Public Sub New(ByVal aFormulario As cCatalogFormulario)
+    MyBase.New(aFormulario.MiCom)
+    MiFormulario = aFormulario
+  End Sub
+
   Public ReadOnly Property __Nombre() As String
     Get
       ' Empty until a form has been assigned.

@@ -58,18 +58,18 @@ Public Class cCatalogFormulario_Lector_XMLDPLANV2
 
             Me.MiFormulario.EstadoDecarga = cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase2_CargaElemental
             ' With CargarEstructura False, the result is True once the basic data has loaded.
-            Me.CargarFormularioXXmlDocument = True
+            CargarFormularioXXmlDocument = True
             If Not CargarEstructura Then Exit Function
-            Me.CargarFormularioXXmlDocument = CargarEstructuraFormulario_XMLDPLANV2(False, XMLFromNode)
+            CargarFormularioXXmlDocument = CargarEstructuraFormulario_XMLDPLANV2(False, XMLFromNode)
 
-            If Not Me.CargarFormularioXXmlDocument Then Exit Function
+            If Not CargarFormularioXXmlDocument Then Exit Function
             If Not CargarDatos Then Exit Function
             ' Without a record id, loading stops after the structure and keeps the structure
             ' result.
             If cUtilCadena.IsNull(aIdRegistroDatos) Then Exit Function
             Me.MiFormulario.IdRegistroDatos = aIdRegistroDatos
             Me.MiFormulario.IdRegistroDatosPadre = aIdRegistroDatosPadre
-            Me.CargarFormularioXXmlDocument = MiFormulario.CargarDatosDelformularioXId(aIdRegistroDatos, False, False, False)
+            CargarFormularioXXmlDocument = MiFormulario.CargarDatosDelformularioXId(aIdRegistroDatos, False, False, False)
         Catch ex As Exception
             Call TrataError(ex, "CargarFormularioXXmlDocument")
             Return False
@@ -376,7 +376,7 @@ Public Class cCatalogFormulario_Lector_XMLDPLANV2
     ''' </summary>
     Public Overrides Function CargarOrdenCamposBotones() As ArrayList
         Try
-            Dim Tipo As eFrmTipoFormulario = Me.MiFormulario.Estilo
+            Dim Tipo As cCatalogFormulario.eEstiloTabs = Me.MiFormulario.Estilo
             If Me.MiFormulario.CamposFormulario Is Nothing Or Me.MiFormulario.ElementosDiseno Is Nothing Then Return Nothing
             Dim bEtiquetas As Boolean = Me.MiCom.Habilitado("CONFIG_CAMPOFORMULARIO_MOSTRARETIQUETAS")
             Dim bHmcstrElementosHtml As Boolean = Me.MiCom.Habilitado("CONFIG_CAMPOFORMULARIO_MOSTRARELEMENTOSHTML")

@@ -27,7 +27,7 @@ Public Class cCatalogFormulario_ParaTabla
 
     End Sub
 
-    Public Sub New(ByVal aCom As cComunArea, ByVal aDatoProcesoFormulario As _Comunes.cDatoProcesoFormulario)
+    Public Sub New(ByVal aCom As cComunArea, ByVal aDatoProcesoFormulario As cDatoProcesoFormulario)
         MyBase.New(aCom)
 
         ' No source form is kept, so this form serves its own base SQL hooks and general
@@ -71,7 +71,7 @@ Public Class cCatalogFormulario_ParaTabla
     ''' En este formulario no se leen datos asociado con el ID, sino la primera fila de datos que se reciba
     ''' </summary>
     ''' <param name="CargarSoloLosCamposDeLaUnion">Si es true NO se actualiza el ID-de-registro del formulario</param>
-    Public Overrides Function CargarDatosDelformularioXRow(ByRef SelDatos As _Comunes.cSelect_, ByVal CargarSoloLosCamposDeLaUnion As Boolean, ByVal ReconstruyendoElFormulario As Boolean, ByVal RefrescandoElFormulario As Boolean) As Boolean
+    Public Overrides Function CargarDatosDelformularioXRow(ByRef SelDatos As _Comunes.cSelect_, ByVal CargarSoloLosCamposDeLaUnion As Boolean, Optional ByVal ReconstruyendoElFormulario As Boolean = False, Optional ByVal RefrescandoElFormulario As Boolean = False) As Boolean
         Try
 
             ' A refresh always implies a rebuild, so a refresh also clears the selections of
@@ -98,12 +98,12 @@ Public Class cCatalogFormulario_ParaTabla
             Dim DatosAntes As Object = New String(CStr(String.Empty))
             AntesDeCargarDatos(DatosAntes)
 
-            For Each DP As _Comunes.cDatoProceso In DatosFormulario
+            For Each DP As cDatoProceso In DatosFormulario
                 ' When only union fields are requested, fields not coming from the union keep
                 ' their current values. Otherwise every field is overwritten.
                 If (CargarSoloLosCamposDeLaUnion And DP.ProcedeDeUnion) Or Not CargarSoloLosCamposDeLaUnion Then
-                    If ReconstruyendoElFormulario AndAlso TypeOf DP Is _Comunes.cDatoProcesoFormulario Then
-                        CType(DP, _Comunes.cDatoProcesoFormulario).Seleccionados = Nothing
+                    If ReconstruyendoElFormulario AndAlso TypeOf DP Is cDatoProcesoFormulario Then
+                        CType(DP, cDatoProcesoFormulario).Seleccionados = Nothing
                     End If
 
                     ' A column missing from the row loads as Nothing rather than raising an
@@ -113,11 +113,11 @@ Public Class cCatalogFormulario_ParaTabla
                     ' The change flag is cleared right after loading, so values that came from
                     ' the row are not seen as user edits when saving.
                     DP.DesMarcar_HaCambiado()
-                    If ComprobarDatosArchivo AndAlso TypeOf DP Is _Comunes.cDatoProcesoArchivo Then
+                    If ComprobarDatosArchivo AndAlso TypeOf DP Is cDatoProcesoArchivo Then
                         ' The saved length comes from a sibling column named after the field
                         ' plus "LDatos". For example, field "Foto" reads "FotoLDatos", and if
                         ' that column is missing the length is 0.
-                        CType(DP, _Comunes.cDatoProcesoArchivo).SavedDataLength = SelDatos.CampoNumSiExiste(DP.fColumnName + "LDatos", 0)
+                        CType(DP, cDatoProcesoArchivo).SavedDataLength = SelDatos.CampoNumSiExiste(DP.fColumnName + "LDatos", 0)
                     End If
                 End If
             Next
@@ -205,7 +205,7 @@ Public Class cCatalogFormulario_ParaTabla
     End Function
 
 
-    Public Overrides Function LoadXNombre(ByVal aNombre As String, ByVal aEsquemaXML As _Comunes.cSys_EsquemaXMLBase, ByVal CargarEstructura As Boolean, ByVal CargarDatos As Boolean, ByVal aIdRegistroDatos As String, ByVal aIdRegistroDatosPadre As String, ByVal ActualizarFormularioCondicional As Boolean) As Boolean
+    Public Overrides Function LoadXNombre(ByVal aNombre As String, ByVal aEsquemaXML As cSys_EsquemaXMLBase, ByVal CargarEstructura As Boolean, ByVal CargarDatos As Boolean, ByVal aIdRegistroDatos As String, ByVal aIdRegistroDatosPadre As String, ByVal ActualizarFormularioCondicional As Boolean) As Boolean
         Dim OK As Boolean = MyBase.LoadXNombre(aNombre, aEsquemaXML, CargarEstructura, CargarDatos, aIdRegistroDatos, aIdRegistroDatosPadre, ActualizarFormularioCondicional)
 
         ' Whatever the base load set, this form never keeps a conditional form name.
@@ -335,12 +335,12 @@ Public Class cCatalogFormulario_ParaTabla
 
 
             'Ahora que la pTablaDatos tiene los campos Clonados:
-            For Each DP As _Comunes.cDatoProceso In DatosFormulario
+            For Each DP As cDatoProceso In DatosFormulario
                 ' Form-typed data entries are not cloned. The clone has no subform data, and
                 ' any link that pointed to such an entry is dropped further down.
-                If Not TypeOf DP Is _Comunes.cDatoProcesoFormulario Then
+                If Not TypeOf DP Is cDatoProcesoFormulario Then
 
-                    Dim DPClon As _Comunes.cDatoProceso = DP.Clonar 'ACuidado
+                    Dim DPClon As cDatoProceso = DP.Clonar 'ACuidado
 
                     ' The clone is registered on its own data entry and on this form's entry.
                     ' Both use Nombre, which equals this form's name. If the original entry

@@ -18,7 +18,7 @@ Public Class cCatalogFormulario_Proceso
     Public ReadOnly Property DatosProceso As Collection
         Get
             If pCatalogProceso Is Nothing Then Return Nothing
-            Return pCatalogProceso(False)
+            Return pCatalogProceso.DatosProceso(False)
         End Get
     End Property
 
@@ -127,7 +127,7 @@ Public Class cCatalogFormulario_Proceso
 
             ' The loaded data may select a different conditional form. If one results, it loads
             ' the same ID.
-            ActualizarFormularioCondicional()
+            ActualizarFormularioCondicional(True)
             If FormularioCondicional IsNot Nothing Then Return CType(FormularioCondicional, cCatalogFormulario_Proceso).CargarDatosDelformularioXDatosProceso(ID)
 
             Return True

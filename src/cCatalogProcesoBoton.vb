@@ -663,7 +663,7 @@ Public Class cCatalogProcesoBoton
                 If aAgenda.Proceso IsNot Nothing Then aProceso = aAgenda.Proceso.CatalogProceso
                 Dim MsgError As String = String.Empty
 
-                Calculo.ActualizarResultadoCalculo(aAgenda, aProceso, aCatalogFormulario, MsgError, _Comunes.CDebugItem.eTipoCodigo.Boton_Win, MiCom.Traduce(Me.Titulo) + " click ")
+                Calculo.ActualizarResultadoCalculo(aAgenda, aProceso, aCatalogFormulario, MsgError, _Comunes.CDebugItem.eTipoCodigo.Boton_Win, MiCom.GetWord(Me.Titulo) + " click ")
                 Return Calculo
             End If
         Catch ex As Exception

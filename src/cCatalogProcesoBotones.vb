@@ -54,7 +54,7 @@ Imports _Comunes
         CatalogFase = aFase.ID
         ' A phase falls back to its process's buttons, while a process falls back to the common
         ' default set.
-        pNivelSuperior = aFase.MiCatalogProceso.get_ProcesoBotones(False)
+        pNivelSuperior = aFase.MiCatalogProceso.ProcesoBotones(False)
         Cargar(aFase.MiCatalogProceso.Id, aFase.ID)
     End Sub
      

@@ -48,7 +48,7 @@ Public Class cCatalogProcesoCampo_NumeroEntero
     ''' <summary>
     ''' The integer field hides the decimal-only settings that it inherits from the decimal field.
     ''' </summary>
-    Public Overrides ReadOnly Property Todas_las_propiedades_posibles() As _Comunes.cListaDePropiedades
+    Public Overrides ReadOnly Property Todas_las_propiedades_posibles() As cListaDePropiedades
         Get
             Dim x = MyBase.Todas_las_propiedades_posibles
             x.Remove("bigdecimal")
@@ -95,7 +95,7 @@ Public Class cCatalogProcesoCampo_NumeroDecimal
     End Property
 
 
-    Public Overrides ReadOnly Property Todas_las_propiedades_posibles() As _Comunes.cListaDePropiedades
+    Public Overrides ReadOnly Property Todas_las_propiedades_posibles() As cListaDePropiedades
         Get
             Dim apropiedades = MyBase.Todas_las_propiedades_posibles
             ' Shows the current number of decimals in the property editor.
@@ -115,13 +115,13 @@ Public Class cCatalogProcesoCampo_Texto
     End Sub
 #End Region
 
-    Public Overrides ReadOnly Property Todas_las_propiedades_posibles() As _Comunes.cListaDePropiedades
+    Public Overrides ReadOnly Property Todas_las_propiedades_posibles() As cListaDePropiedades
         Get
             Dim apropiedades = MyBase.Todas_las_propiedades_posibles
             With apropiedades
                 ' Only single-line text offers the password flag, stored as 1/0. Long text drops
                 ' the autocomplete group and the password flag.
-                Select Case MiTipo.TipoCampo
+                Select Case Tipo.TipoCampo
                     Case eTipoCampoformulario.Texto
                         .Item("SUBTIPO_PASSWORD").ValorReal = IIf(Me.pPassword, 1, 0)
                     Case eTipoCampoformulario.TextoLargo

@@ -9,6 +9,8 @@ Imports System.Text.RegularExpressions
 <Serializable()> _
 Public Class cCatalogProcesoCampo
     Inherits cCatalogFormularioElementoGenerico
+    ''' <summary>Global of the responsive detail: the form-type field last added by a block (cCatalogFormularioBloque).</summary>
+    Public Shared CampoForm As cCatalogProcesoCampo = Nothing
 
     ''' <summary>
     ''' Error state of one field. When Habilitado is False, EsError always reports no error,
@@ -162,7 +164,7 @@ Public Class cCatalogProcesoCampo
         subtipo1
     End Enum
 
-    Public Sub GenerarSubTipo(ByVal campo As cCatalogProcesoCampo.eSubtipo, ByVal Valor As String, ByVal pos As Integer, ByVal Save As Boolean)
+    Public Sub GenerarSubTipo(ByVal campo As cCatalogProcesoCampo.eSubtipo, ByVal Valor As String, ByVal pos As Integer, Optional ByVal Save As Boolean = False)
         ' pos is 1-based. The list is padded with "|" until slot pos exists, and the other slots
         ' are kept. Example: SubTipo "10" with pos 2 becomes "10|", then "10|Valor". An empty
         ' SubTipo splits into one empty slot, so pos 1 needs no padding. pos must be at least 1.
@@ -337,7 +339,7 @@ Public Class cCatalogProcesoCampo
             ' Older definitions read the whole SubTipo, and any non-numeric SubTipo, such as
             ' "2|x", yields 2. This requires MiFormulario to be set for decimal fields.
             If Me.Tipo.TipoCampo <> eTipoCampoformulario.NumericoDecimal Then Return 0
-            If Me.MiFormulario.VersionXML >= eVersionXML.V2_DP_Lan Then Return pDecimales
+            If Me.MiFormulario.VersionXML >= cSys_EsquemaXMLBase.eVersionEsquemaXML.DPLANV2 Then Return pDecimales
             If IsNumeric(Me.SubTipo) Then
                 Return CInt(Me.SubTipo)
             Else
@@ -1709,7 +1711,7 @@ Public Class cCatalogProcesoCampo
             ' An empty query, disabled autocomplete or an empty script all return an empty list.
             ' Nothing is returned only on error.
             If cUtilCadena.IsNull(Query) Then Exit Function
-            If Not Me.PropiedadesAvanzadas.item("autocomplete").ValorBool Then Exit Function
+            If Not Me.PropiedadesAvanzadas.ItemValueBool("autocomplete", False) Then Exit Function
             Dim Script As String = Me.PropiedadesAvanzadas.SQLxClave("autocomplete_script")
             If cUtilCadena.IsNull(Script) Then Exit Function
             Return pGetAutocompleteValues(Query, Script)
@@ -2085,7 +2087,7 @@ Public Class cCatalogProcesoCampo
                     ' One dependent design element that cannot be recalculated asynchronously, or
                     ' whose OnLoad calculation is synchronous, makes the whole chain synchronous.
                     If Not E.SoportoCalculo_Asincrono Then Return False
-                    If E.Calculo_Onload IsNot Nothing AndAlso Not E.Calculo_Onload.Asincrono() Then Return False
+                    If E.Calculo_Onload IsNot Nothing AndAlso Not E.Calculo_Onload.Asincrono Then Return False
                 Next
             End If
 
@@ -2362,7 +2364,7 @@ Public Class cCatalogProcesoCampo
 #Region "Generamos la sentencia  de ejecucuión de calculos en el lado del cliente"
 
     ' Generamos la sentencia del calculo del campo
-    ReadOnly Property TostringJSAjax(ByVal ResultadoCalculo As cCalculoResultado, ByVal MensajeDeErrorRepetido As Boolean) As String
+    Public Overridable ReadOnly Property TostringJSAjax(ByVal ResultadoCalculo As cCalculoResultado, ByVal MensajeDeErrorRepetido As Boolean) As String
         Get
             Try
                 'Sentencia Required by Ajax
@@ -2551,7 +2553,7 @@ Public Class cCatalogProcesoCampo
             If Not (Me.Tipo.TipoCampo = eTipoCampoformulario.FechaHora Or Me.Tipo.TipoCampo = eTipoCampoformulario.FechaHoraSegundos) Then Return False
             If Not Me.MiCom.Convertir_Fecha_A_ZonaHoraria Then Return False
 
-            Return Me.PropiedadesAvanzadas.ItemBool("user_timezone", False)
+            Return Me.PropiedadesAvanzadas.ItemValueBool("user_timezone", False)
         End Get
     End Property
     Public ReadOnly Property Guardar_Automaticamente As Boolean
@@ -3067,7 +3069,7 @@ Public Class cCatalogProcesoCampo
             Q.Build_And_Execute_Delete()
 
             Q = BaseDatos.NewQueryGenerator
-            cSQLDesigner.DeleteCalculo(MiCom, Q, MiFormulario.Nombre, Me.Nombre)
+            cSQLDesigner.DeleteCalculo(MiCom, Q, MiFormulario.Nombre, Me.Nombre, cFormularioEventoCampo.eTipoEventoCampo.Todos)
             Q.Build_And_Execute_Delete()
 
 

@@ -73,7 +73,7 @@ Public Class cCatalogProcesoCampo_Archivo
     End Try
   End Function
 
-  Public Overrides Function LoadXMLV1(ByRef aXmlNode As Xml.XmlNode) As Boolean
+  Public Overrides Function LoadXMLV1(ByRef aXmlNode As System.Xml.XmlNode) As Boolean
     Try
       MyBase.LoadXMLV1(aXmlNode)
       Me.pTratamientoDelSubtipo()
@@ -84,7 +84,7 @@ Public Class cCatalogProcesoCampo_Archivo
     End Try
   End Function
 
-  Public Overrides Function LoadXMLDPLANV2(ByRef aXmlNode As Xml.XmlNode) As Boolean
+  Public Overrides Function LoadXMLDPLANV2(ByRef aXmlNode As System.Xml.XmlNode) As Boolean
     Try
       MyBase.LoadXMLDPLANV2(aXmlNode)
       Me.pTratamientoDelSubtipo()

@@ -133,8 +133,8 @@ Public Class cCatalogProcesoCampo_Combo
         ' The stored value is looked up among the catalog items first. Free text is only used
         ' when SelectorAbierto is set, and then MiDatoProceso must be a
         ' cDatoProcesoComboAbierto or the cast throws.
-        If Me.Tipo(False)(False) IsNot Nothing AndAlso Me.Tipo(False)(False).Contains(MiDatoProceso.ObjValor) Then
-            Return DirectCast(Me.Tipo(False)(False)(MiDatoProceso.ObjValor), cCatalogItem).Nombre
+        If Me.Tipo(False).ComboItems(False) IsNot Nothing AndAlso Me.Tipo(False).ComboItems(False).Contains(MiDatoProceso.ObjValor) Then
+            Return DirectCast(Me.Tipo(False).ComboItems(False)(MiDatoProceso.ObjValor), cCatalogItem).Nombre
         Else
             If SelectorAbierto Then
                 With DirectCast(MiDatoProceso, cDatoProcesoComboAbierto)
@@ -178,7 +178,7 @@ Public Class cCatalogProcesoCampo_Combo
                 End If
 
                 ' True asks for a refreshed list, as ForzarRefresco does in GetItems.
-                Dim Items As Object = Me.Tipo(False)(True)
+                Dim Items As Object = Me.Tipo(False).ComboItems(True)
                 If Items Is Nothing Then Return False
                 Dim Ic As cCatalogItem
                 For Each Ic In Items
@@ -439,7 +439,7 @@ Public Class cCatalogProcesoCampo_Combo
             aux = Me.Tipo(False).ObtenerComboItemsXValor(ValorActualParaPadre_)
         Else
             ' PermitirAltas forces a refresh so that newly added entries show up in the list.
-            aux = Me.Tipo(False)(ForzarRefresco Or Me.PermitirAltas)
+            aux = Me.Tipo(False).ComboItems(ForzarRefresco Or Me.PermitirAltas)
         End If
         ' Nothing is turned into an empty Collection so callers can loop and call Contains
         ' without a null check.

@@ -864,7 +864,7 @@ Public Class cCatalogProcesoCampo_Formulario
         Dim _TamanioDePagina As String = String.Empty
         ' The page size is written only when it differs from the config default. An empty field
         ' then follows later changes to that default.
-        If MiCom.Habilitado("CONFIG_CAMPOFORMULARIO_PAGINACION") AndAlso MiCom.Get_ConfigValue2LongValue("CONFIG_CAMPOFORMULARIO_PAGINACION") <> TamanioDePagina Then
+        If MiCom.Habilitado("CONFIG_CAMPOFORMULARIO_PAGINACION") AndAlso MiCom.Get_ConfigValue2LongValue("CONFIG_CAMPOFORMULARIO_PAGINACION", CLng(cSysConfiguracionWeb.CONFIG_CAMPOFORMULARIO_PAGINACION_DefValue)) <> TamanioDePagina Then
             _TamanioDePagina = TamanioDePagina.ToString
         End If
         pstr.Append("|" & _TamanioDePagina)
@@ -1514,7 +1514,7 @@ Public Class cCatalogProcesoCampo_Formulario
             Form = Me.MiDatoProcesoFormulario.DatoFormulario
 
             ' The data form is reloaded only when it is unloaded or holds another record.
-            If Form.EstadoDecarga < QueHacer.Load Or Form.IdRegistroDatos <> IdElementoSeleccionado Then
+            If Form.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase4_CargaDeDatos Or Form.IdRegistroDatos <> IdElementoSeleccionado Then
                 Form.CargarDatosDelformularioXId(IdElementoSeleccionado)
             End If
 
@@ -1531,7 +1531,7 @@ Public Class cCatalogProcesoCampo_Formulario
                 For Each r As cAccionResultadoCalculo In Cal.FuncionesResultadoCalculo.Resultados
                     Select Case r.TiPoFuncion
                         Case cAccionResultadoCalculo.eTipoFuncion.Info
-                            Mensaje = r.Param(0)
+                            Mensaje = r.Parametro(0)
                     End Select
                 Next
             Else
@@ -1609,7 +1609,7 @@ Public Class cCatalogProcesoCampo_Formulario
             Form = Me.MiDatoProcesoFormulario.DatoFormulario
             ' An unloaded data form aborts with False. Once the calculation runs, its result is
             ' ignored and the method returns True.
-            If Form.EstadoDecarga < QueHacer.Load Then
+            If Form.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase4_CargaDeDatos Then
                 Return False
             End If
             If cUtilCadena.IsNull(Form.IdRegistroDatosPadre) Then
@@ -1649,7 +1649,7 @@ Public Class cCatalogProcesoCampo_Formulario
             Form = Me.MiDatoProcesoFormulario.DatoFormulario
             ' The data form is reloaded only when it is unloaded or holds another record. The
             ' parent id defaults to the container's current record.
-            If Form.EstadoDecarga < QueHacer.Load Or Form.IdRegistroDatos <> IdElementoSeleccionado Then
+            If Form.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase4_CargaDeDatos Or Form.IdRegistroDatos <> IdElementoSeleccionado Then
                 Form.CargarDatosDelformularioXId(IdElementoSeleccionado)
             End If
             If cUtilCadena.IsNull(Form.IdRegistroDatosPadre) Then
@@ -1695,7 +1695,7 @@ Public Class cCatalogProcesoCampo_Formulario
             Dim Cal As New cCalculo_EdicionCampoFormulario(Me.MiFormulario, Me.TxtSQLAccionEnVezDeEliminar, Me)
 
             Dim Form As cCatalogFormulario = Me.MiDatoProcesoFormulario.DatoFormulario
-            If Form.EstadoDecarga < QueHacer.Load Or Form.IdRegistroDatos <> IdElementoSeleccionado Then
+            If Form.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase4_CargaDeDatos Or Form.IdRegistroDatos <> IdElementoSeleccionado Then
                 Form.CargarDatosDelformularioXId(IdElementoSeleccionado)
             End If
             If cUtilCadena.IsNull(Form.IdRegistroDatosPadre) Then
@@ -1861,7 +1861,7 @@ Public Class cCatalogProcesoCampo_Formulario
             End Try
 
             Try
-                If Form.EstadoDecarga >= QueHacer.Inserta Then
+                If Form.EstadoDecarga >= cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase3_CargaDeEstructura Then
                     Form.LimpiarDatosDelFormulario()
                 End If
             Catch
@@ -1963,7 +1963,7 @@ Public Class cCatalogProcesoCampo_Formulario
             Dim Form As cCatalogFormulario_ParaTabla = CType(MiDatoProcesoFormulario.DatoFormulario, cCatalogFormulario_ParaTabla)
             ' The template form must have reached at least the insert state before it can be
             ' cloned.
-            If Form.EstadoDecarga < cCatalogFormulario.QueHacer.Inserta Then Return Nothing
+            If Form.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase3_CargaDeEstructura Then Return Nothing
             Dim newForm As cCatalogFormulario_ParaTabla = Form.Clonar("NUEVO")
             newForm.LimpiarDatosDelFormulario()
             newForm.IdRegistroDatos = aId
@@ -2037,7 +2037,7 @@ Public Class cCatalogProcesoCampo_Formulario
                 If Not xF.ValidarFormulario_(Str, ValidarTodoSiempre, IIf(cUtilCadena.IsNull(xF.IdRegistroDatos), True, False)) Then
                     If Not Mensaje.Contains(Str) Then
                         Dim rota2 As String = Titulo
-                        cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, rota2)
+                        cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, String.Empty, rota2)
                         Mensaje &= "__________________________________________" & vbCrLf & Str
                     End If
                 End If
@@ -2054,7 +2054,7 @@ Public Class cCatalogProcesoCampo_Formulario
         For Each xF As cCatalogFormulario_ParaTabla In pFormulariosTabla
             Dim Str As String = String.Empty
             ' Only forms that have reached at least the insert state are reloaded.
-            If xF.EstadoDecarga >= QueHacer.Inserta Then
+            If xF.EstadoDecarga >= cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase3_CargaDeEstructura Then
                 xF.CargarDatosDelformularioXId(xF.IdRegistroDatos, False, True, True)
             End If
         Next
@@ -2071,7 +2071,7 @@ Public Class cCatalogProcesoCampo_Formulario
                 If Not xF.GuardarValoresDelFormulario_(xF.IdRegistroDatos, Str, ValidarAntesDeGrabar, ValidarDespuesDeGrabar, , True, EsNuevo,
                                                        IIf(Me.OmitirPadreIdParaColumnas, String.Empty, Me.NombreCampoPadreId), IIf(Me.OmitirPadreIdParaColumnas, String.Empty, xF.IdRegistroDatosPadre)) Then
                     Dim rota2 As String = Titulo
-                    cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, rota2)
+                    cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, String.Empty, rota2)
                     Mensaje &= "__________________________________________" & vbCrLf & Str
                     Return False
                 End If
@@ -2137,7 +2137,7 @@ Public Class cCatalogProcesoCampo_Formulario
         P2.CatalogFormularioDesigner = Me.MiFormulario.Nombre
 
         ' Events without a type are left to the base class, and this method then returns False.
-        If P2.TipoEvento = eTipoEventoCampo.SinTipoEvento Then
+        If P2.TipoEvento = cFormularioEventoCampo.eTipoEventoCampo.Calculo Then
             MyBase.ModificarPropiedad_Calculo(P)
             Return False
         End If
@@ -2275,7 +2275,7 @@ Public Class cCatalogProcesoCampo_Formulario
                     Dim Nb As String = R.MensajeValidador.ToLower.Trim
                     If cUtilCadena.IsNotNull(Nb) Then
                         Dim F As New cCatalogFormulario(MiCom)
-                        If F.LoadXNombre(Nb, MiCom.MiEsquemaXML, True, , idElementoSeleccionado) Then
+                        If F.LoadXNombre(Nb, MiCom.MiEsquemaXML, True, True, idElementoSeleccionado, String.Empty, True) Then
                             Return F
                         Else
                             mensaje = MiCom.GetWord("Error al cargar el formulario")
@@ -2340,10 +2340,10 @@ Public Class cCatalogProcesoCampo_Formulario
 
         ' Loads the structure first, then the card's data when the form is unloaded or points at
         ' another record.
-        If F.EstadoDecarga < QueHacer.Inserta Then
+        If F.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase3_CargaDeEstructura Then
             F.CargarEstructuraFormulario(False)
         End If
-        If F.EstadoDecarga < QueHacer.Load Or F.IdRegistroDatos <> Idelemento Then
+        If F.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase4_CargaDeDatos Or F.IdRegistroDatos <> Idelemento Then
             F.CargarDatosDelformularioXId(Idelemento)
         End If
         If cUtilCadena.IsNull(F.IdRegistroDatosPadre) Then

@@ -230,7 +230,7 @@ Imports _Comunes
                     Mensaje = "¬El campo-formulario es null " & NbCampoAlm
                     Return Nothing
                 End If
-                If oC.FormularioParaDatos.EstadoDecarga < cStatesFormLoad.ReadingData Then
+                If oC.FormularioParaDatos.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase2_CargaElemental Then
                     If Not oC.FormularioParaDatos.LoadXNombre(oC.FormularioParaDatos.Nombre, Nothing, False, False, String.Empty, String.Empty, False) Then
                         Mensaje = "¬Error al cargar el formulario de datos " & oC.Nombre
                         Return Nothing

@@ -895,7 +895,7 @@ Imports _Comunes.cUtilCadena
                     Return Nothing
                 Else
                     Dim DatoCP As cDatoProceso
-                    For Each DatoCP In Me.MiCatalogProceso.Datos(False)
+                    For Each DatoCP In Me.MiCatalogProceso.DatosProceso(False)
                         ' Only data whose column exists in the result is returned. It is keyed
                         ' by Nombre, and the first entry wins on duplicates.
                         If Sel.DataTable.Columns.Contains(DatoCP.fColumnName) Then

@@ -155,6 +155,11 @@ Partial Public Class cCatalogProcesoRespuesta
     ''' <remarks></remarks>
     Public MiCatalogProceso As cCatalogProceso
 
+    Public Sub New(ByVal aCatalogProceso As cCatalogProceso)
+        MyBase.New(aCatalogProceso.MiCom)
+        MiCatalogProceso = aCatalogProceso
+    End Sub
+
     ''' <summary>
     ''' Sql que indica si el camino es visible o no
     ''' </summary>

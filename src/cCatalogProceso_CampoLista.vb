@@ -97,7 +97,7 @@ Public Class cCatalogProceso_CampoLista
 
 
 
-    Public Overrides ReadOnly Property Todas_las_propiedades_posibles As _Comunes.cListaDePropiedades
+    Public Overrides ReadOnly Property Todas_las_propiedades_posibles As cListaDePropiedades
         Get
             Dim x = MyBase.Todas_las_propiedades_posibles
             ' List fields do not offer load_snippet.

@@ -100,6 +100,15 @@ End Class
     Public Sub New(ByVal C As cComunArea)
         MyBase.New(C)
     End Sub
+    ''' <summary>
+    ''' Copy of a loaded role, used to turn the catalogue row into its subclass (GetApropiateRolObject).
+    ''' The contracts are not copied; each subclass reads its own.
+    ''' </summary>
+    Public Sub New(ByRef OtroRol As cCatalogRol)
+        MyBase.New(OtroRol.MiCom)
+        pId = OtroRol.pId : Descripcion = OtroRol.Descripcion : Tipo = OtroRol.Tipo
+        Id_Tipo = OtroRol.Id_Tipo : MiProceso = OtroRol.MiProceso : Peso = OtroRol.Peso
+    End Sub
     Public Overridable ReadOnly Property ContratosRol() As Collection
         Get
             ' Loads once; an empty result is cached too, so a role read before MiProceso is set

@@ -116,7 +116,7 @@ Imports _Comunes
     Public Function DbgInfo(ByVal Fname As String, ByVal aParamValue As Object) As String
         Return DbgInfo(Fname) & "(" & NDbgInfoAux(aParamValue) & ")"
     End Function
-    Public Function DbgInfo(ByVal Fname As String, ByVal aParamValues() As Object) As String
+    Public Function DbgInfo(ByVal Fname As String, ByVal ParamArray aParamValues() As Object) As String
         If aParamValues Is Nothing Then Return DbgInfo(Fname)
         Dim res As String = DbgInfo(Fname)
         For i As Integer = 0 To aParamValues.Length - 1
@@ -275,6 +275,14 @@ End Class
     Inherits cClaseBaseConBd
 
     Protected pComunArea As cComunArea
+
+    ''' <summary>
+    ''' The database is the area's own, so BaseDatos and MiCom.BaseDatos are one connection.
+    ''' </summary>
+    Public Sub New(ByVal aCom As cComunArea)
+        MyBase.New(If(aCom Is Nothing, Nothing, aCom.BaseDatos))
+        pComunArea = aCom
+    End Sub
 
     Public Overrides Function Log(ByVal Texto As String, ByVal Tipo As String) As String
         If Not LogEnBaseDeDatos Then

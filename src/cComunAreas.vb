@@ -161,7 +161,7 @@ Imports System.Collections.Specialized
     End Property
 
     Public Function AdicionalDataBase(ByVal id As String) As _Comunes.cbasedatos
-        Return pConexionesBaseDeDatos.Item(id)
+        Return pConexionesBaseDeDatos.BDGet(id)
     End Function
     Protected pCatalogAgenda As cCatalogAgenda = Nothing
 
@@ -792,7 +792,7 @@ Imports System.Collections.Specialized
     Public ReadOnly Property ConversorMedidasPlan2web() As cSysConfiguracionWeb.cConfiguracionConversionPlan2Web
         Get
             CargarConfiguracion()
-            Return pConfiguracion.Item(Me)
+            Return pConfiguracion.ConversorMedidasPlan2web(Me)
         End Get
     End Property
 
@@ -1632,7 +1632,7 @@ Imports System.Collections.Specialized
     Public Function GetIcono(ByVal aIdIcono As String) As cIcono
 
         If MisIconos Is Nothing Then MisIconos = New cCatalogIcono(Me.BaseDatos)
-        Return MisIconos.Item(aIdIcono)
+        Return MisIconos.Get_Icono(aIdIcono)
     End Function
 
     '@Expansion: Devuelve_Botones
@@ -1701,10 +1701,10 @@ Imports System.Collections.Specialized
     Public Sub GenerarEsquemaXMLV3(ByVal NBFormulario As String)
         Try
             If cUtilCadena.IsNull(NBFormulario) Then
-                cEsquemaXMLGenerador.GenerarEsquemaXML_Completo(Me)
+                cEsquemaXMLGenerador.GenerarEsquemaXML_Completo(Me, String.Empty, String.Empty)
             End If
 
-            cEsquemaXMLGenerador.GenerarEsquemaXML_FormularioSimple(Me, NBFormulario)
+            cEsquemaXMLGenerador.GenerarEsquemaXML_FormularioSimple(Me, NBFormulario, cSys_EsquemaXMLBase.eVersionEsquemaXML._Sindefinir)
 
         Catch ex As Exception
             TrataError(ex, "GenerarEsquemaXMLDPLANV2")

@@ -29,7 +29,7 @@ Imports _Comunes
   Protected pValorInicializado_ As Boolean = False
   Protected pHaCambiado_ As Boolean = False
 
-  Public Sub New(ByRef Com As _Comunes.cComunArea, aTipo as eTipoCampoformulario)
+  Public Sub New(ByRef Com As cComunArea, aTipo as eTipoCampoformulario)
     MyBase.New(Com)
     pTipo = aTipo
   End Sub
@@ -478,7 +478,7 @@ Imports _Comunes
   End Property
  
 
-  Protected Shared Function GetApropiateDatoProcesoBASE(ByVal acom As _Comunes.cComunArea, ByVal aTipo As eTipoCampoformulario, aCampo As cCatalogProcesoCampo) As cDatoProceso
+  Protected Shared Function GetApropiateDatoProcesoBASE(ByVal acom As cComunArea, ByVal aTipo As eTipoCampoformulario, aCampo As cCatalogProcesoCampo) As cDatoProceso
     Dim midecimales As Integer
     ' The field's decimal count is passed as the subtype string, so aCampo must not be Nothing.
     midecimales = aCampo.Decimales
@@ -506,7 +506,7 @@ Imports _Comunes
   End Property
 
  
-  Protected Shared Function GetApropiateDatoProcesoBASE(ByVal acom As _Comunes.cComunArea, ByVal aTipo As eTipoCampoformulario, ByVal aSubtipo As String
+  Protected Shared Function GetApropiateDatoProcesoBASE(ByVal acom As cComunArea, ByVal aTipo As eTipoCampoformulario, ByVal aSubtipo As String
                                                                   ) As cDatoProceso
     Dim m_ As cDatoProceso
     Try
@@ -578,7 +578,7 @@ Imports _Comunes
     End Try
   End Function 'GetApropiateDatoProceso
 
-  Public Shared Function GetApropiateDatoProceso(ByVal acom As _Comunes.cComunArea, ByVal aTipo As eTipoCampoformulario, 
+  Public Shared Function GetApropiateDatoProceso(ByVal acom As cComunArea, ByVal aTipo As eTipoCampoformulario, 
                                    ByVal aSubtipo As String, ByVal aNBTabla As String, 
                                    ByVal aFormulario As cCatalogFormulario
                                    ) As cDatoProceso
@@ -625,7 +625,7 @@ Imports _Comunes
     End Try
   End Function 'GetApropiateDatoProceso
 
-  Public Shared Function GetApropiateDatoProceso(ByVal acom As _Comunes.cComunArea, ByVal aTipo As eTipoCampoformulario, 
+  Public Shared Function GetApropiateDatoProceso(ByVal acom As cComunArea, ByVal aTipo As eTipoCampoformulario, 
                                                  ByVal aCampo As cCatalogProcesoCampo, aFormulario As cCatalogFormulario
                                                  ) As cDatoProceso
     Dim m_ As cDatoProceso

@@ -12,7 +12,7 @@ Public Class cDatoProcesoCCC
 
     Inherits cDatoProceso
 
-    Public Sub New(ByVal Com As cComunArea, ByVal aTipo As _Comunes.eTipoCampoformulario)
+    Public Sub New(ByVal Com As cComunArea, ByVal aTipo As eTipoCampoformulario)
         MyBase.New(Com, aTipo)
     End Sub
     
@@ -29,7 +29,7 @@ Public Class cDatoProcesoCCCCorto
 
     Inherits cDatoProceso
 
-    Public Sub New(ByVal Com As cComunArea, ByVal aTipo As _Comunes.eTipoCampoformulario)
+    Public Sub New(ByVal Com As cComunArea, ByVal aTipo As eTipoCampoformulario)
         MyBase.New(Com, aTipo)
     End Sub
   

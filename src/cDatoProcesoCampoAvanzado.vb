@@ -18,7 +18,7 @@ Public Class cDatoProcesoCampoAvanzado
     Protected pNombre As String = String.Empty
     Protected pFormulario As cCatalogFormulario = Nothing
 
-    Public Sub New(ByVal acom As cComunArea, ByVal aTipo As cDatoProceso.eTipoCampoformulario, ByVal aFormName As String)
+    Public Sub New(ByVal acom As cComunArea, ByVal aTipo As eTipoCampoformulario, ByVal aFormName As String)
         MyBase.New(acom, aTipo)
         pFormulario = New cCatalogFormulario(MiCom)
         pFormulario.Nombre = aFormName
@@ -321,7 +321,7 @@ Public Class cDatoProcesoCampoAvanzado
     ''' </summary>
     Public Function EliminarRegistro(ByVal aIdRegistro As String, ByRef Mensaje As String) As Boolean
         Try
-            DatoFormulario.EliminarRegistroDelFormulario(aIdRegistro, Mensaje)
+            DatoFormulario.EliminarRegistroDelFormulario(aIdRegistro, Mensaje, False)
             DatoFormulario.LimpiarDatosDelFormulario()
             DatoFormulario.IdRegistroDatos = String.Empty
             Return True

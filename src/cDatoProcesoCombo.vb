@@ -20,7 +20,7 @@ Public Class cDatoProcesoCombo
     ''' </summary>
     Protected DefValueMultiple As Integer = -1
 
-    Public Sub New(ByRef Com As cComunArea, ByVal aTipo As cDatoProceso.eTipoCampoformulario)
+    Public Sub New(ByRef Com As cComunArea, ByVal aTipo As eTipoCampoformulario)
         MyBase.New(Com, aTipo)
     End Sub
 
@@ -154,7 +154,7 @@ Public Class cDatoProcesoCombo
                 Dim C As String = String.Empty
                 If Multiple Then Return ObjValor.ToString.Trim.Replace("'", "''")
 
-                If Modo = eModoSqlValue.UsoEnBBDD Then
+                If Modo = eModoSqlValue.AniadirComillas Then
                     C = IIf(IsNumeric(ObjValor.ToString), String.Empty, "'")
                 End If
                 Return C & (ObjValor.ToString.Trim).Replace("'", "''") & C

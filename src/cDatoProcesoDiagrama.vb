@@ -1,5 +1,5 @@
 Imports _Comunes
-Imports _Comunes.cDiagrama
+Imports cDiagrama
 
 ''' <summary>
 ''' Linked diagram value. It is stored as the diagram id in an INT column, and pIDDiagrama mirrors
@@ -12,7 +12,7 @@ Public Class cDatoProcesoDiagrama
 
     Protected pIDDiagrama As String = String.Empty
 
-    Public Sub New(ByRef Com As cComunArea, ByVal aTipo As _Comunes.eTipoCampoformulario)
+    Public Sub New(ByRef Com As cComunArea, ByVal aTipo As eTipoCampoformulario)
         MyBase.New(Com, aTipo)
     End Sub
 

@@ -9,7 +9,7 @@ Imports _Comunes.cHTML
 Public Class cDatoProcesoEditorCodigo
     Inherits cDatoProceso
 
-    Sub New(ByRef com As cComunArea, ByVal aTipo As _Comunes.eTipoCampoformulario)
+    Sub New(ByRef com As cComunArea, ByVal aTipo As eTipoCampoformulario)
         MyBase.New(com, aTipo)
     End Sub
 

@@ -709,7 +709,7 @@ Public Class cDatoProcesoFormulario
                 ' Data is reloaded only if the form already loaded it. Otherwise there is nothing
                 ' to refresh and the result is True.
                 If DatoFormulario IsNot Nothing AndAlso _
-                DatoFormulario.EstadoDecarga >= eEstadoFormulario.DatosYaCargados Then
+                DatoFormulario.EstadoDecarga >= cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase4_CargaDeDatos Then
                     Return DatoFormulario.CargarDatosDelformularioXId(DatoFormulario.IdRegistroDatos, False, True, True)
                 End If
             End If
@@ -910,7 +910,7 @@ Public Class cDatoProcesoFormulario
                     ' A field is reported only when it is required, present in Datos and null. For
                     ' example missing "Fecha" and "Cliente" give "-Fecha" and "-Cliente" on
                     ' separate lines under the error heading.
-                    If Me.Datos.Contains(campo.Nombre) AndAlso DirectCast(Me.Datos(campo.Nombre), cDatoProceso).IsNull Then
+                    If Me.Datos.Contains(campo.Nombre) AndAlso DirectCast(Me.Datos()(campo.Nombre), cDatoProceso).IsNull Then
                         NF &= "-" & campo.Titulo & vbCrLf
                     End If
                 End If

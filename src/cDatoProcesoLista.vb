@@ -12,7 +12,7 @@ Imports _Comunes.cQueryGen
 Public Class cDatoProcesoLista
     Inherits cDatoProceso
 
-    Public Sub New(ByRef com As cComunArea, ByVal aTipo As _Comunes.eTipoCampoformulario)
+    Public Sub New(ByRef com As cComunArea, ByVal aTipo As eTipoCampoformulario)
         MyBase.New(com, aTipo)
     End Sub
 

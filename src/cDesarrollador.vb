@@ -322,6 +322,12 @@ Public Class cPreferenciasDeUsuario
     Protected pref_NoLegible As Boolean 'En = True, significa que el empleado es un empleado creado antes de la version 4901 y no puede actualizarse con Cambiar_Preferencia()
     Protected Pref_DesplegarBifurcaciones As Boolean
 
+    Public Sub New(ByVal aEmpleado As cEmpleado)
+        MyBase.New(aEmpleado.MiCom)
+        pContrato = aEmpleado.IDContrato
+        pDNI = aEmpleado.DNI
+    End Sub
+
 #End Region
 
     Function Cargar_Preferencias_de_usuario() As Boolean

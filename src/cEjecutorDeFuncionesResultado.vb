@@ -45,7 +45,7 @@ Public Class cEjecutorDeFuncionesResultado
 #End Region
 
 #Region " Constructor "
-    Public Sub New(ByVal aCom As cComunArea, ByVal aRutaTmpfiles As String, ByVal aEsquemaXML As cSys_EsquemaXMLBase)
+    Public Sub New(ByVal aCom As cComunArea, ByVal aRutaTmpfiles As String, Optional ByVal aEsquemaXML As cSys_EsquemaXMLBase = Nothing)
         MyBase.New(aCom)
         RutaTmpFiles = aRutaTmpfiles
         pEsquemaXML = aEsquemaXML

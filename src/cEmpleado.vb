@@ -353,7 +353,7 @@ Public Class cEmpleado
             ' pArea is cached only when the area is found. An IDArea missing from TodasLasAreas is
             ' looked up again on every access.
             If pArea Is Nothing Then
-                If MiCom(False).TodasLasAreas.Contains(Me.IDArea) Then pArea = MiCom(False).TodasLasAreas.Item(Me.IDArea)
+                If MiCom.OrganigramaAreas(False).TodasLasAreas.Contains(Me.IDArea) Then pArea = MiCom.OrganigramaAreas(False).TodasLasAreas.Item(Me.IDArea)
             End If
             Return pArea
         End Get
@@ -368,7 +368,7 @@ Public Class cEmpleado
             ' A new collection is built on every call, so callers such as AreasDependientes may
             ' add to it without changing any shared state.
             Dim Avolver As New VB.Collection
-            For Each Elemento As cArea In MiCom(False).TodasLasAreas
+            For Each Elemento As cArea In MiCom.OrganigramaAreas(False).TodasLasAreas
                 ' Keyed by area Id, which the Contains checks in AreasDependientes rely on.
                 If Elemento.IdResponsable = IDContrato Then Avolver.Add(Elemento, Elemento.Id)
             Next
@@ -396,15 +396,15 @@ Public Class cEmpleado
                                             DbgInfo("AreasDependientes"))
                 If Not Sel.EOF Then
                     Dim sAux As String = Sel.Campo("Area").ToString
-                    If MiCom(False).TodasLasAreas.Contains(sAux) And Not Avolver.Contains(sAux) Then
-                        Dim ElElemento As cArea = MiCom(False).TodasLasAreas.Item(sAux)
+                    If MiCom.OrganigramaAreas(False).TodasLasAreas.Contains(sAux) And Not Avolver.Contains(sAux) Then
+                        Dim ElElemento As cArea = MiCom.OrganigramaAreas(False).TodasLasAreas.Item(sAux)
                         Avolver.Add(ElElemento, ElElemento.Id)
                     End If
                 End If
             End If
 
             'por aquí añado las áreas que dependen de AREAS responsables
-            For Each Elemento As cArea In MiCom(False).TodasLasAreas
+            For Each Elemento As cArea In MiCom.OrganigramaAreas(False).TodasLasAreas
                 ' A child is added when its parent area is already in the result, whether as a
                 ' responsible area, a delegated area or an area added earlier in this loop.
                 If Avolver.Contains(Elemento.IDAreaSuperior) Then

@@ -15,6 +15,10 @@ Imports _Comunes.cHTML
 Public Class cHTMLAgenda : Inherits cClaseBaseConCCom
 
     Protected MiAgenda As cAgenda
+    Public Sub New(ByVal aAgenda As cAgenda)
+        MyBase.New(aAgenda.MiCom)
+        MiAgenda = aAgenda
+    End Sub
     Protected Mail As Boolean
     ''' <summary>
     ''' Empty by default; subclasses override these to supply CSS class names.

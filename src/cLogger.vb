@@ -50,17 +50,17 @@ End Class
    ''' built. An invalid file configuration drops the file sink, so Log skips it.
    ''' </summary>
    Public Sub New(ByRef aCom As cComunArea)
-      If aCom.Habilitado(cComunArea.cCfgAlvavexPlanOpc.CONFIG_LOGBD) Then
+      If aCom.Habilitado(cSysConfiguracionWeb.CONFIG_LOGBD) Then
          pLogBD = New cLoggerBD(aCom.BaseDatos)
-         Dim stemp As String = aCom.Get_ConfigValue2(cComunArea.cCfgAlvavexPlanOpc.CONFIG_LOGBD)
+         Dim stemp As String = aCom.Get_ConfigValue2(cSysConfiguracionWeb.CONFIG_LOGBD)
          If IsNumeric(stemp) Then
             ' Days changes only for a numeric setting; otherwise cLoggerBD keeps its own default.
             pLogBD.Days = Val(stemp)
          End If
          pLogBD.BorrarLogsAntiguos()
       End If
-      If aCom.Habilitado(cComunArea.cCfgAlvavexPlanOpc.CONFIG_LOG2FILE) Then
-         pLogFile = New cLoggerFile(aCom.Get_ConfigValue2(cComunArea.cCfgAlvavexPlanOpc.CONFIG_LOG2FILE))
+      If aCom.Habilitado(cSysConfiguracionWeb.CONFIG_LOG2FILE) Then
+         pLogFile = New cLoggerFile(aCom.Get_ConfigValue2(cSysConfiguracionWeb.CONFIG_LOG2FILE))
          If Not pLogFile.OK Then
             pLogFile = Nothing
          Else

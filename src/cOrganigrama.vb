@@ -350,7 +350,7 @@ Public Class cOrganigramaAreas
                 If pMiReferenciaAlOrganigrama.TodasLasAreas.Contains(oArea.IDAreaSuperior) Then 'Precalculamos sus padres
                     Dim LasAreaSuperior As cArea = pMiReferenciaAlOrganigrama.TodasLasAreas.Item(oArea.IDAreaSuperior)
                     'Lo añadimos si no está ya incluido
-                    If Not LasAreaSuperior.AreasInferiores_DIRECTO.Contains(oArea.Id) Then LasAreaSuperior.AreasInferiores_DIRECTO.Add(oArea, oArea.Id)
+                    If Not LasAreaSuperior.AreasInferiores().Contains(oArea.Id) Then LasAreaSuperior.AreasInferiores().Add(oArea, oArea.Id)
                     oArea.AreaSuperior = LasAreaSuperior
                 End If
             Next

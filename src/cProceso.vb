@@ -11,6 +11,13 @@ Partial Public Class cProceso
     ''' </summary>
     Protected pAgendaId As String
     Protected pAgenda As cAgenda
+    ''' <summary>
+    ''' The process of an activity; its id and data come later from Load or CatalogProcesoId.
+    ''' </summary>
+    Public Sub New(ByVal aAgenda As cAgenda)
+        MyBase.New(aAgenda.MiCom)
+        pAgenda = aAgenda
+    End Sub
 
     Protected pCatalogProcesoId As String
     Protected pCatalogProceso As cCatalogProceso
@@ -470,7 +477,7 @@ Partial Public Class cProceso
                 ' Forms already past Datos_cargados are refreshed now; a form stored in this same
                 ' table and keyed by AGENDA is filled from the row just read instead of querying
                 ' again. Forms not loaded that far only receive the record id.
-                If F.EstadoDecarga > cCatalogFormulario.eEstadoDeCarga.Datos_cargados Then
+                If F.EstadoDecarga > cCatalogFormulario.eEstadoDeCargaDelFormulario.Datos_cargados Then
                     If F.TablaDatos.ToUpper = "WF_PROCESO_" & pCatalogProcesoId And F.NbCampoID.ToUpper = "AGENDA" Then
                         CargarFormularios = CargarFormularios And F.CargarDatosDelformularioXRow(SelProc, False)
                     Else
@@ -629,10 +636,10 @@ Partial Public Class cProceso
             ' only when it is a different object and its data are at least loaded.
             Formulario_De_Referencia_solo_tiene_valor_Durante_El_Avance_De_Fase = CatalogFase.Formulario
 
-            If Respuesta.Formulario IsNot Nothing AndAlso Respuesta.Formulario IsNot CatalogFase.Formulario AndAlso Respuesta.Formulario.EstadoDecarga >= cCatalogFormulario.eEstadoDeCarga.Datos_cargados Then
+            If Respuesta.Formulario IsNot Nothing AndAlso Respuesta.Formulario IsNot CatalogFase.Formulario AndAlso Respuesta.Formulario.EstadoDecarga >= cCatalogFormulario.eEstadoDeCargaDelFormulario.Datos_cargados Then
                 Formulario_De_Referencia_solo_tiene_valor_Durante_El_Avance_De_Fase = Respuesta.Formulario
             End If
-            Dim FaseDestino As cCatalogProcesoFase = Respuesta.FaseDestino
+            Dim FaseDestino As cCatalogProcesoFase = Respuesta.CatalogFaseDestino(False)
             ' By this point the answer has been stored and the phase's pending rows deleted;
             ' returning here leaves the phase id unchanged.
             If FaseDestino Is Nothing Then
@@ -677,7 +684,7 @@ Partial Public Class cProceso
             ' 2.
             AgregarNotificados(Respuesta)
             AgregarParticipantes()
-            CambiarVistos(FaseDestino(False).ContratosRol)
+            CambiarVistos(FaseDestino.Tipo_Rol(False).ContratosRol)
             Log(MsgLog & "Se han actualizado los participantes", "TRAZA")
 
 
@@ -1426,7 +1433,7 @@ Partial Public Class cProceso
         ' Participants are reloaded only when the cached list lacked the assumer; this reads the
         ' same cache tested at the start of the method.
         If Not pAgenda.Participantes(False).Contains(IdcontratoAsume) Then
-            pAgenda.Participantes(True)
+            Dim ParticipantesRefrescados As Collection = pAgenda.Participantes(True)
         End If
 
         ' Makes ContratosFaseActual, and with it ControlDelProceso, reload on the next read.
@@ -2412,21 +2419,21 @@ Partial Public Class cProceso
             ' The form is brought up in stages by EstadoDecarga: definition, structure, data; each
             ' stage is skipped when already reached.
             If Formulario IsNot Nothing Then
-                If Formulario.EstadoDecarga < cCatalogFormulario.eEstadoDeCarga.Sin_definir_datos Then
-                    If Not Formulario.LoadXNombre(Formulario.Nombre) Then
+                If Formulario.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Sin_definir_datos Then
+                    If Not Formulario.LoadXNombre(Formulario.Nombre, Nothing, False, False, String.Empty, String.Empty, True) Then
                         aMensaje = "Error al cargar el formulario de la fase 1"
                         aCom.Log(MsgLog & aMensaje, "TRAZA")
                         Return Nothing
                     End If
                 End If
-                If Formulario.EstadoDecarga < cCatalogFormulario.eEstadoDeCarga.Estructura_cargada Then
+                If Formulario.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Estructura_cargada Then
                     If Not Formulario.CargarEstructuraFormulario Then
                         aMensaje = "Error al cargar el formulario de la fase 2"
                         aCom.Log(MsgLog & aMensaje, "TRAZA")
                         Return Nothing
                     End If
                 End If
-                If Formulario.EstadoDecarga < cCatalogFormulario.eEstadoDeCarga.Datos_cargados Then
+                If Formulario.EstadoDecarga < cCatalogFormulario.eEstadoDeCargaDelFormulario.Datos_cargados Then
                     If Not Formulario.CargarDatosDelformularioXId(aProceso.Agenda.IdAgenda) Then
                         aMensaje = "Error al cargar el formulario de la fase 3"
                         aCom.Log(MsgLog & aMensaje, "TRAZA")
@@ -2445,7 +2452,7 @@ Partial Public Class cProceso
                 Return Nothing
             End If
             aCom.Log(MsgLog & "Validacion de respuesta OK", "TRAZA")
-            Dim FaseDestino As cCatalogProcesoFase = Respuesta.FaseDestino(True)
+            Dim FaseDestino As cCatalogProcesoFase = Respuesta.CatalogFaseDestino(True)
             If FaseDestino Is Nothing Then
                 aMensaje = "No se ha podido determinar la fase destino del proceso"
                 aCom.Log(MsgLog & aMensaje, "TRAZA")

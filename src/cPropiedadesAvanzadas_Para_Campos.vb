@@ -31,6 +31,7 @@ Public Class cPropiedadesAvanzadas_Para_Campos
     ''' column sits second, and a query returning a single column cannot use it.
     ''' </summary>
     Private Const ORDERXDEFECTO As String = "ORDER BY 2"
+    Public Const GRUPO_SEPARATOR As String = "¬"
 
     ''' <summary>
     ''' Subtype group headings, prefixed with GRUPO_SEPARATOR like the labels and help texts
@@ -609,7 +610,7 @@ Public Class cPropiedadesAvanzadas_Para_Campos
         ' CStr on an enum member yields its number as text ("0", "1", ...), which matches the
         ' keys of xModoSeleccion built from CInt above. ToString would yield the member name
         ' and match none of those keys.
-        LaListaDiccionarios.Add(cPropiedad_Subtipo.CrearPAXDefecto(GRUPO_CAMPOS_FORMULARIO, SUBTIPO_CFMODOSELECCION_P8, CStr(eCampoFormularioModoSeleccion.NoActivado) _
+        LaListaDiccionarios.Add(cPropiedad_Subtipo.CrearPAXDefecto(GRUPO_CAMPOS_FORMULARIO, SUBTIPO_CFMODOSELECCION_P8, CStr(eCampoFormularioModoSeleccion.NoSeleccionable) _
                                                            , cPropiedad.eTipoValor.Selector, True, GRUPO_SEPARATOR & "Checks", GRUPO_SEPARATOR & "Habilita la selección de registros", xModoSeleccion, False))
 
         Dim xModoFormularioEmergente As New SortedList(Of String, String)
@@ -632,7 +633,7 @@ Public Class cPropiedadesAvanzadas_Para_Campos
         Next
         ' CStr(Asincrono) gives the numeric key, in the same form as
         ' xModoModoInsercionNuevosRegistros.
-        LaListaDiccionarios.Add(cPropiedad_Subtipo.CrearPAXDefecto(GRUPO_CAMPOS_FORMULARIO, SUBTIPO_CFMODOINSERCIONNUEVOSREGISTROS_P14, CStr(eCampoFormularioModoInsercionNuevosRegistros.Asincrono) _
+        LaListaDiccionarios.Add(cPropiedad_Subtipo.CrearPAXDefecto(GRUPO_CAMPOS_FORMULARIO, SUBTIPO_CFMODOINSERCIONNUEVOSREGISTROS_P14, CStr(eCampoFormularioModoInsercionNuevosRegistros.InsertarAlGrabar) _
                                                        , cPropiedad.eTipoValor.Selector, True, GRUPO_SEPARATOR & "Modo inserción", GRUPO_SEPARATOR & "Modo de inserción de registros", xModoModoInsercionNuevosRegistros, False))
 
 
@@ -843,7 +844,7 @@ Public Class cPropiedadesAvanzadas_Para_Campos
         Dim Selemp_mode As New SortedList(Of String, String)
         Selemp_mode.Add("classic", "classic")
         Selemp_mode.Add(AUTOCOMPLETE, AUTOCOMPLETE)
-        LaListaDiccionarios.Add(cPropiedadAvanzada.CrearPAXDefecto(GRUPO_CAMPOS_USUARIO, SELEMP_MODE, String.Empty _
+        LaListaDiccionarios.Add(cPropiedadAvanzada.CrearPAXDefecto(GRUPO_CAMPOS_USUARIO, cPropiedadesAvanzadas_Para_Campos.SELEMP_MODE, String.Empty _
                                   , cPropiedad.eTipoValor.Selector, True, GRUPO_SEPARATOR & "Modo del selector", GRUPO_SEPARATOR & "Modo en que se visualiza el selector. por defecto aplica la configuración: CONFIG_SELECTOR_DE_EMPLEADOS_MODO", Selemp_mode, False))
 
 

@@ -91,7 +91,7 @@ Public Class cPropiedadesAvanzadas_Para_Formulario
     ''' cPropiedadAvanzada entries are free advanced properties, and the calculation entries carry
     ''' an event type.
     ''' </summary>
-    Public Overrides Function Todas_Las_Propiedades_Posibles_XDefecto(aCom As _Comunes.cComunArea) As _UtilDll.cListaDePropiedades
+    Public Overrides Function Todas_Las_Propiedades_Posibles_XDefecto(aCom As cComunArea) As cListaDePropiedades
         Dim mLista As New cListaDePropiedades
 
         mLista.Add(cPropiedad_CFD_TABLA.CrearPAXDefecto(GRUPO_DEFINICION, CFDT_NOMBRE, Nothing, cPropiedad.eTipoValor.Texto, False, "¬Nombre", "¬Nombre interno del formulario", Nothing, False))

@@ -35,7 +35,7 @@ Public Class cPropiedadesAvanzadas_Para_Tab
     Public Sub New()
         MyBase.New
     End Sub
-    Public Overrides Function Todas_Las_Propiedades_Posibles_XDefecto(aCom As _Comunes.cComunArea) As _UtilDll.cListaDePropiedades
+    Public Overrides Function Todas_Las_Propiedades_Posibles_XDefecto(aCom As cComunArea) As cListaDePropiedades
         Dim mLista As New cListaDePropiedades
         mLista.Add(cPropiedad_CFD_TABLA.CrearPAXDefecto(GRUPO_DEFINICION, CFDBQT_ID, Nothing, cPropiedad.eTipoValor.NumeroEntero, False, "¬Id", "¬Identificador del elemento", Nothing, False))
         mLista.Add(cPropiedad_CFD_TABLA.CrearPAXDefecto(GRUPO_DEFINICION, CFDBQT_TITULO, Nothing, cPropiedad.eTipoValor.Texto, True, "¬Título", "¬Titulo para usar como nombre de la solapa", Nothing, True))

@@ -364,8 +364,8 @@ End Class
                    paramElemento = sql.AddParam(New cQueryGen.cParam("PIDELEMENTO", aIDBifurcacion, cQueryGen.eTipoDato.Cadena))
                End If
                sql.WhereCondition.Condiciones.Add(New cQueryGen.cCond("IDELEMENTO", cQueryGen.eTipoCond.Iguala, New cQueryGen.cExpParameter(paramElemento)))
-			' Only AReglaAsignar and RestriccionComplementoAnexo rules are returned.
-			sql.WhereCondition.Condiciones.Add(New cQueryGen.cCond("R.TIPOREGLA", cQueryGen.eTipoCond.In, New cQueryGen.cExp(Val(cRegla.eTipo.AReglaAsignar).ToString & "," & Val(cRegla.eTipo.RestriccionComplementoAnexo).ToString)))
+			' Only Asignacion and Incremental rules are returned, the two kinds cProceso runs on fields.
+			sql.WhereCondition.Condiciones.Add(New cQueryGen.cCond("R.TIPOREGLA", cQueryGen.eTipoCond.In, New cQueryGen.cExp(Val(cRegla.eTipoRegla.Asignacion).ToString & "," & Val(cRegla.eTipoRegla.Incremental).ToString)))
                sql.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("RA.SELECCIONADO=1"))
                sql.OrderBy.Add(cQueryGen._Str2ColExp("R.ORDEN"))
                sql.DbgTipo = CDebugItem.eTipoCodigo.Interno : sql.DbgInfo = "cReglasMotor|CargarReglasDeCamposXBifurcacion(IDCamino=" & aIDBifurcacion & ")"

@@ -351,7 +351,7 @@ Public Class cReglaVersion
                 If GetCondiciones(False) Is Nothing Then Return 0
                 Dim Num As Integer = 0
                 For Each RC As cReglaCondicion In GetCondiciones(False)
-                    Dim aNiv As Integer = RC.Nivel()
+                    Dim aNiv As Integer = RC.NumNivelesInferiores()
                     If Num < aNiv Then
                         Num = aNiv
                     End If

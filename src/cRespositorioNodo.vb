@@ -4,7 +4,7 @@ Imports _Comunes.cFunciones
 Imports _Comunes.cUtilDocumentos
 Imports _Comunes.cUtilCadena
 Imports _Comunes
-Imports _Comunes.cCalculoScriptEvaluator
+Imports cCalculoScriptEvaluator
 
 ''' <summary>
 ''' One record in a repository tree. Children are kept in a VB Collection keyed by clave, so lookups

@@ -523,7 +523,7 @@ Imports _Comunes
             If Guardar_EsquemaXML(aCom, REPOSITORIOS, mydoc) = False Then Return False
 
             'ARBOLES
-            For Each rep As cRepositorio In cRepositorio.TodosLosRepositoriosXBBDD(aCom)
+            For Each rep As cRepositorio In cRepositorio.TodosLosRepositoriosXBBDD(aCom, False, False)
                 ' Only tree repositories that are not development ones get a saved tree
                 ' schema.
                 If rep.Tipo = cRepositorio.eTipo.Arbol And Not rep.Desarrollo Then

@@ -253,7 +253,7 @@ Public Class cUtilSustituirVariables
                 If Or_ClausulaDato.IsNull Then
                     TxtSql = Replace(TxtSql, Nombre, "null", , , CompareMethod.Text)
                 Else
-                    TxtSql = Replace(TxtSql, Nombre, Or_ClausulaDato.SQlValue, , , CompareMethod.Text)
+                    TxtSql = Replace(TxtSql, Nombre, Or_ClausulaDato.SQlValue(cDatoProceso.eModoSqlValue.AniadirComillas), , , CompareMethod.Text)
                 End If
 
             End If
@@ -317,7 +317,7 @@ Public Class cUtilSustituirVariables
             End If
 
             If InStr(1, TxtSql, SCRIPT_PrefijoCampoWF, CompareMethod.Text) <> 0 Then
-                For Each DatoWF As cDatoProceso In aCatProceso(False)
+                For Each DatoWF As cDatoProceso In aCatProceso.DatosProceso(False)
                     Dim NombreWF As String = SCRIPT_PrefijoCampoWF & DatoWF.fColumnName & "]"
 
                     If Contiene(TxtSql, NombreWF) Then
@@ -334,7 +334,7 @@ Public Class cUtilSustituirVariables
             End If
 
             If InStr(1, TxtSql, SCRIPT_PrefijoCampo, CompareMethod.Text) <> 0 Then
-                For Each DatoCampo As cDatoProceso In aCatProceso(False)
+                For Each DatoCampo As cDatoProceso In aCatProceso.DatosProceso(False)
                     Dim NombreCampo As String = SCRIPT_PrefijoCampo & DatoCampo.fColumnName & "]"
 
                     If Contiene(TxtSql, NombreCampo) Then
