@@ -27,6 +27,12 @@ Public Class cCalculoResultado
     Public Obligatorio As Integer = -1
     Public Mensaje As String = String.Empty
     Public NivelDeError As Integer = -1
+    ''' <summary>
+    ''' Levels of NivelDeError: 0 no error, 1 warning, 2 error, 3 critical error.
+    ''' </summary>
+    Public Enum eNivelError
+        MuestraNota_AvisoToUser = 1
+    End Enum
     Public CssClass As String = String.Empty
     Public Label As String = Nothing
 

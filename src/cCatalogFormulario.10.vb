@@ -20,6 +20,7 @@ Partial Public Class cCatalogFormulario
     Estilo_Persiana_TodosVisibles = 7
     Estilo_Persiana_SoloUnovisible = 8
     Estilo_Kanban = 9
+    sxNeutro = 10
   End Enum
 
   Public Enum eModoCalculo

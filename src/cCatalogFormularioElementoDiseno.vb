@@ -5,6 +5,14 @@ Imports _Comunes
     Inherits cCatalogFormularioElementoGenerico
 
     Public Const MIN_HEIGHTRESP As Integer = 25, MIN_HEIGHTPA As Integer = 750, MIN_WIDTH As Integer = 100
+    ''' <summary>
+    ''' CSS classes that the designer offers for HTML elements.
+    ''' </summary>
+    Public Class sCtlHtmlType
+        Public Const BTN As String = "btn", LBL As String = "lbl"
+        Public Const TITULO1 As String = "titulo1", TITULO2 As String = "titulo2", TITULO3 As String = "titulo3"
+        Public Const TARJETAMAXI As String = "tarjetamaxi", TARJETAMINI As String = "tarjetamini"
+    End Class
 #Region "Definiciones"
     Protected Const TRAZA_ONLOAD As String = "[ On Load ]"
     Protected Const TRAZA_ONCLICK As String = "[ On Click ]"

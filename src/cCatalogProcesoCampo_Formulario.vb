@@ -3,6 +3,7 @@ Imports System.Text
 Imports System.Xml
 Imports System.Reflection.MethodBase
 Imports _Comunes.cTraza
+Imports _Comunes.CDebugItem
 Imports _Comunes.cUtilMsgHBox
 
 Imports _Comunes
@@ -1133,6 +1134,16 @@ Public Class cCatalogProcesoCampo_Formulario
     End Function
 
     'Devuelve el nombre del campoProceso en BDD, con el nombre de la tabla del registro datos.
+    ''' <summary>
+    ''' Registers the data object of a new subform field in the data of its form, as the form
+    ''' readers do when they load a field.
+    ''' </summary>
+    Public Shared Sub PonerDeFormularioAMiFRM(ByVal aCampo As cCatalogProcesoCampo)
+        Dim Datos As Collection = aCampo.MiFormulario._DatosFormulario
+        If Datos IsNot Nothing AndAlso aCampo.MiDatoProceso IsNot Nothing AndAlso Not Datos.Contains(aCampo.MiDatoProceso.Nombre) Then
+            Datos.Add(aCampo.MiDatoProceso, aCampo.MiDatoProceso.Nombre)
+        End If
+    End Sub
     Public Shared Function GetNombreXSubtipo(ByVal Nombre As String, Subtipo As String) As String
         'El formato deberia ser así: formulario|nombrecampo _ nombredelaTablaDatos_numDeRegistros
         Dim Arr() As String

@@ -1,4 +1,5 @@
 Imports Reparacion.Extensiones
+Imports _Comunes.cUtilCadena
 Imports _Comunes
 Imports _Comunes.Extensiones
 Imports _ModCompMsgNegocio

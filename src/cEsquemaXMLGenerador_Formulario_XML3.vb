@@ -12,6 +12,14 @@ Imports System.IO.Compression
 Public Class cEsquemaXMLGenerador_Formulario_XML3
     Inherits cEsquemaXMLGenerador_Formulario
     ''' <summary>
+    ''' Calculation types written to the schema: field calculations are merged into one numeric
+    ''' calculation; the form validator runs as a Validate event.
+    ''' </summary>
+    Protected Enum eTipoCalculo
+        CalculoNumerico = cFormularioEventoCampo.eTipoEventoCampo.Calculo
+        ValidadorDeFomulario = cFormularioEventoCampo.eTipoEventoCampo.Validate
+    End Enum
+    ''' <summary>
     ''' All distances in the catalogue are absolute units. One plan unit is UDsPlan2Pixels of them.
     ''' </summary>
     Public Const DEFAULT_UDsPlan2Pixels As Integer = 15

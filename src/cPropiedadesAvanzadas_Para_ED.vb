@@ -6,6 +6,10 @@ Imports _Comunes
 <Serializable()> _
 Public Class cPropiedadesAvanzadas_Para_ED
     Inherits cPropiedadesAvanzadas
+    ''' <summary>
+    ''' Help text of the calculations that a static child doesn't define.
+    ''' </summary>
+    Public Const sHijoEstatico_NDEF As String = "¬No definido en un hijo estático"
 
 #Region "Declaraciones para el grupo GENERAL"
     'PROPIEDADES

@@ -1,2 +1,0 @@
-Namespace _Comunes
-End Namespace
