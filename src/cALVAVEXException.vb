@@ -102,14 +102,14 @@ Public Class cALVAVEXException
             Dim ExO As Exception
             ExO = Me.ExcepcionOriginal
             If ExO Is Nothing Then
-                Return MyBase.ToString(True)
+                Return MyBase.ToString()
             ElseIf TypeOf ExO Is SqlClient.SqlException Then
                 Return "ERRSql: " & ExO.Message & " - Code:" & CType(ExO, SqlClient.SqlException).ErrorCode.ToString
             ElseIf TypeOf ExO Is cALVAVEXException Then
                 ' Recurses through nested wrappers until it reaches a non-wrapper origin or none.
                 Return CType(ExO, cALVAVEXException).MensajeDeErrorAlDesarrollador
             Else
-                Return MyBase.ToString(True)
+                Return MyBase.ToString()
             End If
         End Get
     End Property
@@ -118,6 +118,14 @@ Public Class cALVAVEXException
     ''' Rebuilt on every read, so later changes to MensajeError or AdicionalInfo change what callers
     ''' see. The base Exception message is never used.
     ''' </summary>
+    ''' <summary>
+    ''' With Avanzado the text for the developer; otherwise the message for the user with the log
+    ''' code it asks to pass on.
+    ''' </summary>
+    Public Overloads Function ToString(ByVal Avanzado As Boolean) As String
+        If Avanzado Then Return MensajeDeErrorAlDesarrollador
+        Return m_MensajeUsuario & IIf(_Comunes.cUtilCadena.IsNull(m_IdLog), String.Empty, " (" & m_IdLog & ")")
+    End Function
     Public Overrides ReadOnly Property Message() As String
         Get
             Return Me.pMensajeCompleto

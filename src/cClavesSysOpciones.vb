@@ -38,6 +38,7 @@ Public Class cClavesSysOpciones
     Public Class cClavesParaParamAlmacenajeFicheros
         Public Const CONFIG_FILE_STORAGE_RUTA As String = "CONFIG_FILE_STORAGE_RUTA"
         Public Const CONFIG_FILE_STORAGE_RUTA_CRED As String = "CONFIG_FILE_STORAGE_RUTA_CRED"
+        Public Const CONFIG_FILE_STORAGE_URL As String = "CONFIG_FILE_STORAGE_URL"
 
     End Class
 
