@@ -29,6 +29,8 @@ Module Program
         Dim Login As New cLogin(Com, New NameValueCollection From {{"REMOTE_ADDR", "127.0.0.1"}, {"REMOTE_HOST", "localhost"}})
         Dim Correcto As Boolean = Login.ValidarLogin_XDNI(args(0), args(1), "example", String.Empty, "console", False, False, Mensaje, "password")
         If Correcto Then
+            ' Signing in rebuilds the configuration of the user; the app settings go on top again.
+            Com.CargarConfiguracionYVisibilidades(ConfigurationManager.AppSettings)
             Console.WriteLine("Signed in: " & Com.MiEmpleadoObject.NombreCompleto & " (DNI " & args(0) & ")")
         Else
             Console.WriteLine("Refused: " & Mensaje)

@@ -155,8 +155,8 @@ Public Class cSysBaseConfWeb
             Dim vParamDNI As New cQueryGen.cParam("aDNI", CInt(aDNI), cQueryGen.eTipoDato.Numeric)
             qr.Parameters.Add(vParamDNI)
 
-            ''Prepara la condición de Filtro
-            qr.WhereCondition.Booleancond = cQueryGen.eBooleanCond.OpAnd
+            ''Prepara la condición de Filtro: las comunes y las del DNI, que quitan las de otros DNI leídas por LoadComunes
+            qr.WhereCondition.Booleancond = cQueryGen.eBooleanCond.OpOr
             Dim vCond As New cQueryGen.cCond  'dni="aDNI"
             vCond.Operador1 = New cQueryGen.cExpCol("DNI")
             vCond.Cond = cQueryGen.eTipoCond.Igual

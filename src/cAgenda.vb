@@ -188,6 +188,8 @@ Public Class cAgenda
           Dim NombreClave As String = MiCom.CatalogAgenda.NombreClaveParaFormularioAsociado(Me.Tipo)
           pFormulario = New cCatalogFormulario(Me.MiCom)
           If Not pFormulario.LoadXNombre("Apunte." & NombreClave, Nothing, True, True, Me.IdAgenda, String.Empty, True) Then
+            ' A failed load is not cached, as in Anterior and Proyecto: Save reads the cache.
+            pFormulario = Nothing
             Return Nothing
           End If
         End If
@@ -901,7 +903,9 @@ Public Class cAgenda
         SQL.DbgTipo = CType(9, _Comunes.CDebugItem.eTipoCodigo)
         SQL.DbgInfo = Me.DbgInfo("Save")
         ' The new id is pushed to the in-memory participants and files before they are saved
-        ' below, so they are stored under this activity.
+        ' below, so they are stored under this activity. The lists are read before the id is set,
+        ' while they are still the in-memory ones (the current user, the queued files).
+        Dim EnMemoria As Object() = {Me.Participantes(), Me.Archivos()}
         pIdAgenda = SQL.Build_And_Execute_Insert_And_GetId("ID")
         For Each P As cAgendaTrabajo In Me.Participantes()
           P.IdAgenda = Me.IdAgenda
@@ -1223,8 +1227,8 @@ Public Class cAgenda
   ''' stored one returned.
   ''' </summary>
   Public Function AddParticipante(ByVal Participante As cAgendaTrabajo, ByRef Mensaje As String) As cAgendaTrabajo
-    If Not Me.pParticipantes.Contains(Participante.ContratoId) Then
-      Me.pParticipantes.Add(Participante, Participante.ContratoId)
+    If Not Me.Participantes().Contains(Participante.ContratoId) Then
+      Me.Participantes().Add(Participante, Participante.ContratoId)
     End If
     Return DirectCast(Me.Participantes(False).Item(Participante.ContratoId), cAgendaTrabajo)
   End Function
@@ -1290,7 +1294,8 @@ Public Class cAgenda
 #End Region
 
   ''' <summary>
-  ''' Queues a local file for upload on the next Save, keyed by its path. A path already queued is
+  ''' Queues a local file for upload on the next Save, keyed by the hash of its path as Save reads
+  ''' it (the sign removed, like RefrescarArchivos_ParaLimpiarIds). A path already queued is
   ''' ignored but still returns True. Returns False for an empty path or a file that does not exist.
   ''' </summary>
   Public Function AddArchivo(ByVal RutaArchivo As String) As Boolean
@@ -1311,8 +1316,9 @@ Public Class cAgenda
         .TipoOrigen = eTipoOrigenArchivo.Agenda
         .RutaArchivoTemporal = RutaArchivo
       End With
-      If Not Me.pArchivos.Contains(RutaArchivo) Then
-        Me.pArchivos.Add(A, RutaArchivo)
+      Dim Clave As String = RutaArchivo.GetHashCode.ToString.Replace("-", String.Empty)
+      If Not Me.Archivos().Contains(Clave) Then
+        Me.Archivos().Add(A, Clave)
       End If
       Return True
     Catch ex As Exception

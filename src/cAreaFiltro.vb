@@ -56,7 +56,7 @@ Public Class cAreaFiltro
 	Public Function FiltrarAreas(Optional TodasLasAreas As Collection = Nothing) As Collection
 		Try
 			If TodasLasAreas Is Nothing Then
-				TodasLasAreas = MiCom.OrganigramaAreas.TodasLasAreas(BaseDatos)
+				TodasLasAreas = MiCom.OrganigramaAreas.TodasLasAreas
 			End If
 
 			Dim ColAreas As New Collection

@@ -148,7 +148,7 @@ Public Class cAuditoria
             ' A retention of zero or less turns purging off entirely.
             If tiempoAlmacen > 0 Then
                 Dim fechaBorrar As Date = aCom.BaseDatos.Now().AddDays(-tiempoAlmacen)
-                Dim sfechaBorrar As String = fechaBorrar.ToString("yyyyMMddhhmmss")
+                Dim sfechaBorrar As String = fechaBorrar.ToString("yyyyMMddHHmmss")
 
                 Dim q As New cQueryGen(aCom)
                 With q

@@ -381,6 +381,7 @@ Public Class cCalcSys
                         ' GetResponse throws for HTTP error statuses, which lands in the
                         ' Catch and returns False.
                         Dim oRep As System.Net.HttpWebResponse = oReqLlamada.GetResponse
+                        oRep.Close() ' Frees the connection: the host takes only two open at a time.
                         Return True
                 Catch ex As Exception
                         MiCom.Log("cCalcSys.exeURL:" & ex.Message, "ERROR")

@@ -110,6 +110,7 @@ Public Class cCatalogFormularioUnion
   Protected Sub pGetDatosUnion()
     Try
       Dim myQG As cQueryGen = NewQueryGen
+      myQG.Table = MiCom.DataModel.CATALOGFORMULARIODESIGNERTABLAANEXA
       ' Uses NBTABLAORIGINAL when it is set and TABLAANEXA otherwise. The alias keeps the column
       ' name that the read below expects.
       Dim mycol As New cQueryGen.cExpFuncion("ISNULL", New Object() {New cQueryGen.cExpCol("NBTABLAORIGINAL"), New cQueryGen.cExpCol("TABLAANEXA")})

@@ -102,10 +102,10 @@ Public Class cCatalogFormulario_Lector_XMLDPLANV2
                 ' Passing True stops the conditional form from loading this form again through the
                 ' check above.
                 Dim AuxOK As Boolean = Me.MiFormulario.FormularioCondicional.CargarEstructuraFormulario(True, Nothing)
-                ' A conditional-form call, or a form already at Fase2_CargaElemental or later,
-                ' ends with the conditional form's result.
+                ' A conditional-form call, or a form whose structure is already loaded
+                ' (Fase3_CargaDeEstructura), ends with the conditional form's result.
                 If SoyFormularioCondicional Then CargarEstructuraFormulario_XMLDPLANV2 = AuxOK : Exit Function
-                If Me.MiFormulario.EstadoDecarga >= cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase2_CargaElemental Then CargarEstructuraFormulario_XMLDPLANV2 = AuxOK : Exit Function
+                If Me.MiFormulario.EstadoDecarga >= cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase3_CargaDeEstructura Then CargarEstructuraFormulario_XMLDPLANV2 = AuxOK : Exit Function
             End If
             ' With no node passed in, the stored XML is parsed again under the same rule: the
             ' first child must be "form".
@@ -119,7 +119,7 @@ Public Class cCatalogFormulario_Lector_XMLDPLANV2
 
             Me.MiFormulario.InicializarEstructuraformularioFormulario()
             Call MyBase.CargarCalculo_Formulario__(aXmlForm)
-            If Me.MiFormulario.EstadoDecarga >= cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase2_CargaElemental Then CargarEstructuraFormulario_XMLDPLANV2 = True : Exit Function
+            If Me.MiFormulario.EstadoDecarga >= cCatalogFormulario.eEstadoDeCargaDelFormulario.Fase3_CargaDeEstructura Then CargarEstructuraFormulario_XMLDPLANV2 = True : Exit Function
             ' Content must be loaded before dependencies, hidden fields and computed marks, since
             ' those steps read the fields it creates.
             Call Me.CargarContenidoDelNodo(aXmlForm, Nothing)

@@ -316,7 +316,7 @@ Public Class cCatalogFormulario_Lector_XML_V1
             If MiFormulario._CamposFormulario.Count > 0 Then Me.CargarCamposPadre__(aXMLForm, MiFormulario._CamposFormulario, ColTipos)
 
         Catch ex As Exception
-            Me.TrataError(ex, "CargarCampos__[" & MiFormulario.Nombre & IIf(cUtilCadena.IsNull(NbCampoCargado), String.Empty, " " & NbCampoCargado) + "]")
+            Me.TrataError(ex, "CargarCampos__[" & MiFormulario.Nombre & CStr(IIf(cUtilCadena.IsNull(NbCampoCargado), String.Empty, " " & NbCampoCargado)) + "]")
             Return False
         End Try
     End Function

@@ -378,6 +378,8 @@ Public Class cCatalogProceso
 
                 End If
             End If
+            ' Without an origin path nothing above has loaded the collections yet.
+            If pFases Is Nothing Then CargarEstructuraProceso()
             If aFase.Save Then
                 pFases.Add(aFase, aFase.ID)
                 If BifOrig IsNot Nothing Then

@@ -918,9 +918,9 @@ Imports System.Collections.Specialized
 
     Public Function RecuperarValorOpciones(ByVal aClave As String) As String
         Try
-            ' Lower-cased and trimmed, so " Foo" and "foo" share one cache entry. The normalised
-            ' key is also what the database lookup receives.
-            aClave = aClave.ToLower.Trim
+            ' Upper-cased and trimmed, so " Foo" and "FOO" share one cache entry. The normalised
+            ' key is also what the database lookup receives: OPCIONES keys are stored upper-case.
+            aClave = aClave.ToUpper.Trim
             If CacheOpciones.Contains(aClave) Then
                 Return CType(CacheOpciones.Item(aClave), String)
             Else

@@ -670,7 +670,7 @@ Imports System.IO
     Public Overrides Function CreateColumn(ByVal MiTipoDato As cCatalogFormularioTipoDatos, ByVal MiTabla As String, ByVal noseusa As Integer, ByVal Null As Boolean) As Boolean
         Dim SQLTipoDDL As String = MiTipoDato.TipoSQL()
         If cUtilCadena.IsNull(SQLTipoDDL) Then
-            SQLTipoDDL = BaseDatos.Declare_TEXT_Column()(255)
+            SQLTipoDDL = BaseDatos.Declare_TEXT_Column()
         End If
         If SQLTipoDDL Like "*CHAR*" And Not SQLTipoDDL Like "*(*)" Then
             SQLTipoDDL &= "(255)"

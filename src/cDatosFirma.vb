@@ -174,9 +174,10 @@ Public Class cDatosFirmaXDocumento
     qry.Table = NBTabla
 
     qry.Columnas.Add(New cQueryGen.cExpCol(NBColumnaNBFichero, "NBCOLUMNANBFICHERO"))
-    ' DATALENGTH returns the byte length of the signature column and is read back under the alias
+    qry.Columnas.Add(New cQueryGen.cExpCol(NBColumnaDatosfirma, "NBCOLUMNADATOSFIRMA"))
+    ' DATALENGTH returns the byte length of the file column and is read back under the alias
     ' below.
-    Dim fdl As New cQueryGen.cExpFuncion("DATALENGTH", New cQueryGen.cExpCol(NBColumnaDatosfirma))
+    Dim fdl As New cQueryGen.cExpFuncion("DATALENGTH", New cQueryGen.cExpCol(NBColumnaFichero))
     fdl.AliasAs = "DLNBCOLUMNAFICHERO"
     qry.Columnas.Add(fdl)
 

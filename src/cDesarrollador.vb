@@ -405,6 +405,7 @@ Public Class cPreferenciasDeUsuario
             Dim xQG As cQueryGen = BaseDatos.NewQueryGenerator
             xQG.TipoOperacion = cQueryGen.eTipoOperacion.UpdateSet
             xQG.Table = "USUARIO_PREF"
+            xQG.Values.Add(New cQueryGen.cParam2Insert("PVALOR", valor, cQueryGen.eTipoDato.CHARACTER, "VALOR"))
             ' CInt requires pDNI to be numeric. Otherwise this throws and the change is
             ' silently dropped.
             Dim xParamDNI As New cQueryGen.cParam("PDNI", CInt(Me.pDNI), cQueryGen.eTipoDato.NUMERIC)

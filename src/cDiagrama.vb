@@ -314,9 +314,10 @@ Public Class cDiagrama
       PrincipalElemento.Diagrama = aD
       PrincipalElemento.Titulo = aCom.GetWord("¬Elemento principal", Nothing)
       PrincipalElemento.ContratoCreador = aCom.MiContratoId
-      ' The element is added to the collection only if its own insert succeeded.
+      ' The element is added to the collection only if its own insert succeeded. Reading
+      ' Elementos loads the saved rows, this element among them, so its entry is set, not added.
       If (PrincipalElemento.Insert) Then
-        aD.Elementos.Add(PrincipalElemento.Id, PrincipalElemento)
+        aD.Elementos(PrincipalElemento.Id) = PrincipalElemento
       End If
       Return aD
     Catch ex As Exception

@@ -248,12 +248,12 @@ Public Class cDiagramaElemento
 
 		Q.Table = "DIAGRAMAELEMENTO"
 
-		' CInt throws on an empty or non-numeric string, so DIAGRAMA and SUPERIOR need numeric
-		' ids. Otherwise Insert and Update return False.
+		' CInt throws on an empty or non-numeric string, so DIAGRAMA needs a numeric id. Otherwise
+		' Insert and Update return False. An element without a superior (the root) stores NULL.
 		Q.Values.Add(New cQueryGen.cParam2Insert("PDGR", CInt(pIdDiagrama), cQueryGen.eTipoDato.Entero, "DIAGRAMA"))
 		Q.Values.Add(New cQueryGen.cParam2Insert("PTIT", pTitulo, cQueryGen.eTipoDato.Texto, "TITULO"))
 		Q.Values.Add(New cQueryGen.cParam2Insert("PTIP", CInt(pTipoelemento), cQueryGen.eTipoDato.Entero, "TIPOELEMENTO"))
-		Q.Values.Add(New cQueryGen.cParam2Insert("PSUP", CInt(pIdSuperior), cQueryGen.eTipoDato.Entero, "SUPERIOR"))
+		Q.Values.Add(New cQueryGen.cParam2Insert("PSUP", If(cUtilCadena.IsNull(pIdSuperior), CObj(DBNull.Value), CInt(pIdSuperior)), cQueryGen.eTipoDato.Entero, "SUPERIOR"))
 		' FACT is set by the database function on both insert and update.
 		Q.Values.Add(New cQueryGen.cParam2Insert_Expr(New cQueryGen.cExpFuncion("FORMATOFECHAHORA_ACTUAL"), "FACT"))
 		' La creamos, queda añadir si es qinsert o update
@@ -285,6 +285,7 @@ Public Class cDiagramaElemento
 		Try
 			Dim Q As cQueryGen = pInsertUpdate_Comun()
 			Q.TipoOperacion = cQueryGen.eTipoOperacion.qCUpdate
+			Q.WhereCondition.Condiciones.Add(New cQueryGen.cCond("ID", cQueryGen.eTipoCond.Igual, Q.AddParam("PID", pId, cQueryGen.eTipoDato.Entero)))
 			Q.DbgInfo = DbgInfo("Update")
 			Q.DbgTipo = CDebugItem.eTipoCodigo.SQLAdmin
 

@@ -22,9 +22,9 @@ Public Class cEmpleadoBase
             Nombre = sel.Campo("Nombre").ToString
             Apellidos = sel.Campo("Apellidos").ToString
             IDContrato = sel.Campo("CONTRATO").ToString
-            ' NBAREA and NBPUESTO are optional columns; if missing, they default to empty.
-            NbArea = sel.CampoSiExiste("NBAREA", String.Empty).trim
-            NbPuesto = sel.CampoSiExiste("NBPUESTO", String.Empty).trim
+            ' NBAREA and NBPUESTO are optional columns; if missing or null, they are empty.
+            NbArea = sel.CampoSiExiste("NBAREA", String.Empty).ToString.Trim
+            NbPuesto = sel.CampoSiExiste("NBPUESTO", String.Empty).ToString.Trim
             FBaja = New _Comunes.cALVAVEXFecha(sel.Campo("FBaja"), "dd/MM/yyyy", Nothing)
             Return True
         Catch ex As Exception

@@ -108,6 +108,6 @@ End Class
       End Try
    End Function
    Public Function BorrarLog(ByVal aId As String) As Boolean
-      If Not Me.pLogBD Is Nothing Then Me.pLogBD.BorrarLog(aId)
+      If Not Me.pLogBD Is Nothing Then Return Me.pLogBD.BorrarLog(aId)
    End Function
 End Class

@@ -40,6 +40,13 @@ Imports System.IO
    End Sub
 
 
+   ''' <summary>
+   ''' The form cLoggerPlan calls. An empty DNI or user name falls back to the values in aCom, as in
+   ''' cLoggerBD.
+   ''' </summary>
+   Public Overrides Function Log(ByVal Texto As String, ByVal Tipo As String, ByVal aCom As cComunArea, ByVal aIdLog As String, Optional ByVal DNI As String = "", Optional ByVal NbUsuario As String = "") As String
+      Return Log(Texto, Tipo, IIf(_Comunes.cUtilCadena.IsNull(DNI), aCom.MiDNI, DNI), IIf(_Comunes.cUtilCadena.IsNull(NbUsuario), aCom.MiNombre, NbUsuario), aCom.LogNbPc, aIdLog)
+   End Function
    Public Overrides Function Log(ByVal Texto As String, ByVal Tipo As String, Optional ByVal Dni As Integer = 0, Optional ByVal NbUsuario As String = "", Optional ByVal NbPc As String = "", Optional ByVal IdLog As String = "") As String
       Try
 
@@ -58,7 +65,7 @@ Imports System.IO
             ' the yyyyMMdd stamp.
             Dim snombre As String = Me.PlantillaNBFile.ToLower.Replace("[%fecha%]", Date.Now.ToString("yyyyMMdd"))
             Dim sw As StreamWriter = System.IO.File.AppendText(Directorio & "\" & snombre)
-            Dim sSTRBASE As String = "Fecha:" & Date.Now.ToString("dd/MM/yyyy hh:mm:ss") & "|Tipo:" & _Comunes.cUtilCadena.CadenaParaValorDeLog(Tipo) & "|" & "Id:" & _Comunes.cUtilCadena.CadenaParaValorDeLog(Dni.ToString) & "|" & "Nombre:" & _Comunes.cUtilCadena.CadenaParaValorDeLog(NbUsuario) & "|" & vbTab
+            Dim sSTRBASE As String = "Fecha:" & Date.Now.ToString("dd/MM/yyyy HH:mm:ss") & "|Tipo:" & _Comunes.cUtilCadena.CadenaParaValorDeLog(Tipo) & "|" & "Id:" & _Comunes.cUtilCadena.CadenaParaValorDeLog(Dni.ToString) & "|" & "Nombre:" & _Comunes.cUtilCadena.CadenaParaValorDeLog(NbUsuario) & "|" & vbTab
             ' Line breaks are flattened so each entry stays on one line, and the text after the
             ' header is capped at 1000 characters.
             Texto = Texto.Replace(vbCrLf, " ")

@@ -1420,8 +1420,8 @@ Partial Public Class cProceso
             QRESP.Table = "RESPUESTA"
             QRESP.Values.Add(New cQueryGen.cParam2Insert("PA", CInt(AgendaId), cQueryGen.eTipoDato.Numerico_Entero, "AGENDA"))
             QRESP.Values.Add(New cQueryGen.cParam2Insert("PC", CInt(IdContratoDelega), cQueryGen.eTipoDato.Numerico_Entero, "CONTRATO"))
-            QRESP.Values.Add(New cQueryGen.cParam2Insert("PF", CStr(Agenda.Fact.ToString("yyyyMMddHHmm")), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FACT"))
-            QRESP.Values.Add(New cQueryGen.cParam2Insert("PT", CStr(Mensaje), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "TEXTO"))
+            QRESP.Values.Add(New cQueryGen.cParam2Insert("PF", CStr(Agenda.Fact.ToString("yyyyMMddHHmm")), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FECHA"))
+            QRESP.Values.Add(New cQueryGen.cParam2Insert("PT", CStr(Mensaje), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "TXT"))
             QRESP.AutonumericIdentityColumn = "ID"
             QsetSQL.Add(QRESP)
         End If
@@ -2507,6 +2507,8 @@ Partial Public Class cProceso
 
             Catch ex As Exception
                 If UsarTransacciones Then aCom.BaseDatos.rollbacktransaction()
+                aMensaje = "Error No se ha podido avanzar de fase: " & ex.Message
+                Return Nothing
             End Try
 
             If UsarTransacciones Then aCom.BaseDatos.CommitTransaction()

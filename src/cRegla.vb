@@ -383,8 +383,8 @@ Public Class cRegla
       Dim mExpExisteRelac As New cQueryGen.cExpFuncion("CASEWHEN")
       mExpExisteRelac.AliasAs = "EXISTEENBD"
       mExpExisteRelac.ParametrosDeFuncion.Add(New cQueryGen.cCond(New cQueryGen.cExpCol("IDREGLA", Nothing, "RA"), cQueryGen.eTipoCond.Distinto))
-      mExpExisteRelac.ParametrosDeFuncion.Add(New cQueryGen.cExp(0)) 'Si no es distinto de null es que no existe
       mExpExisteRelac.ParametrosDeFuncion.Add(New cQueryGen.cExp(1)) 'Indica si existe en bd
+      mExpExisteRelac.ParametrosDeFuncion.Add(New cQueryGen.cExp(0)) 'Si no es distinto de null es que no existe
       mQry.Columnas.Add(mExpExisteRelac)
 
       mQry.Table = MiCom.DataModel.WF_CATALOGRESPUESTA

@@ -6,7 +6,7 @@ Public Class cReparacionesResponsive
     ''' <summary>
     ''' Finds tab rows (TIPO=1) whose PADRE points to a row that no longer exists, and collects
     ''' each one with all its descendant tabs. It then clears BLOQUE references to the collected
-    ''' ids and queues the tab query. A null or empty nbForm scans every form.
+    ''' ids and deletes those tabs. A null or empty nbForm scans every form.
     ''' </summary>
     Public Shared Sub BorrarTabsSinPadre(aCom As cComunArea, nbForm As String)
         Dim Qg As cQueryGen = ACom.BaseDatos.NewQueryGenerator
@@ -29,7 +29,7 @@ Public Class cReparacionesResponsive
         If cUtilCadena.IsNotNull(nbForm) Then
             ' Both sides are lower-cased and the argument is trimmed, so " Cliente " matches a
             ' stored "CLIENTE".
-            Qg.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpColToLower("RFORMULARIO"), eTipoCond.IGUAL, Qg.AddParam(New cParam("F", nbForm.ToLower.Trim, eTipoDato.Cadena))))
+            Qg.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpColToLower("RFORMULARIO", Nothing, "TAB"), eTipoCond.IGUAL, Qg.AddParam(New cParam("F", nbForm.ToLower.Trim, eTipoDato.Cadena))))
         End If
 
 
@@ -89,13 +89,13 @@ Public Class cReparacionesResponsive
 
 
         QTABBORRAR = ACom.BaseDatos.NewQueryGenerator
-        QTABBORRAR.TipoOperacion = eTipoOperacion.select
+        QTABBORRAR.TipoOperacion = eTipoOperacion.Eliminacion
         QTABBORRAR.Table = ACom.DataModel.CATALOGFORMULARIOTAB
         QTABBORRAR.WhereCondition.Condiciones.Add(New cQueryGen.cCond("ID", eTipoCond.IN_LIST, lstValues.ToString))
         Qs.Add(QTABBORRAR)
 
         ' All four queries go through one query set, with the BLOQUE updates added ahead of
-        ' the tab query.
+        ' the tab delete.
         Qs.Build_And_Execute(ACom.BaseDatos)
 
     End Sub

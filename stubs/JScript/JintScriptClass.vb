@@ -18,7 +18,8 @@ Namespace Microsoft.JScript
 
         ''' <summary>
         ''' Runs the class body in a new engine. A script that calls .NET code can catch what that
-        ''' code throws, as under JScript, and reach the .NET types of mscorlib by their full names.
+        ''' code throws, as under JScript, and reach the .NET types of mscorlib by their full names,
+        ''' and reads a property with parameters by calling it, as under JScript: o.getValue('x').
         ''' </summary>
         Protected Sub New(cuerpoClase As String)
             pMotor = New Engine(Sub(o)
@@ -26,9 +27,32 @@ Namespace Microsoft.JScript
                                     o.AllowClr()
                                     o.SetTypeConverter(Function(m) New JintTypeConverter(m))
                                     o.Interop.CreateClrObject = Function(obj) New JSObject()
+                                    o.SetTypeResolver(New Jint.Runtime.Interop.TypeResolver With {.MemberNameCreator = AddressOf NombresDeMiembro, .MemberFilter = AddressOf MiembroVisible})
                                 End Sub)
             pMotor.Execute(pPreparados.GetOrAdd(cuerpoClase, Function(s) Engine.PrepareScript(s)))
         End Sub
+
+        ''' <summary>
+        ''' A property with parameters other than the type's default one (the indexer) is hidden...
+        ''' </summary>
+        Private Shared Function MiembroVisible(m As System.Reflection.MemberInfo) As Boolean
+            Return Not (TypeOf m Is System.Reflection.PropertyInfo AndAlso EsPropiedadConParametros(m)) AndAlso Jint.Runtime.Interop.TypeResolver.Default.MemberFilter(m)
+        End Function
+
+        ''' <summary>
+        ''' ...and its getter goes by the property's name, so the script calls it. Every other member
+        ''' goes by its own name.
+        ''' </summary>
+        Private Shared Iterator Function NombresDeMiembro(m As System.Reflection.MemberInfo) As IEnumerable(Of String)
+            Dim mi As System.Reflection.MethodInfo = TryCast(m, System.Reflection.MethodInfo)
+            Dim p As System.Reflection.PropertyInfo = If(mi IsNot Nothing AndAlso mi.IsSpecialName AndAlso mi.Name.StartsWith("get_"), mi.DeclaringType.GetProperty(mi.Name.Substring(4), mi.GetParameters().Select(Function(x) x.ParameterType).ToArray()), Nothing)
+            Yield If(p IsNot Nothing AndAlso EsPropiedadConParametros(p), p.Name, m.Name)
+        End Function
+
+        Private Shared Function EsPropiedadConParametros(p As System.Reflection.PropertyInfo) As Boolean
+            Dim d = TryCast(Attribute.GetCustomAttribute(p.DeclaringType, GetType(System.Reflection.DefaultMemberAttribute)), System.Reflection.DefaultMemberAttribute)
+            Return p.GetIndexParameters().Length > 0 AndAlso (d Is Nothing OrElse d.MemberName <> p.Name)
+        End Function
 
         ''' <summary>
         ''' Calls the script function of that name with the arguments and returns its result as a

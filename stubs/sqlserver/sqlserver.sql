@@ -55,3 +55,17 @@ BEGIN
                 THEN 1 ELSE 0 END;
 END
 $$;
+
+-- text < number: T-SQL converts the character value to the number's type before comparing
+-- (data type precedence), so a digit stamp kept as text compares with an unquoted number, as in
+-- cAuditoria.LimpiaHistorial's "FECHAHORA < 20250101000000". PostgreSQL has no such operator.
+CREATE OR REPLACE FUNCTION tsql_texto_menor_que_numero(text, bigint) RETURNS boolean
+    LANGUAGE sql IMMUTABLE AS 'SELECT $1::bigint < $2';
+CREATE OPERATOR < (LEFTARG = text, RIGHTARG = bigint, FUNCTION = tsql_texto_menor_que_numero);
+
+-- LOWER(number): T-SQL converts the number to text, and converts that text back to a number
+-- when it is compared with one, so on a number LOWER changes nothing; here it returns the number,
+-- and cSQLDesigner.DeleteBloquesPA's "LOWER(TABID) IN (SELECT LOWER(ID) ... AND LOWER(TIPO) = 1)"
+-- compares as in T-SQL.
+CREATE OR REPLACE FUNCTION lower(integer) RETURNS integer
+    LANGUAGE sql IMMUTABLE AS 'SELECT $1';

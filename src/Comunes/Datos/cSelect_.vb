@@ -115,7 +115,9 @@ Namespace _Comunes
             End Get
         End Property
         Public Function CampoSiExiste(ByVal Nombre As Object, Optional ByVal ValorDefecto As Object = "") As Object
-            If EOF OrElse Not ExisteCampo(Nombre) Then Return ValorDefecto
+            ' A missing field given Nothing as default reads as a null field (callers take ToString
+            ' of it and test it against DBNull).
+            If EOF OrElse Not ExisteCampo(Nombre) Then Return If(ValorDefecto, DBNull.Value)
             Return Campo(Nombre)
         End Function
         Public Function CampoIsNull(ByVal Nombre As Object) As Boolean

@@ -207,12 +207,15 @@ Namespace _Comunes
             Inner = 0
             InnerJoin = 0
             Inner_Join = 0
-            Internal = 0
             cInnerJoin = 0
             inner_join_con_antes = 0
 
             Left = 1
             LeftJoin = 1
+            ' Internal keeps the rows without a match (an optional part: the rule versions read the
+            ' in-use flags and the phase of an answer through it, with ISNULL and CASEWHEN for the
+            ' missing ones).
+            Internal = 1
             LEFT_JOIN = 1
             LeftOuter = 1
             LeftOuterJoin = 1
@@ -265,7 +268,8 @@ Namespace _Comunes
             bpOr = 1
             O = 1
 
-            bpNot = 2
+            ' 3, not 2: cToken.SetUsoToken sets Booleancond = 2 and means its conditions joined with AND.
+            bpNot = 3
         End Enum
 
         Public Enum eTipoOrderBy

@@ -1,0 +1,121 @@
+Imports System.Collections.Specialized
+Imports _Comunes
+Imports _Apunte
+
+''' <summary>
+''' Calculation scripts and rules as the program starts them: a field calculation of a loaded form
+''' in JScript (through the JScript stand-in, with the form, field and $db) and in SQL (through the
+''' data layer), the errors a script reports, and an assignment rule run on demand on a process.
+''' </summary>
+Public Class CalculosTests
+    ''' <summary>Designs form "calcregla.ficha" (importe, categoria) on a new table CALCREGLA.</summary>
+    Private Shared Sub pFormulario(Com As cComunArea)
+        Dim Mensaje As String = String.Empty
+        Dim D As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        If D.LoadXNombre_ParaDiseno("calcregla.ficha") Then D.Delete(False)
+        Com.BaseDatos.EjecutarComando("DROP TABLE IF EXISTS CALCREGLA")
+        Com.BaseDatos.CreateTableConPrimaryKey("CALCREGLA", "ID")
+        Assert.True(cCatalogFormulario.CreateForm(Com, "CALCREGLA", "ficha", "ID", "Ficha", Mensaje) IsNot Nothing, Mensaje)
+        Dim F As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        Assert.True(F.LoadXNombre_ParaDiseno("calcregla.ficha"))
+        Dim Blq As cCatalogFormularioBloque = CType(CType(F.Tabs(1), cCatalogFormularioTab).BloquesHijos(1), cCatalogFormularioBloque)
+        Assert.True(Blq.AddNewCTRL("importe", eTipoCampoformulario.NumericoEntero, "", True, "CALCREGLA", "Importe", False, False, True, Mensaje) IsNot Nothing, Mensaje)
+        Assert.True(Blq.AddNewCTRL("categoria", eTipoCampoformulario.Texto, "20", True, "CALCREGLA", "Categoría", False, False, True, Mensaje) IsNot Nothing, Mensaje)
+        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+    End Sub
+
+    <Fact>
+    Public Sub CalculaUnCampoEnJScriptYEnSQL()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        pFormulario(Com)
+        Com.BaseDatos.EjecutarComando("INSERT INTO CALCREGLA (ID, IMPORTE) VALUES (1, 1500), (2, 800)")
+        Dim F As New cCatalogFormulario(Com)
+        Assert.True(F.LoadXNombre("calcregla.ficha", Nothing, True, True, "1", String.Empty, True))
+        Dim Campo As cCatalogProcesoCampo = F.CamposFormulario("categoria")
+
+        ' The script reads the form ($F), the user and the database with a parameter.
+        Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf &
+            "var r = $db.executeSql('select count(*) as n from calcregla where importe > @min', {min: 1000});" & vbCrLf &
+            "$result.value = ($F.getValue('importe') > 1000 ? 'ALTA' : 'BAJA') + r.getNum(0, 'n', 0) + '/' + $user.dni;"}
+        Dim R As cCalculoResultado = Campo.EjecutarCalculo()
+        Assert.Equal("ALTA1/12345678", R.Resultado)
+        Assert.Equal("ALTA1/12345678", Campo.MiDatoProceso.ObjValor)
+
+        ' The same field in SQL: the form's values replace the variables.
+        Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "select case when [@VALMELOR!importe] > 1000 then 'alta' else 'baja' end"}
+        Assert.Equal("alta", Campo.EjecutarCalculo().Resultado)
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    ''' <summary>
+    ''' What a script reports, as the web-service procedures run it: a run-time error of the script
+    ''' or of its SQL comes back with the script error's name and message, a syntax error with its
+    ''' line in the user's script.
+    ''' </summary>
+    <Fact>
+    Public Sub InformaDeLosErroresDelScript()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Errores As New List(Of String)
+        For Each Script In {"var x = null;" & vbCrLf & "x.y = 1;", "$db.executeSql('select nada from ninguna');", "var a = 1;" & vbCrLf & "var x = ;"}
+            Dim Mensaje As String = String.Empty
+            Dim Ex = Assert.ThrowsAny(Of Exception)(Function() New cCalculoScriptEvaluator_ScriptGenericoConParametros(Com, Nothing).EvaluaScript(Script, Mensaje))
+            Errores.Add(Ex.Message)
+        Next
+        Assert.Contains("¬Error de ejecución del script" & vbNewLine & "TypeError" & vbNewLine, Errores(0))
+        Assert.Contains("select nada from ninguna", Errores(1))
+        Assert.Contains("¬Error de compilación del script", Errores(2))
+        Assert.Contains("Line:2", Errores(2))
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    ''' <summary>
+    ''' An assignment rule saved as the designer saves it, applied to an answer of the process, and
+    ''' run on demand on a process whose record meets its condition (the result is written) and
+    ''' then does not (nothing is).
+    ''' </summary>
+    <Fact>
+    Public Sub AplicaUnaReglaDeAsignacionAPeticion()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Mensaje As String = String.Empty
+        pFormulario(Com)
+        Dim Catalogo As New cCatalogProceso(Com)
+        Assert.True(Catalogo.Load("900"))
+        Dim Fase As cCatalogProcesoFase = Catalogo.CrearNuevaFase(String.Empty, Mensaje)
+        Assert.True(Fase IsNot Nothing, Mensaje)
+        Dim Respuesta As cCatalogProcesoRespuesta = Catalogo.CrearNuevaBifurcacion(Fase.ID, String.Empty, Mensaje)
+        Assert.True(Respuesta IsNot Nothing, Mensaje)
+        Dim IdAgenda As String = cProceso.CreateProcess(Com, 0, Nothing, "Regla", 0, 900, CInt(Fase.ID), False, True).Agenda.IdAgenda
+        Com.BaseDatos.EjecutarComando("INSERT INTO CALCREGLA (ID, IMPORTE) VALUES (" & CInt(IdAgenda) & ", 1500)")
+        Com.BaseDatos.EjecutarComando("DELETE FROM REGLA_ORIGENDEDATOS WHERE NOMBRE = 'calcregla.ficha'")
+        Com.BaseDatos.EjecutarComando("INSERT INTO REGLA_ORIGENDEDATOS (NOMBRE, TITULO, TIPO, PROCESO) VALUES ('calcregla.ficha', 'Ficha', 0, 900)")
+
+        Dim R As New cRegla(Com) With {.Nombre = "Categoría por importe", .TipoRegla = cRegla.eTipoRegla.Asignacion, .Estado = True, .CatalogProcesoID = "900", .OrigenDeDatosNB = "calcregla.ficha"}
+        R.ObjetoResultadoNB = "categoria"
+        For Each A As cReglaAplicacion In R.GetAplicaciones(False)
+            A.Seleccionado = (A.IdElemento = Respuesta.Id)
+        Next
+        Assert.True(R.Save(False, Mensaje, Nothing), Mensaje)
+        ' The answer it was applied to finds it, although it never ran.
+        Assert.Equal(R.ID, CType(Respuesta.ReglasDeCampos(R.ID), cReglaVersion).MiRegla.ID)
+        ' The condition is added on the rule read back, as the designer's next page does.
+        Dim R2 As New cRegla(Com)
+        Assert.True(R2.LoadXId(R.ID))
+        Dim Cond As cReglaCondicion = R2.VersionActual.AniadirCondicionSiguiente(Nothing, Mensaje)
+        Cond.TipoOperadorCondicion = cReglaCondicion.eTipoReglaOperadorCondicion.Expresion
+        Cond.Expresion = "[@VALMELOR!importe] > 1000"
+        Assert.True(Cond.DatoResultado_.MiDato.ModificarDato("ALTA", Mensaje), Mensaje)
+        Assert.True(Cond.Save(Mensaje), Mensaje)
+
+        ' Run as the function a calculation returns, then straight, to read its trace.
+        Dim Ejecutor As New cEjecutorDeFuncionesResultado(Com, IO.Path.GetTempPath)
+        Assert.True(Ejecutor.EjecutarFuncionesResultado(New cCalculoAccionResultados(Com.BaseDatos, "[@VALMELORFunc!ExeRule(" & R.ID & "," & IdAgenda & ")]"), Mensaje), Mensaje)
+        Assert.Equal("ALTA", Com.BaseDatos.Select_AllRows("CALCREGLA").Campo("categoria").ToString)
+
+        Com.BaseDatos.EjecutarComando("UPDATE CALCREGLA SET IMPORTE = 900, CATEGORIA = NULL")
+        Dim Traza As String = String.Empty
+        Assert.True(Ejecutor.ExeRule(R.ID, IdAgenda, Mensaje, Traza), Mensaje)
+        Assert.Equal(DBNull.Value, Com.BaseDatos.Select_AllRows("CALCREGLA").Campo("categoria"))
+        Assert.Contains("eval=""0""", Traza)
+        Com.BaseDatos.Cerrar()
+    End Sub
+End Class

@@ -1,0 +1,128 @@
+Imports System.Linq
+Imports System.Collections.Specialized
+Imports _Comunes
+Imports _Apunte
+
+''' <summary>
+''' Organisation, people and the session around them, reached as a page does: session on the
+''' database, configuration, sign-in of the seed user of db/seed.sql (contract 1), then the areas
+''' tree, the staff searches, the session settings and the developer sign-in. Rows of their own
+''' use keys from 9170 up and are removed at the end.
+''' </summary>
+Public Class OrganizacionTests
+    <Fact>
+    Public Sub ElOrganigramaDaLosEmpleadosDependientesYLasBusquedas()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            ' Area 9170 (a root, with the seed contract 1 as its head) over 9171 (no head of its
+            ' own); person 91700001 works in 9171.
+            BD.EjecutarComando("INSERT INTO area (id, nombre, nivel, superior, responsable) VALUES (9170, 'Dirección', 0, NULL, 1), (9171, 'Obras', 1, 9170, NULL)")
+            BD.EjecutarComando("INSERT INTO personal (dni, nombre, apellidos) VALUES (91700001, 'Luis', 'Martín Sanz')")
+            BD.EjecutarComando("INSERT INTO contrato (id, dni, area, puesto, falta, fbaja) SELECT 9170, 91700001, 9171, MIN(id), 20240101, 0 FROM catalogpuesto")
+            BD.EjecutarComando("INSERT INTO usuario (dni, alias, password) VALUES (91700001, 'LMARTIN', 'x')")
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Com.OrganigramaAreas(True).ForzarActualizacion()
+            Com.OrganigramaEmpleados(True).ForzarActualizacion()
+
+            Dim Obras As cArea = Com.OrganigramaAreas.TodasLasAreas("9171")
+            Assert.Equal("9170", Obras.AreaSuperior.Id)
+            Assert.Equal("1", Obras.IdResponsable)
+            Assert.True(Com.OrganigramaAreas.AreasRaiz.Contains("9170"))
+            Assert.True(Com.MiEmpleadoObject.EmpleadosDependientes(False, True).Contains("9170"))
+            Assert.Equal("Martín Sanz", Com.OrganigramaEmpleados.GetEmpleado("9170").Apellidos)
+
+            ' The alias is compared without case; an empty criterion adds no filter.
+            Dim Hallados As Collection = cEmpleado.EmpleadosXVariosCriteriosDeBusqueda(Com, "", "", "9171", "", "lmartin", "")
+            Assert.Equal(1, Hallados.Count)
+            Assert.Equal("9170", cEmpleado.ContratoXAlias(BD, "LMARTIN"))
+
+            Assert.True(Com.MiEmpleadoObject.AgregarAFavoritos("9170"))
+            Assert.True(Com.MiEmpleadoObject.AgregarAFavoritos("9170"))
+            Assert.Equal(1, Com.MiEmpleadoObject.Leer_Favoritos().Count)
+            Assert.True(Com.MiEmpleadoObject.SacarDeFavoritos("9170"))
+            Assert.Equal(0, Com.MiEmpleadoObject.Leer_Favoritos().Count)
+        Finally
+            BD.EjecutarComando("DELETE FROM contrato_favorito WHERE contratofav = 9170")
+            BD.EjecutarComando("DELETE FROM usuario WHERE dni = 91700001")
+            BD.EjecutarComando("DELETE FROM usuario_pref WHERE dni = 91700001")
+            BD.EjecutarComando("DELETE FROM contrato WHERE id = 9170")
+            BD.EjecutarComando("DELETE FROM personal WHERE dni = 91700001")
+            BD.EjecutarComando("DELETE FROM area WHERE id IN (9170, 9171)")
+            Call New cComunArea(BD).OrganigramaAreas(True).ForzarActualizacion()
+            BD.Cerrar()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub LaSesionLeeSusOpcionesVisibilidadesYPreferencias()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Const Clave As String = "AGENDA_PROCESO_ANIADIR_DELEGADO"
+        Try
+            ' The user's own row is written before another user's row for the same key: the
+            ' user's row must still win.
+            BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value, dni) VALUES (@O, 1, 12345678), (@O, 0, 91700002)", Parametros:=New Hashtable From {{"O", Clave}})
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Assert.True(Com.EsVisible(Clave))
+
+            ' Options are stored under upper-case keys and asked for in any case.
+            Assert.Equal("1", Com.RecuperarValorOpciones("entrada"))
+
+            ' A preference is kept in one row per user and key, and changed in place.
+            Dim Preferencias As cPreferenciasDeUsuario = Com.MiEmpleadoObject.PreferenciasDeUsuario
+            Preferencias.DesplegarBifurcaciones = True
+            Preferencias.DesplegarBifurcaciones = False
+            Dim Sel As New cSelect_(BD, "SELECT COUNT(*), MAX(valor) FROM usuario_pref WHERE dni = 12345678 AND clave = 'pref_desplegar_bifurcaciones'")
+            Assert.Equal(1, CInt(Sel.Campo(0)))
+            Assert.Equal("0", Sel.Campo(1).ToString)
+        Finally
+            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O AND dni IN (12345678, 91700002)", Parametros:=New Hashtable From {{"O", Clave}})
+            BD.EjecutarComando("DELETE FROM usuario_pref WHERE dni = 12345678 AND clave = 'pref_desplegar_bifurcaciones'")
+            BD.Cerrar()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ElDesarrolladorEntraConSuPasswordSiEstaHabilitado()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            ' The stored password as PWDENCRYPT leaves it: 0x0200, a salt, then SHA2_512 of the
+            ' password in UTF-16LE followed by the salt.
+            Dim Sal As Byte() = {1, 2, 3, 4}
+            Dim Hash As Byte() = New Security.Cryptography.SHA512Managed().ComputeHash(Text.Encoding.Unicode.GetBytes("clave").Concat(Sal).ToArray)
+            Dim Password As Byte() = New Byte() {2, 0}.Concat(Sal).Concat(Hash).ToArray
+            BD.EjecutarComando("INSERT INTO sys_desarrollador (id, codigo, nombre, habilitado, password) VALUES (9170, 'dev9170', 'Desarrollo', 1, @P), (9171, 'dev9171', 'Baja', 0, @P)", Parametros:=New Hashtable From {{"P", Password}})
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim Desarrollador As New cDesarrollador(Com)
+            Assert.False(Desarrollador.LoadXUsuarioPassword("dev9170", "otra"))
+            Assert.False(Desarrollador.LoadXUsuarioPassword("dev9171", "clave"))
+            Assert.True(Desarrollador.LoadXUsuarioPassword("dev9170", "clave"))
+            Assert.Equal("Desarrollo", Desarrollador.Nombre)
+            Assert.Null(Desarrollador.Puesto)
+        Finally
+            BD.EjecutarComando("DELETE FROM sys_desarrollador WHERE id IN (9170, 9171)")
+            BD.Cerrar()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub ElPrimerVistazoMuestraLoDeTodosMenosLoExcluido()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            BD.EjecutarComando("INSERT INTO primervistazocarpeta (id, nombre, nivel) VALUES (9170, 'Personal', 0)")
+            BD.EjecutarComando("INSERT INTO primervistazoatributo (id, nombre, primervistazocarpeta, sql4count, sqlcond) VALUES " &
+                               "(9170, 'Plantilla', 9170, 'SELECT COUNT(*) FROM VIEW_MASTER', 'WHERE FBAJA = 0'), (9171, 'Oculto', 9170, 'SELECT 1', '')")
+            BD.EjecutarComando("INSERT INTO primervistazoatributoexcluido (primervistazoatributo, dni) VALUES (9171, 12345678)")
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim Panel As New cPrimerVistazo(Com)
+            Dim Carpeta As cPrimerVistazoCarpeta = Panel.CargarPrimervistazo(Com)("C9170")
+            Assert.Equal(1, Carpeta.Inferiores.Count)
+            Dim Atributo As cPrimerVistazoAtributo = Panel.FindAtributoXId("9170")
+            Assert.Equal(CInt(New cSelect_(BD, "SELECT COUNT(*) FROM view_master WHERE fbaja = 0").Campo(0)), Atributo.NumeroElementosNodo())
+        Finally
+            BD.EjecutarComando("DELETE FROM primervistazoatributoexcluido WHERE primervistazoatributo = 9171")
+            BD.EjecutarComando("DELETE FROM primervistazoatributo WHERE id IN (9170, 9171)")
+            BD.EjecutarComando("DELETE FROM primervistazocarpeta WHERE id = 9170")
+            BD.Cerrar()
+        End Try
+    End Sub
+End Class

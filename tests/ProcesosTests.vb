@@ -1,0 +1,110 @@
+Imports System.Collections.Specialized
+Imports _Comunes
+Imports _Apunte
+
+''' <summary>
+''' Processes and their phases: the definition made with the designer methods of cCatalogProceso
+''' on the catalog process of db/schema_procesos.sql, a process started on it and advanced by
+''' answering its first phase, the control of a phase handed to another contract, and a mind map
+''' diagram made and edited as a diagram field does.
+''' </summary>
+Public Class ProcesosTests
+    ''' <summary>Catalog process and second contract seeded by db/schema_procesos.sql.</summary>
+    Private Const IDPROCESO As Integer = 900
+    Private Const OTROCONTRATO As String = "900"
+
+    ''' <summary>
+    ''' Two new phases of the catalog process joined by one answer that asks for a comment, and a
+    ''' process started on the first one. Returns the agenda id of the process.
+    ''' </summary>
+    Private Shared Function pIniciarProceso(Com As cComunArea, ByRef Fase1 As cCatalogProcesoFase, ByRef Respuesta As cCatalogProcesoRespuesta, ByRef Fase2 As cCatalogProcesoFase) As String
+        Dim Mensaje As String = String.Empty
+        Dim Catalogo As New cCatalogProceso(Com)
+        Assert.True(Catalogo.Load(IDPROCESO.ToString))
+        Fase1 = Catalogo.CrearNuevaFase(String.Empty, Mensaje)
+        Assert.True(Fase1 IsNot Nothing, Mensaje)
+        Respuesta = Catalogo.CrearNuevaBifurcacion(Fase1.ID, String.Empty, Mensaje)
+        Assert.True(Respuesta IsNot Nothing, Mensaje)
+        Fase2 = Catalogo.CrearNuevaFase(Respuesta.Id, Mensaje)
+        Assert.True(Fase2 IsNot Nothing, Mensaje)
+        Respuesta.ComentarioObligatorio = True
+        Assert.True(Respuesta.Save())
+
+        Dim Proceso As cProceso = cProceso.CreateProcess(Com, 0, Nothing, "Solicitud de prueba", 0, IDPROCESO, CInt(Fase1.ID), False, True)
+        Assert.NotNull(Proceso)
+        Return Proceso.Agenda.IdAgenda
+    End Function
+
+    <Fact>
+    Public Sub IniciaElProcesoYLoAvanzaConLaRespuestaDeSuFase()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Fase1 As cCatalogProcesoFase = Nothing, Fase2 As cCatalogProcesoFase = Nothing, Respuesta As cCatalogProcesoRespuesta = Nothing
+        Dim IdAgenda As String = pIniciarProceso(Com, Fase1, Respuesta, Fase2)
+        Dim Mensaje As String = String.Empty
+
+        ' The answer asks for a comment: without one the phase stays.
+        Assert.Null(cProceso.sAvanzarProceso_(Com, IdAgenda, Respuesta.Id, String.Empty, True, False, True, False, True, Mensaje, String.Empty))
+        Assert.Equal("Para Avanzar la Fase debe indicar una respuesta:", Mensaje)
+
+        Mensaje = String.Empty
+        Dim Fase As cCatalogProcesoFase = cProceso.sAvanzarProceso_(Com, IdAgenda, Respuesta.Id, "De acuerdo", True, False, True, False, True, Mensaje, String.Empty)
+        Assert.True(Fase IsNot Nothing, Mensaje)
+        Assert.Equal(Fase2.ID, Fase.ID)
+
+        ' Read back: the answered row of the first phase and the pending row of the second.
+        Dim Agenda As New cAgenda(Com)
+        Assert.True(Agenda.LoadXId(IdAgenda), Agenda.UltimoError)
+        Assert.Equal(Fase2.ID, Agenda.Proceso.CatalogFaseId)
+        Dim Historial As ArrayList = Agenda.Proceso.HistorialProceso(True)
+        Assert.Equal(2, Historial.Count)
+        Dim Pendiente As cProcesoHistorialApunte = Historial(0), Respondida As cProcesoHistorialApunte = Historial(1)
+        Assert.Equal(Fase2.ID, Pendiente.CatalogFaseId)
+        Assert.True(Pendiente.EstaPendiente)
+        Assert.Equal(Fase1.ID, Respondida.CatalogFaseId)
+        Assert.Equal(Respuesta.Id, Respondida.CatalogRespuestaId)
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    <Fact>
+    Public Sub DelegaLaFaseYQuienLaCedeYaNoPuedeAvanzarla()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Fase1 As cCatalogProcesoFase = Nothing, Fase2 As cCatalogProcesoFase = Nothing, Respuesta As cCatalogProcesoRespuesta = Nothing
+        Dim IdAgenda As String = pIniciarProceso(Com, Fase1, Respuesta, Fase2)
+        Dim Mensaje As String = String.Empty
+
+        Dim Agenda As New cAgenda(Com)
+        Assert.True(Agenda.LoadXId(IdAgenda), Agenda.UltimoError)
+        Assert.True(Agenda.Proceso.DelegarControlDelProceso(Com.MiContratoId.ToString, OTROCONTRATO, "Te lo paso"))
+        Assert.Equal(New Object() {OTROCONTRATO}, Agenda.Proceso.ContratosFaseActual(True).ToArray())
+
+        Assert.Null(cProceso.sAvanzarProceso_(Com, IdAgenda, Respuesta.Id, "De acuerdo", True, False, True, False, True, Mensaje, String.Empty))
+        Assert.StartsWith("El usuario no tiene control de la fase", Mensaje)
+        ' The note that goes with the hand-over is one of the agenda's replies.
+        Dim Textos As New List(Of String)
+        For Each R As cAgendaRespuesta In cAgendaRespuesta.LoadRespuestasXAgenda(Com, IdAgenda, True, False, False, False)
+            Textos.Add(R.Txt)
+        Next
+        Assert.Contains("Te lo paso", Textos)
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    <Fact>
+    Public Sub CreaUnDiagramaConSuRaizYCambiaUnNodoSinTocarLosDemas()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Diagrama As cDiagrama = cDiagrama.NewDiagram(Com, cDiagrama.eTipoDiagrama.MindMap)
+        Dim Raiz As cDiagramaElemento = Diagrama.ElementosRaiz.Values(0)
+        Dim Hijo As New cDiagramaElemento(Com) With {.Diagrama = Diagrama, .Titulo = "Hijo", .ContratoCreador = Com.MiContratoId}
+        Hijo.Superior = Raiz
+        Assert.True(Hijo.Insert())
+        Raiz.Titulo = "Raíz"
+        Assert.True(Raiz.Update())
+
+        Dim Leido As New cDiagrama(Com)
+        Assert.True(Leido.LoadXId(Diagrama.Id))
+        Assert.Equal(2, Leido.Elementos.Count)
+        Assert.Equal("Raíz", Leido.ElementosRaiz(Raiz.Id).Titulo)
+        Assert.Equal("Hijo", Leido.Elementos(Hijo.Id).Titulo)
+        Assert.Equal(Raiz.Id, Leido.Elementos(Hijo.Id).IdSuperior)
+        Com.BaseDatos.Cerrar()
+    End Sub
+End Class
