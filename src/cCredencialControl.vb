@@ -180,7 +180,7 @@ Public Class cCredencialControl
             'vemos sin un a credencial sql
             Dim aConsultaSql = aURL
             If aConsultaSql.Length > 8000 Then
-                aConsultaSql = aConsultaSql.Substring(1, 8000)
+                aConsultaSql = aConsultaSql.Substring(0, 8000)
             End If
             Dim acredencial2 As New cQueryGen.cParam("PCRED2", aConsultaSql)
             qg = aCom.BaseDatos.NewQueryGenerator
