@@ -54,7 +54,7 @@ Imports _Comunes
             If StrScript2TipoCalculo(StrCalculo) = eTipoMotorCalculo.Script_JScript Then
                 ' JScript calculations skip variable substitution; the raw StrCalculo goes to the
                 ' script engine.
-                Return MyBase.ResultadoCalculo_JSCRIP(StrCalculo, aAgenda, aCatProceso, aFormulario, aMensaje)
+                Return Me.ResultadoCalculo_JSCRIP(StrCalculo, aAgenda, aCatProceso, aFormulario, aMensaje)
             End If
 
             '' Sustituimos las variables que tiene, teniendo cuidado de que las tabletas no tengan delemitadores en el campo

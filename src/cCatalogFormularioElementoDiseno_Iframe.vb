@@ -25,6 +25,7 @@ Public Class cCatalogFormularioElementoDiseno_Iframe
     ''' JavaScript strings.
     ''' </summary>
     Public Overrides Function EjecutarCalculoOnlLoadParaAjax() As String
+        Me.AjaxJSInfoNombreControl = Me.Nombre
         Return "set_cEDIfr(" & Str2JavascriptParametro(Me.AjaxJSInfoNombreControl, "'") & "," & Str2JavascriptParametro(Me.Ejecuta_Calculo_OnLoad_ParaIframe, "'") & ");"
     End Function
     Public Overridable Function Ejecuta_Calculo_OnLoad_ParaIframe() As String

@@ -64,6 +64,7 @@ Public Class cCatalogFormularioElementoDiseno_SubFormulario
           ' The ids are set before the structure and data are loaded.
           pFormularioIncrustado.IdRegistroDatos = Me.CalculoSubformulario.ResultadoCtypeSubformulario.IdValue
           pFormularioIncrustado.IdRegistroDatosPadre = Me.CalculoSubformulario.ResultadoCtypeSubformulario.PadreIDValue
+          Me.SLValue = Me.CalculoSubformulario.ResultadoCtypeSubformulario.SLValue
 
           pFormularioIncrustado.CargarEstructuraFormulario(False, Nothing)
           pFormularioIncrustado.CargarDatosDelformularioXId(Me.CalculoSubformulario.ResultadoCtypeSubformulario.IdValue, False, False, False)
@@ -73,7 +74,7 @@ Public Class cCatalogFormularioElementoDiseno_SubFormulario
           pFormularioIncrustado = Nothing
         End If
       End If
-      ' SLValue is reset only when no form is loaded.
+      ' SLValue, taken from the calculation when the form is loaded, is reset when none is.
       pActualizarDatosUltimoFormulario(pFormularioIncrustado)
 
 

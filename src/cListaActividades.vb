@@ -104,11 +104,13 @@ Imports _Comunes
     End Property
 
     ''' <summary>
-    ''' The query runs once, on first access, and only if pSelSQL is set. The timeout stays -1
-    ''' unless the setting is enabled, and then its value must be integer text.
+    ''' The query runs once, on first access, and only if pSelSQL is set (from SqlCompleta when
+    ''' empty). The timeout stays -1 unless the setting is enabled, and then its value must be
+    ''' integer text.
     ''' </summary>
     Public ReadOnly Property Sel() As cSelectPaginacionManual_
         Get
+            If pSel Is Nothing And cUtilCadena.IsNull(pSelSQL) Then pSelSQL = SqlCompleta
             If pSel Is Nothing And Not cUtilCadena.IsNull(pSelSQL) Then
                 '' Lanzo la consulta
                 Dim TimeOut As Integer = -1
