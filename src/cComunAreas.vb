@@ -1657,7 +1657,7 @@ Imports System.Collections.Specialized
 
     Public Sub ActualizarEsquemaXML(ByVal NBFormulario As String)
         Dim pUsarEsquemaXML As String = Me.Get_ConfigValue2String("CONFIG_FORM_USAR_ESQUEMA_XML", "1")
-        Dim pUsarEsquemaXMLRuta As String = Me.Get_ConfigValue2String("CONFIG_FORM_USAR_ESQUEMA_XML_RUTA", "DBPLAN")
+        Dim pUsarEsquemaXMLRuta As String = Me.Get_ConfigValue2String("CONFIG_FORM_USAR_ESQUEMA_XML_RUTA", "BDPLAN")
 
         ' Modes 2 and 3 act only when the route is exactly "BDPLAN". Mode 1 ignores the route, and
         ' "0" or any other value does nothing.
