@@ -60,24 +60,6 @@ CREATE TABLE contrato (
     fbaja   integer NOT NULL DEFAULT 0
 );
 
--- One row per contract of a person (cEmpleado.LoadXDNI/LoadXContrato, cLogin).
-CREATE VIEW view_master AS
-SELECT c.id       AS contrato,
-       p.dni,
-       p.nombre,
-       p.apellidos,
-       c.tarjeta,
-       c.falta    AS fentrada,
-       c.fbaja,
-       c.area     AS idarea,
-       a.nombre   AS nbarea,
-       c.puesto,
-       pu.nombre  AS nbpuesto
-FROM contrato c
-JOIN personal p ON p.dni = c.dni
-LEFT JOIN area a ON a.id = c.area
-LEFT JOIN catalogpuesto pu ON pu.id = c.puesto;
-
 -- Users that can sign in (cLogin). PASSWORD holds the password as typed: cLogin compares it
 -- with "PASSWORD = @password". ACC*/EDI* hold one 0/1 character per permission.
 CREATE TABLE usuario (
@@ -103,6 +85,27 @@ CREATE TABLE usuario (
     contfallos      integer NOT NULL DEFAULT 0,
     contbloqueos    integer NOT NULL DEFAULT 0
 );
+
+-- One row per contract of a person (cEmpleado.LoadXDNI/LoadXContrato, cLogin), with the
+-- user's alias, which the employee search filters on.
+CREATE VIEW view_master AS
+SELECT c.id       AS contrato,
+       p.dni,
+       p.nombre,
+       p.apellidos,
+       c.tarjeta,
+       c.falta    AS fentrada,
+       c.fbaja,
+       c.area     AS idarea,
+       a.nombre   AS nbarea,
+       c.puesto,
+       pu.nombre  AS nbpuesto,
+       u.alias
+FROM contrato c
+JOIN personal p ON p.dni = c.dni
+LEFT JOIN area a ON a.id = c.area
+LEFT JOIN catalogpuesto pu ON pu.id = c.puesto
+LEFT JOIN usuario u ON u.dni = p.dni;
 
 -- User preferences as CLAVE/VALOR rows (cPreferenciasDeUsuario, written on every employee load).
 CREATE TABLE usuario_pref (
