@@ -167,14 +167,16 @@ LANGUAGE sql STABLE AS $$
     ORDER BY 1
 $$;
 
--- The days of those entries (yyyyMMdd), in the colour of their first filter, with their subjects
+-- The days of those entries (yyyyMMdd), in the colour of their first filter in FILTROS, with their subjects
 -- as tooltip.
 CREATE FUNCTION plan_pc_calendario_cargardias(contrato text, calendario text, filtros text,
                                               fechainicio text, fechafin text)
 RETURNS TABLE (fecha integer, color varchar, tooltip text)
 LANGUAGE sql STABLE AS $$
-    SELECT (e.fechainicio / 10000)::integer, min(e.color), string_agg(e.titulo, ', ' ORDER BY e.fechainicio)
-    FROM plan_pc_calendario_cargareventos($1, $2, $3, $4, $5) e
+    SELECT (e.fechainicio / 10000)::integer, (array_agg(e.color ORDER BY f.n))[1],
+           string_agg(e.titulo, ', ' ORDER BY e.fechainicio)
+    FROM unnest(string_to_array(replace($3, ' ', ''), ',')) WITH ORDINALITY f(id, n),
+         plan_pc_calendario_cargareventos($1, $2, f.id, $4, $5) e
     GROUP BY 1
     ORDER BY 1
 $$;

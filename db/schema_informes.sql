@@ -1,6 +1,5 @@
--- Reports and the easy menu, in their plainest form. Loaded after db/schema.sql but before
--- db/schema_organizacion.sql, which holds PRIMERVISTAZOATRIBUTO: the menu's column
--- PRIMERVISTAZOATRIBUTO.IDMENUFACILBOTON (integer) cannot be added from here.
+-- Reports and the easy menu, in their plainest form. The menu's column
+-- PRIMERVISTAZOATRIBUTO.IDMENUFACILBOTON is in db/schema_organizacion.sql, with its table.
 
 -- Report designs kept for a report server (cReportIdentity.JasperVisualize4Plan_*): one row per
 -- design of a contract; FNEW and FACT are FORMATOFECHAHORA_ACTUAL stamps (yyyyMMddHHmm).

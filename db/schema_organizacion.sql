@@ -124,7 +124,8 @@ CREATE TABLE IF NOT EXISTS primervistazoatributo (
     catalogformulariodesigner varchar(255),
     copiadodesde              integer,
     busqueda                  integer,
-    repositorio               integer
+    repositorio               integer,
+    idmenufacilboton          integer
 );
 
 CREATE TABLE IF NOT EXISTS primervistazoatributoexcluido (

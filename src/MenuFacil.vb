@@ -146,10 +146,11 @@ Public Class MenuFacil
                     ' ListaBotones.
                     If dtGeneral Is Nothing OrElse dtGeneral.Rows.Count < 1 OrElse dtGeneral.Rows(0).Item(0) Is DBNull.Value Then Throw New Exception("No se encuentra en BD la definición del Menú Fácil o este carece de un elemento ventana. Id del menú: " & _id.ToString & ".")
                     Dim colorBordeVentana As Color = If(dtGeneral.Rows(0)("VColorBorde") Is DBNull.Value, Nothing, _RgbAColor(dtGeneral.Rows(0)("VColorBorde")))
+                    Dim colorExternoVentana As Color = If(dtGeneral.Rows(0)("VColorExterno") Is DBNull.Value, Nothing, _RgbAColor(dtGeneral.Rows(0)("VColorExterno")))
                     Dim curvaturaVentana As Integer = If(dtGeneral.Rows(0)("VCurvatura") Is DBNull.Value, -1, Math.Round(CType(dtGeneral.Rows(0)("VCurvatura"), Single), 0))
                     ' The window background goes straight through _RgbAColor, so a null value
                     ' becomes Transparent rather than Color.Empty.
-                    _ventana = New MenuFacilElementoVentana(CType(dtGeneral.Rows(0)("VId"), Integer), CType(dtGeneral.Rows(0)("VPosicionSuperior"), Single), CType(dtGeneral.Rows(0)("VPosicionIzquierda"), Single), CType(dtGeneral.Rows(0)("VAlto"), Single), CType(dtGeneral.Rows(0)("VAncho"), Single), _RgbAColor(dtGeneral.Rows(0)("VColorFondo")), colorBordeVentana, curvaturaVentana)
+                    _ventana = New MenuFacilElementoVentana(CType(dtGeneral.Rows(0)("VId"), Integer), CType(dtGeneral.Rows(0)("VPosicionSuperior"), Single), CType(dtGeneral.Rows(0)("VPosicionIzquierda"), Single), CType(dtGeneral.Rows(0)("VAlto"), Single), CType(dtGeneral.Rows(0)("VAncho"), Single), _RgbAColor(dtGeneral.Rows(0)("VColorFondo")), colorBordeVentana, colorExternoVentana, curvaturaVentana)
                     ' The title comes from a LEFT JOIN, so its columns are all null when none is
                     ' defined. In that case Titulo stays Nothing. With TOP 1, only one title row
                     ' is ever used.

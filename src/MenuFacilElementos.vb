@@ -271,11 +271,12 @@ Public Class MenuFacilElementoVentana
                    ByVal ancho As Single, _
                    ByVal colorFondo As Color, _
                    ByVal colorBorde As Color, _
+                   ByVal colorExterno As Color, _
                    ByVal curvatura As Integer)
         MyBase.New(id, posicionSuperior, posicionIzquierda, colorFondo, colorBorde, curvatura)
         _alto = alto
         _ancho = ancho
-        _colorExterno = ColorExterno
+        _colorExterno = colorExterno
     End Sub
 
 End Class

@@ -1322,7 +1322,7 @@ Public Class cAgenda
       End If
       Return True
     Catch ex As Exception
-      Me.TrataError(ex, "AddParticipantes", "", False)
+      Me.TrataError(ex, "AddArchivo", "", False)
       Return False
     End Try
 

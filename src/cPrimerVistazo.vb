@@ -58,8 +58,8 @@ Public Class cPrimerVistazo
 
     Sub New(ByRef Com As cComunArea)
         MyBase.New(Com)
-        pBaseItems = New Collection
-        pTodosLosItems = New Collection
+        pBaseItems = Nothing
+        pTodosLosItems = Nothing
         pItemsAutorizados = ""
         pIdRepositorio = ""
         pEmpleadoAlt = Nothing

@@ -10,7 +10,7 @@ Public Class CadenaTests
     <Fact>
     Public Sub SQL_DoblaComillasYRecortaAntesDeEscapar()
         Assert.Equal("'O''Neil'", cUtilCadena.SQL("O'Neil"))
-        Assert.Equal("O''Neil", cUtilCadena.SQL("O'Neil", False, -1))
+        Assert.Equal("O'Neil", cUtilCadena.SQL("O'Neil", False, -1))
         Assert.Equal("''", cUtilCadena.SQL(Nothing))
         Assert.Equal("'a'''", cUtilCadena.SQL("a'bc", True, 2))
     End Sub

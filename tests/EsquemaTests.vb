@@ -32,8 +32,7 @@ Public Class EsquemaTests
             Assert.True(Blq.AddNewCTRL("nombre", eTipoCampoformulario.Texto, "50", True, "ESQPRUEBA", "Nombre", False, True, True, Mensaje) IsNot Nothing, Mensaje)
             Imagen = Blq.AddNewED_Resp(Com, cCatalogFormularioElementoDiseno.eTipoElementoDiseno.Imagen)
             Assert.True(F.Save(Mensaje, True, True), Mensaje)
-            BD.EjecutarComando("UPDATE catalogformulariodesignerelementodiseno SET datos = @D WHERE id = @I",
-                               Parametros:=New Hashtable From {{"D", Logo}, {"I", CInt(Imagen.Id)}})
+            Assert.True(BD.GuardarArchivo("catalogformulariodesignerelementodiseno", "datos", "WHERE id = " & CInt(Imagen.Id), Logo))
 
             ' A tree repository with one level, a script library, and a phase with its answer in the
             ' catalog process whose role is a parametrizable one.

@@ -171,8 +171,8 @@ Public Class InformesTests
         Dim Ruta As String = IO.Path.GetTempFileName()
         BD.EjecutarComando("INSERT INTO wf_catalogprocesoboton (id, tipo, seccion, grupo, orden, sqltitulo) VALUES (9190, @T, 0, 10, 5, 'SELECT ''Grabar''')",
                            Parametros:=New Hashtable From {{"T", CInt(cCatalogProcesoBoton.eBotonPredefinido.Guardar)}})
-        BD.EjecutarComando("INSERT INTO catalogicono (id, nombre, url, archivo) VALUES (9190, 'web', 'https://intranet/i.png', NULL), (9191, 'bd', NULL, @A)",
-                           Parametros:=New Hashtable From {{"A", New Byte() {71, 73, 70, 56}}})
+        BD.EjecutarComando("INSERT INTO catalogicono (id, nombre, url, archivo) VALUES (9190, 'web', 'https://intranet/i.png', NULL), (9191, 'bd', NULL, NULL)")
+        BD.GuardarArchivo("catalogicono", "archivo", "WHERE id = 9191", New Byte() {71, 73, 70, 56})
         Try
             Dim Botones As New cCatalogProcesoBotones(Com)
             Dim Grupo As ArrayList = CType(Botones.Get_SeccionesDeBotones()(cCatalogProcesoBoton.eBotonSeccion.Seccion_Proceso_Controles), SortedList)(10)

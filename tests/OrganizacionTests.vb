@@ -118,10 +118,26 @@ Public Class OrganizacionTests
             Assert.Equal(1, Carpeta.Inferiores.Count)
             Dim Atributo As cPrimerVistazoAtributo = Panel.FindAtributoXId("9170")
             Assert.Equal(CInt(New cSelect_(BD, "SELECT COUNT(*) FROM view_master WHERE fbaja = 0").Campo(0)), Atributo.NumeroElementosNodo())
+            ' The whole loaded tree at once; a new panel loads itself when first asked.
+            Assert.True(Panel.TodosLosItems(Com).Contains("A9170"))
+            Assert.True(New cPrimerVistazo(Com).BaseItems.Contains("C9170"))
+
+            ' The easy menu: a button tied to an item of a repository, in a window with its outer colour.
+            BD.EjecutarComando("INSERT INTO repositorio (id, nombre) VALUES (9170, 'Panel')")
+            BD.EjecutarComando("INSERT INTO menufacil (id) VALUES (9170)")
+            BD.EjecutarComando("INSERT INTO menufacilventana (idmenufacil, colorexterno) VALUES (9170, 'FF00FF00')")
+            BD.EjecutarComando("INSERT INTO menufacilboton (id, idmenufacil, alto, ancho) VALUES (9170, 9170, 10, 20)")
+            BD.EjecutarComando("INSERT INTO primervistazoatributo (id, nombre, primervistazocarpeta, repositorio, idmenufacilboton) VALUES (9172, 'Menú', 9170, 9170, 9170)")
+            Dim Menu As MenuFacil = IniciarSesion(BD).MiMenuFacil
+            Assert.Equal("9172", Menu.Boton(9170).PrimerVistazoAtributo.Id)
         Finally
             BD.EjecutarComando("DELETE FROM primervistazoatributoexcluido WHERE primervistazoatributo = 9171")
-            BD.EjecutarComando("DELETE FROM primervistazoatributo WHERE id IN (9170, 9171)")
+            BD.EjecutarComando("DELETE FROM primervistazoatributo WHERE id IN (9170, 9171, 9172)")
             BD.EjecutarComando("DELETE FROM primervistazocarpeta WHERE id = 9170")
+            BD.EjecutarComando("DELETE FROM menufacilboton WHERE idmenufacil = 9170")
+            BD.EjecutarComando("DELETE FROM menufacilventana WHERE idmenufacil = 9170")
+            BD.EjecutarComando("DELETE FROM menufacil WHERE id = 9170")
+            BD.EjecutarComando("DELETE FROM repositorio WHERE id = 9170")
             BD.Cerrar()
         End Try
     End Sub

@@ -59,6 +59,10 @@ Public Class RepositoriosTests
             Assert.Equal(Area.Id, Sel.Campo("idasociado4").ToString)
             Assert.Equal(1, Sel.CampoNum("edit"))
             Sel.Close()
+
+            ' Texts are stored as given, quotes and all.
+            Dim IdOrganigrama As String = cAuditoria.LogAudit_Organigrama_(Com, cAuditoria.eAuditoriaAccion.Abrir, "Organigrama de O'Brien")
+            Assert.Contains("de O'Brien", New cSelect_(BD, "SELECT info FROM sys_auditoria WHERE id = " & CInt(IdOrganigrama)).Campo(0).ToString)
         Finally
             BD.EjecutarComando("DELETE FROM repositorioelemento WHERE repositorio IN (901, 902, 903)")
             BD.EjecutarComando("DELETE FROM repositorio WHERE id IN (901, 902, 903)")

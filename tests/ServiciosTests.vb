@@ -72,6 +72,14 @@ Public Class ServiciosTests
             Dim Sel As New cSelect_(BD, "SELECT idplan, nombre, importe FROM plan_importado ORDER BY nombre")
             Assert.Equal("7 Ana 12|7 Eva 3", String.Join("|", Sel.DataTables.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray))))
             Assert.False(IO.File.Exists(Importacion.RutaExcel)) ' the working copy is removed
+
+            ' The same book kept in a table (as an agenda entry keeps its files) and read from there.
+            Dim A As New cAgenda(Com) With {.Tipo = eCatalogAgenda.Reunion, .Asunto = "Importación", .DNICreador = Com.MiDNI}
+            Assert.True(A.AddArchivo(Excel) AndAlso A.Save())
+            X2P.SetParametros = "selectfichero=" & Uri.EscapeDataString("SELECT datos, nombre FROM archivo WHERE id = " & CInt(A.Archivos(True)(1).Id))
+            Assert.True(New cInterfaceExcelPlan(Carpeta, Com, X2P).ProcesarExcel())
+            Assert.Equal(4, CInt(New cSelect_(BD, "SELECT COUNT(*) FROM plan_importado").Campo(0)))
+            A.Delete()
         Finally
             BD.EjecutarComando("DELETE FROM opciones WHERE clave LIKE 'EXCEL2PLAN%'")
             BD.Cerrar()

@@ -101,13 +101,14 @@ Namespace _Comunes
 #Region "SQL"
 
         ''' <summary>
-        ''' El valor como literal de texto SQL: comillas simples dobladas y, con aConComillas, entre
-        ''' comillas simples. aLongitudMaxima (si es mayor que 0) recorta el valor antes de escaparlo.
+        ''' Con aConComillas, el valor como literal de texto SQL: comillas simples dobladas y entre
+        ''' comillas simples; sin él, el texto de CadenaSQL con las comillas como están (va como
+        ''' parámetro). aLongitudMaxima (si es mayor que 0) recorta el valor antes de escaparlo.
         ''' Nothing y DBNull son cadena vacía ('' con comillas). Ejemplo: O'Neil da 'O''Neil'.
         ''' </summary>
         Public Shared Function SQL(ByVal aValor As Object, Optional ByVal aConComillas As Boolean = True, Optional ByVal aLongitudMaxima As Integer = -1) As String
-            Dim Txt As String = CadenaSQL(aPantalla(aValor), aLongitudMaxima).Replace("'", "''")
-            If aConComillas Then Return "'" & Txt & "'"
+            Dim Txt As String = CadenaSQL(aPantalla(aValor), aLongitudMaxima)
+            If aConComillas Then Return "'" & Txt.Replace("'", "''") & "'"
             Return Txt
         End Function
 
