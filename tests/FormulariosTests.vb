@@ -79,9 +79,12 @@ Public Class FormulariosTests
         ' Deleting the form, as loaded for design, removes its whole definition.
         Dim D As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
         Assert.True(D.LoadXNombre_ParaDiseno("frmprueba.ficha"))
+        ' The field loaded for design keeps its property under its name in upper case.
+        Assert.True(CType(D.CamposFormulario("nombre"), cCatalogProcesoCampo).Modifica_propiedad(Mensaje, New cPropiedadAvanzada("cssclass") With {.ValorReal = "rojo", .TipoGuardado = cPropiedad.eTipoGuardado.PA}), Mensaje)
         Assert.True(D.Delete(False))
         Assert.Equal(0, CInt(Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIOTAB, , "RFORMULARIO", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count))
         Assert.Equal(0, CInt(Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIODESIGNER, , "NOMBRE", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count))
+        Assert.Equal(0, CInt(Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIODESIGNER_PA, , "NOMBRE", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count))
         Com.BaseDatos.EjecutarComando("DROP TABLE FRMPRUEBA")
         Com.BaseDatos.Cerrar()
     End Sub

@@ -36,12 +36,18 @@ Public Class OrganizacionTests
             Assert.Equal(1, Hallados.Count)
             Assert.Equal("9170", cEmpleado.ContratoXAlias(BD, "LMARTIN"))
 
+            ' The client search finds the name in any case, as on SQL Server.
+            BD.EjecutarComando("INSERT INTO cliente (id, razonsocial) VALUES (9170, 'Alfa SL'), (9171, 'alfil coop')")
+            Dim Clientes As Collection = cClientes.ListaClientesDisponibles(Com, Com.MiContratoId, False, True, 0, "ALF")
+            Assert.Equal({"Alfa SL", "alfil coop"}, Clientes.Cast(Of cCliente).Select(Function(C) C.RazonSocial).OrderBy(Function(N) N).ToArray)
+
             Assert.True(Com.MiEmpleadoObject.AgregarAFavoritos("9170"))
             Assert.True(Com.MiEmpleadoObject.AgregarAFavoritos("9170"))
             Assert.Equal(1, Com.MiEmpleadoObject.Leer_Favoritos().Count)
             Assert.True(Com.MiEmpleadoObject.SacarDeFavoritos("9170"))
             Assert.Equal(0, Com.MiEmpleadoObject.Leer_Favoritos().Count)
         Finally
+            BD.EjecutarComando("DELETE FROM cliente WHERE id IN (9170, 9171)")
             BD.EjecutarComando("DELETE FROM contrato_favorito WHERE contratofav = 9170")
             BD.EjecutarComando("DELETE FROM usuario WHERE dni = 91700001")
             BD.EjecutarComando("DELETE FROM usuario_pref WHERE dni = 91700001")

@@ -6,7 +6,12 @@
 -- function behaves as its T-SQL original. It is loaded before db/*.sql.
 --
 -- Not here, because no function can stand in for them: CONVERT(type, ...) and DATEADD(part, ...)
--- take a type or a date part as first argument, and @@IDENTITY is not a function call.
+-- take a type or a date part as first argument, and @@IDENTITY is not a function call (the
+-- Npgsql path of cbasedatos.CrearComando rewrites these forms of the given SQL).
+
+-- SQL Server's default collation compares text without regard to case: the name columns that
+-- the code compares in another case than the one stored are CITEXT in db/.
+CREATE EXTENSION IF NOT EXISTS citext;
 
 -- ISNULL(check, replacement): check when it is not NULL, else replacement. T-SQL converts the
 -- replacement to the type of check; here both go to their common type.
