@@ -44,6 +44,22 @@ Public Class CalculosTests
         ' The same field in SQL: the form's values replace the variables.
         Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "select case when [@VALMELOR!importe] > 1000 then 'alta' else 'baja' end"}
         Assert.Equal("alta", Campo.EjecutarCalculo().Resultado)
+
+        ' A calculation stopped by CONFIG_CALCULO_TIMEOUT leaves the session's database open.
+        RepositoriosTests.pConfig(Com.BaseDatos, "CONFIG_CALCULO_TIMEOUT", "1")
+        Try
+            Dim Com2 As cComunArea = IniciarSesion(Com.BaseDatos)
+            Dim F2 As New cCatalogFormulario(Com2)
+            Assert.True(F2.LoadXNombre("calcregla.ficha", Nothing, True, True, "1", String.Empty, True))
+            Dim Campo2 As cCatalogProcesoCampo = F2.CamposFormulario("categoria")
+            Campo2.Calculo = New cCalculo_Campo(Com2) With {.MiCampo = Campo2, .StrCalculo = "select 'x' from pg_sleep(3)"}
+            Campo2.EjecutarCalculo()
+            Assert.Equal(ConnectionState.Open, Com2.BaseDatos.Estado)
+            Campo2.Calculo = New cCalculo_Campo(Com2) With {.MiCampo = Campo2, .StrCalculo = "select 'baja'"}
+            Assert.Equal("baja", Campo2.EjecutarCalculo().Resultado)
+        Finally
+            RepositoriosTests.pQuitarConfig(Com.BaseDatos, "CONFIG_CALCULO_TIMEOUT")
+        End Try
         Com.BaseDatos.Cerrar()
     End Sub
 
