@@ -97,6 +97,23 @@ CREATE TABLE archivo (
     datos               bytea
 );
 
+-- Copies pending in the folder store (RUTADIR, cDatoProcesoArchivo_FileHandle): before each
+-- upload or download the file ORIGEN is copied to DESTINO, both under the store's root, for the
+-- rows not yet seen (VISTA null or 0), oldest FECHA first; the rows copied are then deleted.
+CREATE TABLE archivorutadir (
+    origen  varchar(1000),
+    destino varchar(1000),
+    vista   integer,
+    fecha   timestamp
+);
+
+-- The folder store RUTADIRV2 (cDatoProcesoArchivo_FileHandle_V2_) asks where to keep the file of
+-- column CAMPO of the row IDREGISTRO of TABLA: a folder under the root (one per table and
+-- column), the file's name (none: the store names it with a new id) and whether to overwrite.
+CREATE OR REPLACE FUNCTION plan_pc_directorioxcampoarchivo(tabla text, campo text, campoid text, idregistro text, nombrefichero text)
+    RETURNS TABLE (directorio text, fichero text, sobreescribir integer)
+    LANGUAGE sql STABLE AS $$ SELECT lower(tabla || '_' || campo), NULL::text, 1 $$;
+
 -- Agenda types: a row overrides the name, header visibility and minutes the code holds.
 CREATE TABLE catalogagenda (
     id              integer PRIMARY KEY,

@@ -91,7 +91,7 @@ Public Class cDatoProcesoArchivo_FileHandle
 
     ''' <summary>
     ''' Rejects any path that resolves outside the storage root, comparing without regard to case.
-    ''' The root gets a trailing "\" so that "D:\Docs2\a" does not count as inside "D:\Docs". An
+    ''' The root gets a trailing separator so that "D:\Docs2\a" does not count as inside "D:\Docs". An
     ''' empty root falls back to the current directory. The argument is returned as given, not the
     ''' resolved form.
     ''' </summary>
@@ -100,7 +100,7 @@ Public Class cDatoProcesoArchivo_FileHandle
         Dim Base As String = "" & RutaBase.Trim
         Dim BaseCompleta As String = Path.GetFullPath(If(Base.Length = 0, ".", Base))
 
-        If Not BaseCompleta.EndsWith("\") Then BaseCompleta &= "\"
+        If Not BaseCompleta.EndsWith(Path.DirectorySeparatorChar) Then BaseCompleta &= Path.DirectorySeparatorChar
 
         Dim RutaCompleta As String = Path.GetFullPath(aRuta)
 

@@ -107,21 +107,27 @@ Public Class AgendaTests
 
     ''' <summary>
     ''' Files kept in the outside stores: the Documentum pages (UFDOC) and the Livelink store
-    ''' (BBVALIVELINK), both answered by the FileStore stand-in (stubs/FileStore) started in-process.
+    ''' (BBVALIVELINK), both answered by the FileStore stand-in (stubs/FileStore) started in-process,
+    ''' and the folder stores (RUTADIR, which first makes the copies asked for in ARCHIVORUTADIR, and
+    ''' RUTADIRV2, which keeps the file in the folder that PLAN_PC_DIRECTORIOXCAMPOARCHIVO names).
     ''' </summary>
     <Fact>
     Public Sub LosArchivosVanYVuelvenDeLosAlmacenesExternos()
         Dim Carpeta As String = IO.Path.Combine(IO.Path.GetTempPath(), "agenda_almacen_" & Guid.NewGuid.ToString("N"))
         Dim Ranura As String = IO.Path.Combine(Carpeta, "ranura")
+        Dim Raiz As String = IO.Path.Combine(Carpeta, "rutadir")
         IO.Directory.CreateDirectory(Ranura)
+        IO.Directory.CreateDirectory(Raiz)
+        IO.File.WriteAllText(IO.Path.Combine(Raiz, "pendiente.txt"), "pendiente")
         Dim Servidor As Object = Activator.CreateInstance(Type.GetType("FileStore.FileStoreServer, FileStore", True), IO.Path.Combine(Carpeta, "servidor"), 18441)
         Servidor.Start()
         Dim BD As cbasedatos = AbrirBaseDeDatos()
         Try
             BD.EjecutarComando("INSERT INTO opciones (clave, valor) VALUES ('UFDOCUMENTUM_ID', 'T'), ('UFDOCUMENTUM_VALIDEXT', '(txt)'), ('UFDOCUMENTUM_LOCALFTP', @R), ('UFDOCUMENTUM_PARAMFTPROOT', @R), " &
-                               "('UFDOCUMENTUM_URLJSP_ALTA', @U || 'documentum/alta.jsp?v=1'), ('UFDOCUMENTUM_URLJSP_VER', @U || 'documentum/ver.jsp?v=1'), ('UFDOCUMENTUM_URLJSP_BORRAR', @U || 'documentum/borrar.jsp'), ('CONFIG_FILE_STORAGE_URL', @U || 'files/')",
-                               Parametros:=New Dictionary(Of String, Object) From {{"R", Ranura}, {"U", CStr(Servidor.Url)}})
-            For Each Almacen As String In {"UFDOC", "BBVALIVELINK"}
+                               "('UFDOCUMENTUM_URLJSP_ALTA', @U || 'documentum/alta.jsp?v=1'), ('UFDOCUMENTUM_URLJSP_VER', @U || 'documentum/ver.jsp?v=1'), ('UFDOCUMENTUM_URLJSP_BORRAR', @U || 'documentum/borrar.jsp'), ('CONFIG_FILE_STORAGE_URL', @U || 'files/'), ('CONFIG_FILE_STORAGE_RUTA', @D)",
+                               Parametros:=New Dictionary(Of String, Object) From {{"R", Ranura}, {"U", CStr(Servidor.Url)}, {"D", Raiz}})
+            BD.EjecutarComando("INSERT INTO archivorutadir (origen, destino, fecha) VALUES ('pendiente.txt', 'copia.txt', LOCALTIMESTAMP)")
+            For Each Almacen As String In {"UFDOC", "BBVALIVELINK", "RUTADIR", "RUTADIRV2"}
                 BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = 'CONFIG_FILE_STORAGE'")
                 BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value, value2) VALUES ('CONFIG_FILE_STORAGE', 1, @A)", Parametros:=New Dictionary(Of String, Object) From {{"A", Almacen}})
                 Dim Com As cComunArea = IniciarSesion(BD)
@@ -134,7 +140,13 @@ Public Class AgendaTests
                 Assert.True(A.AddArchivo(Ruta))
                 Dim Mensaje As String = String.Empty
                 Assert.True(A.Save(Mensaje), Mensaje)
-                Dim Guardados As String() = IO.Directory.GetFiles(IO.Path.Combine(Carpeta, "servidor"), "*", IO.SearchOption.AllDirectories)
+                If Almacen = "RUTADIR" Then
+                    Assert.Equal("pendiente", IO.File.ReadAllText(IO.Path.Combine(Raiz, "copia.txt")))
+                    Assert.Equal(0, CInt(New cSelect_(BD, "SELECT COUNT(*) FROM archivorutadir WHERE origen = 'pendiente.txt'").CampoNum(0)))
+                    IO.File.Delete(IO.Path.Combine(Raiz, "copia.txt"))
+                    IO.File.Delete(IO.Path.Combine(Raiz, "pendiente.txt"))
+                End If
+                Dim Guardados As String() = IO.Directory.GetFiles(If(Almacen.StartsWith("RUTADIR"), Raiz, IO.Path.Combine(Carpeta, "servidor")), "*", IO.SearchOption.AllDirectories)
                 Assert.Single(Guardados)
 
                 Dim B As New cAgenda(Com)
@@ -149,7 +161,8 @@ Public Class AgendaTests
             Next
         Finally
             BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = 'CONFIG_FILE_STORAGE'")
-            BD.EjecutarComando("DELETE FROM opciones WHERE clave LIKE 'UFDOCUMENTUM%' OR clave = 'CONFIG_FILE_STORAGE_URL'")
+            BD.EjecutarComando("DELETE FROM opciones WHERE clave LIKE 'UFDOCUMENTUM%' OR clave IN ('CONFIG_FILE_STORAGE_URL', 'CONFIG_FILE_STORAGE_RUTA')")
+            BD.EjecutarComando("DELETE FROM archivorutadir WHERE origen = 'pendiente.txt'")
             BD.Cerrar()
             Servidor.Stop()
             IO.Directory.Delete(Carpeta, True)
