@@ -155,7 +155,7 @@ Public Class cSysBaseConfWeb
             Dim vParamDNI As New cQueryGen.cParam("aDNI", CInt(aDNI), cQueryGen.eTipoDato.Numeric)
             qr.Parameters.Add(vParamDNI)
 
-            ''Prepara la condición de Filtro: las comunes y las del DNI, que quitan las de otros DNI leídas por LoadComunes
+            ''Prepara la condición de Filtro
             qr.WhereCondition.Booleancond = cQueryGen.eBooleanCond.OpOr
             Dim vCond As New cQueryGen.cCond  'dni="aDNI"
             vCond.Operador1 = New cQueryGen.cExpCol("DNI")
@@ -184,7 +184,8 @@ Public Class cSysBaseConfWeb
     Public Overridable Overloads Function LoadComunes() As Boolean
         MyDNI = String.Empty
 
-        Dim Sel As cSelect_ = BaseDatos.Select_AllRows("SYS_VISIBILIDADESWEB", -1, "OBJETO", -1, CDebugItem.eTipoCodigo.SelectSql, NombreClase)
+        Dim Sel As New cSelect_
+        Sel.Open_(BaseDatos, "SELECT * FROM SYS_VISIBILIDADESWEB WHERE DNI IS NULL ORDER BY OBJETO", -1, CDebugItem.eTipoCodigo.SelectSql, NombreClase)
 
         Return pLoadAux(Sel)
     End Function

@@ -1370,7 +1370,7 @@ Imports System.Collections.Specialized
 
     Public Function Log(ByVal Texto As String, ByVal Tipo As String, Optional ByVal DNI As String = "", Optional ByVal NbUsuario As String = "") As String
 
-        Return pLog(Texto, Tipo, String.Empty, "", "")
+        Return pLog(Texto, Tipo, String.Empty, DNI, NbUsuario)
 
     End Function
     Public Function Log(ByVal Ex As cALVAVEXException) As String
@@ -1398,7 +1398,7 @@ Imports System.Collections.Specialized
 
         If MiLogger Is Nothing Then MiLogger = pCrearLogger()
 
-        Return MiLogger.Log(Texto, Tipo, Me, IdLog)
+        Return MiLogger.Log(Texto, Tipo, Me, IdLog, DNI, NbUsuario)
 
     End Function
 

@@ -244,6 +244,7 @@ End Class
             If Not pConexiones.Contains(aId) Then Return True
             CType(pConexiones.Item(aId), cAdicionalDataBase).Cerrar()
             pConexiones.Remove(aId)
+            Return True
         End Get
     End Property
 End Class

@@ -132,6 +132,7 @@ Public Class cDesarrollador
         ' Preferences are created after DNI and Idioma are set, since they are built from this
         ' object.
         Me.PreferenciasDeUsuario = New cPreferenciasDeUsuario(Me)
+        Me.PreferenciasDeUsuario.Cargar_Preferencias_de_usuario()
         Return True
     End Function
 

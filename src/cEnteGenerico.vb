@@ -103,13 +103,11 @@ Public Class cEnteGenerico
   End Function 'Load De Un Valor Sin Conversiones Borde, asume que el valor es Valido.
   '------------------------------------------------------------------------------  
   ' Carga el valor numérico de un campo concreto, si es dbnull devuelve siDBNull
-  Public Overridable Function GetValueNum(ByVal Campo As String, ByVal SiDBNull As Object) As Boolean
+  Public Overridable Function GetValueNum(ByVal Campo As String, ByVal SiDBNull As Object) As Object
     Try
       Campo = Campo.Trim.ToLower
       If Not pValues.Contains(Campo) Then Return False
       Dim value_ As Object = pValues.Item(Campo)
-      ' The result is a Boolean, so SiDBNull and numeric values are converted: 5 gives True and 0
-      ' gives False.
       If value_ Is DBNull.Value Then Return SiDBNull
       If IsNumeric(value_) Then Return value_
       Return False

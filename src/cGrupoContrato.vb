@@ -59,6 +59,7 @@ Imports _Comunes
                 q.Values.Add(New cQueryGen.cParam2Insert("PN", Nombre, cQueryGen.eTipoDato.Str, "NOMBRE"))
                 q.Values.Add(New cQueryGen.cParam2Insert("PC", CInt(IdContrato), cQueryGen.eTipoDato.Id, "CONTRATO"))
                 q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("ID=" & Id))
+                q.Build_And_Execute_Update()
                 Return True
             End If
 

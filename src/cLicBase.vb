@@ -110,7 +110,7 @@ Public Class cLicBase
                 IdentifV5 = GetDataBaseName(aCom.BaseDatos)
             Catch ex As Exception
                 Mensaje = ErrGenRequest & ":" & ex.Message
-                Return False
+                Return String.Empty
             End Try
             Return Me.ToString()
         End Function

@@ -284,7 +284,7 @@ Public Class cLogin
 
             Try
                 dtoLogs.DbgTipo = CDebugItem.eTipoCodigo.Funcion_FullMsg
-                dtoLogs.DbgInfo = "cLogin|GuardarHistorialLogin(" & aCom.MiEmpleadoObject.NombreCompleto & ")"
+                dtoLogs.DbgInfo = "cLogin|GuardarHistorialLogin(" & If(aCom.MiEmpleadoObject Is Nothing, String.Empty, aCom.MiEmpleadoObject.NombreCompleto) & ")"
 
                 cCom.LoginID = dtoLogs.Build_And_Execute_Insert_And_GetId("ID")
             Catch ex As Exception

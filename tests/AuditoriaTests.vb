@@ -126,6 +126,10 @@ Public Class AuditoriaTests
             Assert.Contains("|Tipo:ERROR|Id:12345678|", Linea)
             Assert.True(Com.BorrarLog(IdLog))
             Assert.True(cLoggerBD.BuscarLogs(Com, "disco copia", Nothing, Nothing).EOF)
+            ' A notice logged on behalf of another user keeps that user's DNI and name.
+            Sel = BD.Select_AllColumnsXId("SYS_CONTROLERRORES", -1, "ID", CInt(Com.Log("disco lleno en la copia de otro", "AVISO", "91700004", "otro usuario")))
+            Assert.Equal(91700004, Sel.CampoNum("dni"))
+            Assert.Equal("otro usuario", Sel.Campo("nbusuario").ToString)
         Finally
             BD.EjecutarComando("DELETE FROM sys_controlerrores WHERE descripcion LIKE '%disco lleno en la copia%'")
             RepositoriosTests.pQuitarConfig(BD, "CONFIG_LOGBD")

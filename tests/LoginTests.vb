@@ -24,12 +24,38 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub RechazaUnaPasswordErronea()
+    Public Sub RechazaUnaPasswordErroneaOUnDniDesconocidoYLoDejaEnElHistorial()
         Dim BD As cbasedatos = AbrirBaseDeDatos()
-        Dim Com As New cComunArea(BD)
-        Dim Mensaje As String = String.Empty
-        Assert.False(pValidar(Com, "12345678", "otra", Mensaje))
-        Assert.Equal("Usuario o password incorrecto", Mensaje)
+        For Each Dni As String In {"12345678", "91700004"}
+            Dim Com As New cComunArea(BD)
+            Dim Mensaje As String = String.Empty
+            Assert.False(pValidar(Com, Dni, "otra", Mensaje))
+            Assert.Equal("Usuario o password incorrecto", Mensaje)
+            Dim Fila As cSelect_ = BD.Select_AllColumnsXId("HISTORIALLOGINUSUARIO", -1, "ID", CInt(Com.LoginID))
+            Assert.Equal(CLng(Dni), CLng(Fila.Campo("usuario")))
+            Assert.Equal(0, CInt(Fila.Campo("correcto")))
+        Next
         BD.Cerrar()
+    End Sub
+
+    <Fact>
+    Public Sub LaConfiguracionDeOtroUsuarioNoSeAplicaNiAntesNiDespuesDeEntrar()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            ' A date format and no culture for everyone; another user's time format and culture.
+            BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value, value2, dni) VALUES " &
+                               "('FORMATO_FECHA', 1, 'yyyy-MM-dd', NULL), ('CONFIG_CULTURA', 0, 'ES', NULL), ('FORMATO_HORA', 1, 'hh:mm', 91700004), ('CONFIG_CULTURA', 1, 'ES', 91700004)")
+            Dim Com As New cComunArea(BD)
+            Com.CargarConfiguracionYVisibilidades(New NameValueCollection)
+            Assert.Equal("HH:mm", Com.FormatoHora)
+            Assert.Equal("yyyy-MM-dd", Com.FormatoFecha)
+            Dim Mensaje As String = String.Empty
+            Assert.True(pValidar(Com, "12345678", "apunte", Mensaje), Mensaje)
+            Assert.Equal("HH:mm", Com.FormatoHora)
+            Assert.Equal("yyyy-MM-dd", Com.FormatoFecha)
+        Finally
+            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE dni = 91700004 OR (objeto IN ('FORMATO_FECHA', 'CONFIG_CULTURA') AND dni IS NULL)")
+            BD.Cerrar()
+        End Try
     End Sub
 End Class

@@ -82,6 +82,25 @@ Public Class OrganizacionTests
     End Sub
 
     <Fact>
+    Public Sub UnGrupoDeContratosGuardadoCambiaDeNombre()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim Nuevo As New cGrupoContrato(BD)
+            Nuevo.Nombre = "Obras 9172"
+            Nuevo.IdContrato = Com.MiEmpleadoObject.IDContrato
+            Assert.True(Nuevo.Save())
+            Dim Grupo As cGrupoContrato = Com.MiEmpleadoObject.GruposContrato(True)(Nuevo.Id)
+            Grupo.Nombre = "Obras y servicios 9172"
+            Assert.True(Grupo.Save())
+            Assert.Equal("Obras y servicios 9172", CType(Com.MiEmpleadoObject.GruposContrato(True)(Nuevo.Id), cGrupoContrato).Nombre)
+        Finally
+            BD.EjecutarComando("DELETE FROM grupocontrato WHERE nombre LIKE '%9172'")
+            BD.Cerrar()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ElDesarrolladorEntraConSuPasswordSiEstaHabilitado()
         Dim BD As cbasedatos = AbrirBaseDeDatos()
         Try
