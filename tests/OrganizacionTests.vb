@@ -155,6 +155,8 @@ Public Class OrganizacionTests
             BD.EjecutarComando("INSERT INTO primervistazoatributo (id, nombre, primervistazocarpeta, repositorio, idmenufacilboton) VALUES (9172, 'Menú', 9170, 9170, 9170)")
             Dim Menu As MenuFacil = IniciarSesion(BD).MiMenuFacil
             Assert.Equal("9172", Menu.Boton(9170).PrimerVistazoAtributo.Id)
+            Assert.True(Menu.Cargado)
+            Assert.Equal(&HFF00FF00, Menu.Ventana.ColorExterno.ToArgb)
         Finally
             BD.EjecutarComando("DELETE FROM primervistazoatributoexcluido WHERE primervistazoatributo = 9171")
             BD.EjecutarComando("DELETE FROM primervistazoatributo WHERE id IN (9170, 9171, 9172)")
