@@ -186,6 +186,8 @@ CREATE TABLE catalogformulariotipodatos (
     nombre varchar(255),
     padre  integer,
     catalogtipocontrol varchar(50),
+    tipovalmelor varchar(50),
+    tipopgs varchar(50),
     tiposql varchar(100),
     nbtabla varchar(128),
     nbcampoid varchar(128),
@@ -206,6 +208,26 @@ CREATE TABLE catalogformulariotipodatos_pa (
     sql   text,
     tpsql integer
 );
+
+-- Two combos in cascade: a country, and its provinces (PADRE 1000), whose list for a country
+-- is SQLINITHIJO and whose country SQLLEERREGISTRO reads.
+CREATE TABLE pais (id integer PRIMARY KEY, nombre varchar(100));
+CREATE TABLE provincia (id integer PRIMARY KEY, pais integer, nombre varchar(100));
+INSERT INTO pais VALUES (1, 'España'), (2, 'Portugal');
+INSERT INTO provincia VALUES (1, 1, 'Álava'), (2, 1, 'Soria'), (3, 2, 'Oporto');
+INSERT INTO catalogformulariotipodatos (id, nombre, padre, catalogtipocontrol, tipovalmelor, tipopgs, nbtabla, nbcampoid,
+                                        nbcampotitulo, sqlinit, sqlinithijo, sqlleerregistro, valoresfijos) VALUES
+    (1000, 'País', NULL, '3', 'combo', 'combo', 'PAIS', 'ID', 'NOMBRE', 'SELECT ID, NOMBRE FROM PAIS ORDER BY ID', NULL, NULL, 0),
+    (1001, 'Provincia', 1000, '3', 'combo', 'combo', 'PROVINCIA', 'ID', 'NOMBRE', 'SELECT ID, NOMBRE FROM PROVINCIA ORDER BY ID',
+     'SELECT ID, NOMBRE FROM PROVINCIA WHERE PAIS = [%IdPadre%] ORDER BY ID', 'SELECT PAIS FROM PROVINCIA WHERE ID = [%Codigo%]', 0);
+
+-- The short names that the conversion to the responsive layout writes through
+-- (cCatalogFormulario_Lector_XMLDPLANV2.ConvertirAResponsive): the same tables, with the
+-- column names it uses.
+CREATE VIEW cfd_tablaanexa AS SELECT * FROM catalogformulariodesignertablaanexa;
+CREATE VIEW cfd_tab AS SELECT t.*, t.rformulario AS formulario FROM catalogformulariotab t;
+CREATE VIEW cfd_ed AS SELECT * FROM catalogformulariodesignerelementodiseno;
+CREATE VIEW cfd_campo AS SELECT d.*, d.bloque AS tab FROM catalogformulariodesigner d;
 
 -- XML schemas (cSys_EsquemaXML) and the XML of each form in them, named "<form>.xml"; IMAGEN
 -- holds the icons, logos and reports that the full export copies in (cEsquemaXMLGenerador).

@@ -456,12 +456,14 @@ No_Actualizamos_campos_normales:
             End If
 
 
-            ' Only "campo" nodes whose id matches a form field are updated. Other nodes are copied
-            ' unchanged.
-            For Each nodo As XmlNode In raiz.ChildNodes
+            ' Only "campo" nodes whose id matches a form field are updated, at any depth (a
+            ' responsive form holds them in its tabs and blocks). Other nodes are copied unchanged.
+            For Each nodo As XmlNode In raiz.SelectNodes("descendant::*")
                 If nodo.Name.ToLower.Trim = "campo" Then
 
                     Dim NbCampo As String = _Comunes.cUtilXML.strAttribute(nodo, "id", "")
+                    ' A responsive form's id is "form|campo"; the collection holds the plain name.
+                    NbCampo = NbCampo.Substring(NbCampo.LastIndexOf("|") + 1)
                     'Buscamos el campo
                     If CamposFormulario.Contains(NbCampo) Then
                         Dim compo As cCatalogProcesoCampo = CamposFormulario(NbCampo)

@@ -1147,7 +1147,7 @@ Imports _Comunes
         '_______________________________________________________________________________
         'Crear el objeto si no se había cargado o si se fuerza el refresco 
         '(PAra evitar la recursvidad infinita crear el oobjeto aunque no esté cargado)
-        pPadre = New cCatalogFormularioTipoDatos(Me.MiFormulario)
+        pPadre = New cCatalogFormularioTipoDatos(MiCom) With {.MiFormulario = Me.MiFormulario}
 
         ' No XML node is passed, so the parent always comes from the built-in types or the
         ' database, even when this type was read from XML.
@@ -1247,7 +1247,7 @@ Imports _Comunes
       [aS] = BaseDatos.Select_AllColumnsXId(MiCom.DataModel.CATALOGFORMULARIOTIPODATOS, -1, "ID", CInt(IdTipoDatos), cQueryGen.eTipoDato.Integer, -1, CDebugItem.eTipoCodigo.load2_BD_CatalogFormularioTipoDatos, Me.DbgInfo("load2_BD", IdTipoDatos))
       Return Me.load2_Row([aS])
     Catch ex As Exception
-      Call Me.TrataError(ex, "load2_BD(" & IdTipoDatos & ")")
+      Call Me.TrataError(ex, "load2_BD(" & CStr(IdTipoDatos) & ")")
       Return False
     End Try
 
@@ -1327,7 +1327,7 @@ Imports _Comunes
         Return True
 
       Catch ex As Exception
-        Call Me.TrataError(ex, "Load2(XML):" + IdTipoDatos) : Return False
+        Call Me.TrataError(ex, "Load2(XML):" & CStr(IdTipoDatos)) : Return False
       End Try
     End If
   End Function

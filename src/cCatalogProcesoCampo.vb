@@ -1745,7 +1745,7 @@ Public Class cCatalogProcesoCampo
 
             ListaAutocompletaKeyValues.Add(oAutocompleteItem)
             maxresults -= 1
-            If maxresults < 0 Then Exit While
+            If maxresults <= 0 Then Exit While
             sel.MoveNext()
         End While
         Return ListaAutocompletaKeyValues

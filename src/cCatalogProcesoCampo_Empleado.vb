@@ -9,7 +9,7 @@ Imports _Comunes
     Public Overridable Function BuscarEmpleados(ByVal Query As String) As Microsoft.VisualBasic.Collection
         Dim IncludeBaja As Boolean = Me.PropiedadesAvanzadas.ItemValueBool("selemp_include_ex", Me.MiCom.Habilitado("CONFIG_SELECTOR_DE_EMPLEADOS_MOSTRARBAJAS"))
 
-        Dim Max As Integer = Me.PropiedadesAvanzadas.ItemValueBool("autocomplete_maxresults", True)
+        Dim Max As Integer = Me.PropiedadesAvanzadas.ItemValueInt("autocomplete_maxresults", -1)
         Dim Lista As String = String.Empty
 
         'comprobamos si hay filtro por ROL/userrol

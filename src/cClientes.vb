@@ -22,9 +22,7 @@ Imports _Comunes.cUtilCadena
         ' A database that has the CLIENTESDISPONIBLES procedure takes the procedure path; any
         ' other takes the generated query.
         If aCom.DataModel.ExisteProcedimiento("CLIENTESDISPONIBLES") Then '------------------- Si Existe el Store Procedure....
-            ' The procedure path takes the cap as a Boolean, so any nonzero Top is passed on as
-            ' True.
-            Return pOLD_STYLE_ListaClientesDisponibles(aCom.BaseDatos, pAgeContratoID, SoloFavoritos, ForzarRefresco, Top <> 0, Query)
+            Return pOLD_STYLE_ListaClientesDisponibles(aCom.BaseDatos, pAgeContratoID, SoloFavoritos, ForzarRefresco, Top, Query)
         Else
             Return pListaClientesDisponibles(aCom.BaseDatos, pAgeContratoID, SoloFavoritos, ForzarRefresco, Top, Query)
         End If
@@ -32,7 +30,7 @@ Imports _Comunes.cUtilCadena
 
 
     Private Shared Function pOLD_STYLE_ListaClientesDisponibles(ByRef BD As _Comunes.cbasedatos, ByVal pAgeContratoID As Long, ByVal SoloFavoritos As Boolean, _
-                                                    Optional ByVal ForzarRefresco As Boolean = True, Optional ByVal Top As Boolean = False, Optional ByVal Query As String = "") As Collection
+                                                    Optional ByVal ForzarRefresco As Boolean = True, Optional ByVal Top As Integer = 0, Optional ByVal Query As String = "") As Collection
         Try
             Dim sel As New _Comunes.cSelect_
             Dim rs As String = String.Empty
@@ -113,7 +111,7 @@ Imports _Comunes.cUtilCadena
                 ' Records are split on "|". Each is a flag character, the id, "¬", then the name.
                 ' For example, "S12¬Alfa SL" is favourite 12 named "Alfa SL".
                 Do Until rs = ""
-                    If Top > 0 And c > Top Then Exit Do
+                    If Top > 0 And c >= Top Then Exit Do
                     mstrClienteName = cUtilCadena.PalabraCortada(rs, "|")
                     If (SoloFavoritos And Left(mstrClienteName, 1) = "S") Or Not SoloFavoritos Then
                         ' The flag character is removed whether or not only favourites are wanted.

@@ -4,8 +4,8 @@ Imports _Comunes.cHTML
 Imports _Comunes.cUtilFechas
 
 ''' <summary>
-''' Account-number value. It adds no rules of its own, so setting, storing and validating all follow
-''' cDatoProceso.
+''' Account-number value. It adds no rules of its own beyond its text column, so setting, storing
+''' and validating all follow cDatoProceso.
 ''' </summary>
 <Serializable()>
 Public Class cDatoProcesoCCC
@@ -18,6 +18,10 @@ Public Class cDatoProcesoCCC
     
     Public Overrides Function ModificarDato(ByVal ObjValue As Object, ByRef MensajeError As String) As Boolean
         Return MyBase.ModificarDato(ObjValue, MensajeError)
+    End Function
+
+    Public Overrides Function CreateColumn(ByVal MiTipoDato As cCatalogFormularioTipoDatos, ByVal MiTabla As String, ByVal noseusa As Integer, ByVal Null As Boolean) As Boolean
+        Return BaseDatos.AddColumn(pMiFormulario.TablaDatos, fColumnName, BaseDatos.Declare_TEXT_Column, Null)
     End Function
 
 End Class
@@ -35,6 +39,10 @@ Public Class cDatoProcesoCCCCorto
   
     Public Overrides Function ModificarDato(ByVal ObjValue As Object, ByRef MensajeError As String) As Boolean
         Return MyBase.ModificarDato(ObjValue, MensajeError)
+    End Function
+
+    Public Overrides Function CreateColumn(ByVal MiTipoDato As cCatalogFormularioTipoDatos, ByVal MiTabla As String, ByVal noseusa As Integer, ByVal Null As Boolean) As Boolean
+        Return BaseDatos.AddColumn(pMiFormulario.TablaDatos, fColumnName, BaseDatos.Declare_TEXT_Column, Null)
     End Function
 
 End Class

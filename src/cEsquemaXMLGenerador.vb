@@ -217,6 +217,7 @@ Public Class cEsquemaXMLGenerador
 
             End Try
         Next
+        Return lErrores.Length = 0
     End Function
 
 
@@ -366,8 +367,8 @@ Public Class cEsquemaXMLGenerador
             Query.Columnas.Add(New cQueryGen.cExp("ARCHIVO"))
             Query.Table = "CATALOGICONO"
             Query.WhereCondition.Booleancond = cQueryGen.eBooleanCond.or_cond
-            Query.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExp("ARCHIVO"), cQueryGen.eTipoCond.IsNullCond, _
-                                      New cQueryGen.cExpNull))
+            Query.WhereCondition.Condiciones.Add(cQueryGen._NotCond(New cQueryGen.cCond(New cQueryGen.cExp("ARCHIVO"), cQueryGen.eTipoCond.IsNullCond, _
+                                      New cQueryGen.cExpNull)))
 
 
             Dim SubSelect As New cQueryGen.cExpSubselect(Query)
@@ -391,8 +392,8 @@ Public Class cEsquemaXMLGenerador
             Q.Distinct = True
             Q.Columnas = cQueryGen._Str2ListOfColumns("ID,NOMBRE")
             Q.WhereCondition.Booleancond = cQueryGen.eBooleanCond.or_cond
-            Q.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExp("ARCHIVO"), cQueryGen.eTipoCond.IsNullCond, _
-                                                    New cQueryGen.cExpNull))
+            Q.WhereCondition.Condiciones.Add(cQueryGen._NotCond(New cQueryGen.cCond(New cQueryGen.cExp("ARCHIVO"), cQueryGen.eTipoCond.IsNullCond, _
+                                                    New cQueryGen.cExpNull)))
             Q.OrderBy.Add(New cQueryGen.cExp("ID"))
             Q.DbgTipo = CDebugItem.eTipoCodigo.CONSULTA
             Q.DbgInfo = "cEsquemaXMLGenerador|ExtraerFicheroDeIconoARuta"

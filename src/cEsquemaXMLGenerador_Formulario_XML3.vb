@@ -1764,7 +1764,7 @@ Public Class cEsquemaXMLGenerador_Formulario_XML3
             catalogtipocontrol = Sel.CampoSiExiste("catalogtipocontrol", String.Empty).ToString
             tiposql = Sel.CampoSiExiste("tiposql", String.Empty).ToString
             tipopgs = Sel.CampoSiExiste("tipopgs", String.Empty).ToString
-            vinculada = Sel.CampoNumSiExiste("nombre", String.Empty)
+            vinculada = Sel.CampoNumSiExiste("vinculada", 0)
             nbtabla = Sel.CampoSiExiste("nbtabla", String.Empty).ToString.ToUpper
             nbcampoid = Sel.CampoSiExiste("nbcampoid", String.Empty).ToString.ToUpper
             nbcampotitulo = Sel.CampoSiExiste("nbcampotitulo", String.Empty).ToString.ToUpper

@@ -272,8 +272,8 @@ Imports _Comunes
         Dim aValor As String = cUtilXML.strAttribute(aXmlTipoD, "valor", "")
         Dim aSQL As String = cUtilXML.strAttribute(aXmlTipoD, "sql", "")
         Dim aTpSQL As Integer = cUtilXML.IntAttribute(aXmlTipoD, "tpsql", 0)
-        ' Any positive tpsql is reset to 0, so only 0 or a negative value reaches the enum.
-        If aTpSQL > 1 Or aTpSQL > 0 Then aTpSQL = 0
+        ' A tpsql outside the enum (0 or 1) is reset to 0.
+        If aTpSQL > 1 Or aTpSQL < 0 Then aTpSQL = 0
 
         Return New cPropiedadAvanzada(aNombre, aValor, aSQL, CType(aTpSQL, cPropiedad.eTipoEjecucionPropiedad))
     End Function
@@ -302,8 +302,8 @@ Imports _Comunes
         Dim aValor As String = Sel.Campo("VALOR").ToString
         Dim aSQL As String = Sel.CampoSiExiste("SQL", String.Empty).ToString
         Dim aTpSQL As Integer = CInt(Sel.CampoNumSiExiste("TPSQL", 0))
-        ' Same rule as the XML load: any positive TPSQL becomes 0.
-        If aTpSQL > 1 Or aTpSQL > 0 Then aTpSQL = 0
+        ' Same rule as the XML load: a TPSQL outside the enum becomes 0.
+        If aTpSQL > 1 Or aTpSQL < 0 Then aTpSQL = 0
 
         Return New cPropiedadAvanzada(aNombre, aValor, aSQL, CType(aTpSQL, cPropiedad.eTipoEjecucionPropiedad))
     End Function

@@ -253,8 +253,8 @@ Imports _Comunes
     ''' <remarks></remarks>
     Protected Overrides Function Get_EsquemaXMLDPLANV2_DesdeFichero(ByVal Nombre As String) As System.Xml.XmlDocument
         Try
-            'Solo admite la versión 2,3
-            If Version <> eVersionEsquemaXML.DPLANV2 Then Return Nothing
+            'Solo admite la versión 2 y posteriores
+            If Version < eVersionEsquemaXML.DPLANV2 Then Return Nothing
 
             'Obtiene la ruta de archivos a X utilizar en la configuración
             Dim srutaxml As String = MiCom.Get_ConfigValue2("CONFIG_FORM_USAR_ESQUEMA_XML_RUTA")
