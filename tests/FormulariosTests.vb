@@ -123,4 +123,72 @@ Public Class FormulariosTests
         Com.BaseDatos.EjecutarComando("DROP TABLE FRMREGLAS")
         Com.BaseDatos.Cerrar()
     End Sub
+
+    <Fact>
+    Public Sub CombosEnCascadaCuentaYEsquemaEnCarpeta()
+        Dim Com As cComunArea = Nothing
+        Dim Mensaje As String = String.Empty
+        Dim F As cCatalogFormulario = pNuevoFormulario("FRMCOMBO", Com)
+        Dim BD As cbasedatos = Com.BaseDatos
+        Dim Blq As cCatalogFormularioBloque = pBloque(F)
+        ' Two combos of the seed's cascade and an account field, whose column ALTER makes; the
+        ' save regenerates the schema from the combo types.
+        Dim Pais As cCatalogProcesoCampo = Blq.AddNewCTRL("pais", 1000, "", True, "FRMCOMBO", "País", False, False, True, Mensaje)
+        Assert.True(Pais IsNot Nothing, Mensaje)
+        Assert.True(Blq.AddNewCTRL("provincia", 1001, "", True, "FRMCOMBO", "Provincia", False, False, True, Mensaje) IsNot Nothing, Mensaje)
+        Assert.True(Blq.AddNewCTRL("cuenta", eTipoCampoformulario.CodigoCuentaCliente, "", True, "FRMCOMBO", "Cuenta", False, False, True, Mensaje) IsNot Nothing, Mensaje)
+        ' A property evaluated once per session.
+        Pais.PropiedadesAvanzadas.Add("dropdown_mode") = New cPropiedadAvanzada("dropdown_mode", "select", "", cPropiedad.eTipoEjecucionPropiedad.SqlEjecucionXSesion) With {.Estado = eEstadoModificacion.Nuevo}
+        Pais.PropiedadesAvanzadas.Save(Pais)
+        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+
+        ' A record of the responsive form; its XML carries the values.
+        Dim R As cCatalogFormulario = cCatalogFormulario.GetApropiateFormulario(Com, "frmcombo.ficha", Nothing, Nothing)
+        Assert.True(pDato(R, "pais").ModificarDato(1, Mensaje), Mensaje)
+        Assert.True(pDato(R, "provincia").ModificarDato(2, Mensaje), Mensaje)
+        Assert.True(pDato(R, "cuenta").ModificarDato("ES7620770024003102575766", Mensaje), Mensaje)
+        Assert.True(R.GuardarValoresDelFormulario_(Mensaje:=Mensaje, InsertarNuevoRegistro:=True), Mensaje)
+        Dim L As New cCatalogFormulario(Com)
+        Assert.True(L.LoadXNombre("frmcombo.ficha", Nothing, True, True, R.IdRegistroDatos, String.Empty, True))
+        Dim Xml As New Xml.XmlDocument
+        Xml.LoadXml(L.Form2strXML(False, cSys_EsquemaXMLBase.eVersionEsquemaXML.V1))
+        Assert.Equal("2", Xml.SelectSingleNode("//campo[@campo='PROVINCIA']/@valor").Value)
+        Assert.Equal("ES7620770024003102575766", Xml.SelectSingleNode("//campo[@campo='CUENTA']/@valor").Value)
+        Assert.Equal("Soria", CType(L.CamposFormulario("provincia"), cCatalogProcesoCampo).Tipo.ObtenerTextoItemXValor("2"))
+
+        ' The child type read without a form: its parent, and its items for the parent's value.
+        Dim Hijo As New cCatalogFormularioTipoDatos(Com)
+        Assert.True(Hijo.Load__BD_Or_XMLV1("1001"))
+        Assert.Equal("1000", Hijo.Padre.Id)
+        Assert.Equal(2, Hijo.ObtenerComboItemsXValorPadre("1").Count)
+
+        ' The default schema kept in a folder under the application path.
+        Dim Ruta As String = IO.Path.Combine(IO.Path.GetTempPath(), "frmcombo" & Guid.NewGuid.ToString("N"))
+        IO.Directory.CreateDirectory(IO.Path.Combine(Ruta, "esquemas"))
+        Com.MiEsquemaXML.Cargar_EsquemaXML_Formulario("frmcombo.ficha").Save(IO.Path.Combine(Ruta, "esquemas", "frmcombo.ficha.xml"))
+        BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value2) VALUES ('CONFIG_FORM_USAR_ESQUEMA_XML_RUTA', 'esquemas')")
+        BD.EjecutarComando("UPDATE sys_esquemaxml SET tipoubicacion = 1 WHERE xdefecto = 1")
+        Try
+            Dim Carpeta As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+            Carpeta.SessionAppPath = Ruta
+            Assert.Equal(3, cCatalogFormulario.GetApropiateFormulario(Carpeta, "frmcombo.ficha", Carpeta.MiEsquemaXML, Nothing).CamposFormulario.Count)
+            Carpeta.BaseDatos.Cerrar()
+        Finally
+            BD.EjecutarComando("UPDATE sys_esquemaxml SET tipoubicacion = NULL WHERE xdefecto = 1")
+            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = 'CONFIG_FORM_USAR_ESQUEMA_XML_RUTA'")
+            IO.Directory.Delete(Ruta, True)
+        End Try
+
+        ' Back to absolute proportions, the property keeps its kind of execution.
+        Assert.True(cCatalogFormulario.Revertir_Responsive_A_PA(Com, "frmcombo.ficha"))
+        Dim P As New cCatalogFormulario(Com)
+        Assert.True(P.LoadXNombre("frmcombo.ficha", Nothing, True, False, String.Empty, String.Empty, False))
+        Assert.Equal(cPropiedad.eTipoEjecucionPropiedad.SqlEjecucionXSesion, CType(CType(P.CamposFormulario("pais"), cCatalogProcesoCampo).PropiedadesAvanzadas("dropdown_mode"), cPropiedadAvanzada).Tipo)
+
+        Dim D As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        Assert.True(D.LoadXNombre_ParaDiseno("frmcombo.ficha"))
+        Assert.True(D.Delete(False))
+        BD.EjecutarComando("DROP TABLE FRMCOMBO")
+        BD.Cerrar()
+    End Sub
 End Class
