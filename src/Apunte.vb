@@ -236,7 +236,7 @@ Public Class cCalcEmpleado
         End Get
     End Property
 
-    Public ReadOnly Property lastName() As Int32
+    Public ReadOnly Property lastName() As String
         Get
             Return pE.Apellidos
         End Get
@@ -302,7 +302,7 @@ Public Class cCalcEmpleado
         End Get
     End Property
 
-    Public ReadOnly Property apellidos() As Int32
+    Public ReadOnly Property apellidos() As String
         Get
             Return lastName
         End Get
@@ -609,7 +609,7 @@ Public Class cCalcJSDate
     ''' This is DateTime ticks (100-nanosecond units counted from year 1), not milliseconds.
     ''' setTime expects the same unit.
     ''' </summary>
-    Public Function getTime() As Integer
+    Public Function getTime() As Long
         Return pFecha.Fecha.Ticks
     End Function
 

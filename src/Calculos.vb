@@ -43,10 +43,9 @@ Public Class cCalculo
             Try
 
 
-                ' An empty calculation returns String.Empty, not Nothing, so callers can tell
-                ' "nothing to compute" from a failed run.
+                ' An empty calculation has no result.
                 If cUtilCadena.IsNull(Me.StrCalculo) Then
-                    Return String.Empty
+                    Return Nothing
                 End If
 
 

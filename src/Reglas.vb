@@ -438,14 +438,11 @@ Public Class cGrupoReglaEjecucion
 
 End Class
 
-''' <summary>
-''' ReglasEjecutadas is not created here and must be assigned before Add is called.
-''' </summary>
 Public Class cEjecucionesDeReDeglas
     Inherits cClaseBaseConCCom
 
     Public MiProceso As cProceso
-    Public ReglasEjecutadas As ArrayList
+    Public ReglasEjecutadas As New ArrayList
     Public Respuesta As cCatalogProcesoRespuesta
     Public IdHistorial As String
 
@@ -595,7 +592,7 @@ Public Class cReglaFormularioParaCampo
 
             Me.pCamposFormulario.Add(lCampo, lCampo.Nombre)
             Me.pDatosFormulario.Add(lDato, lDato.Nombre)
-            lDato.ObjValor = Me.MiCondicion.NombreOperador2
+            If Me.MiCondicion.TipoOperador2 = cReglaCondicion.eTipoOperador.Valor Then lDato.ObjValor = Me.MiCondicion.NombreOperador2
 
 
             Dim lCampo2 As cCatalogProcesoCampo
@@ -620,7 +617,7 @@ Public Class cReglaFormularioParaCampo
 
             Me.pCamposFormulario.Add(lCampo2, lCampo2.Nombre)
             Me.pDatosFormulario.Add(lDato2, lDato2.Nombre)
-            lDato2.ObjValor = Me.MiCondicion.NombreOperador3
+            If Me.MiCondicion.TipoOperador3 = cReglaCondicion.eTipoOperador.Valor Then lDato2.ObjValor = Me.MiCondicion.NombreOperador3
 
             Dim Tab0 As cCatalogFormularioTab
             If Me.Tabs.Count = 0 Then

@@ -359,9 +359,9 @@ Public Class cCalculoScriptEvaluator
                 End If
                 TrataError(pInfoError.fullTrace, "EvaluaScript", pInfoError.alert, pInfoError.skipException)
             End If
-            ' When the script returns nothing, the $result object is returned instead, since
-            ' the script may have filled it in place.
-            If RetValue Is Nothing Or Not TypeOf pResult Is cCalcResultadoScript Then
+            ' When the script returns nothing or no result object, the $result object is returned
+            ' instead, since the script may have filled it in place.
+            If RetValue Is Nothing Or Not TypeOf RetValue Is cCalcResultadoScript Then
                 'lo busco en el parámetro que espero que venga tambien actualizado en caso de error
                 RetValue = pResult
             End If

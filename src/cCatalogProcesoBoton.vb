@@ -661,9 +661,8 @@ Public Class cCatalogProcesoBoton
                 Dim Calculo As cCalculo_Botones = New cCalculo_Botones(MiCom, SQLAccion)
                 Dim aProceso As cCatalogProceso = Nothing
                 If aAgenda.Proceso IsNot Nothing Then aProceso = aAgenda.Proceso.CatalogProceso
-                Dim MsgError As String = String.Empty
 
-                Calculo.ActualizarResultadoCalculo(aAgenda, aProceso, aCatalogFormulario, MsgError, _Comunes.CDebugItem.eTipoCodigo.Boton_Win, MiCom.GetWord(Me.Titulo) + " click ")
+                Calculo.ActualizarResultadoCalculo(aAgenda, aProceso, aCatalogFormulario, MensajeError, _Comunes.CDebugItem.eTipoCodigo.Boton_Win, MiCom.GetWord(Me.Titulo) + " click ")
                 Return Calculo
             End If
         Catch ex As Exception

@@ -638,7 +638,7 @@ Imports _Comunes.cUtilCadena
                 ' Leaves out the newest history row (highest ID) of this agenda whose phase id
                 ' is lower than this phase's. The subselect's parameters are registered on MQ,
                 ' the outer query that runs.
-                MQ.WhereCondition.Condiciones.Add(New cQueryGen.cCond("ID", cQueryGen.eTipoCond.NotEqual, New cQueryGen.cExpSubselect(MQ2)))
+                MQ.WhereCondition.Condiciones.Add(New cQueryGen.cCond("ID", cQueryGen.eTipoCond.NotEqual, New cQueryGen.cExpFuncion("ISNULL", New cQueryGen.cExpSubselect(MQ2), New cQueryGen.cExp(0))))
 
                 Dim WC As New cQueryGen.cBooleanExp
                 WC.Condiciones.Add(New cQueryGen.cCond("CATALOG_RESPUESTA", cQueryGen.eTipoCond.Equal, MQ.AddParam(New cQueryGen.cParam("PRS", CInt(idrespuesta), cQueryGen.eTipoDato.Entero))))
@@ -707,7 +707,7 @@ Imports _Comunes.cUtilCadena
                 MQ2.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpCol("AGENDA", Nothing, "H2"), cQueryGen.eTipoCond.Equal, PAgenda))
                 MQ2.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpCol("CATALOG_FASE", Nothing, "H2"), cQueryGen.eTipoCond.MenorQue, PFaseS))
 
-                MQ.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpCol("ID", Nothing, "H"), cQueryGen.eTipoCond.NotEqual, New cQueryGen.cExpSubselect(MQ2)))
+                MQ.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpCol("ID", Nothing, "H"), cQueryGen.eTipoCond.NotEqual, New cQueryGen.cExpFuncion("ISNULL", New cQueryGen.cExpSubselect(MQ2), New cQueryGen.cExp(0))))
 
                 Dim WC As New cQueryGen.cBooleanExp
                 WC.Condiciones.Add(New cQueryGen.cCond("CATALOG_RESPUESTA", cQueryGen.eTipoCond.Equal, PRS))
@@ -780,7 +780,7 @@ Imports _Comunes.cUtilCadena
                 MQ2.WhereCondition.Condiciones.Add(New cQueryGen.cCond("AGENDA", cQueryGen.eTipoCond.Equal, MQ.AddParam(PAgenda)))
                 MQ2.WhereCondition.Condiciones.Add(New cQueryGen.cCond("CATALOG_FASE", cQueryGen.eTipoCond.MenorQue, MQ.AddParam(PFase)))
 
-                MQ.WhereCondition.Condiciones.Add(New cQueryGen.cCond("ID", cQueryGen.eTipoCond.NotEqual, New cQueryGen.cExpSubselect(MQ2)))
+                MQ.WhereCondition.Condiciones.Add(New cQueryGen.cCond("ID", cQueryGen.eTipoCond.NotEqual, New cQueryGen.cExpFuncion("ISNULL", New cQueryGen.cExpSubselect(MQ2), New cQueryGen.cExp(0))))
 
                 Dim MQ3 As cQueryGen = NewQueryGen
                 MQ3.Table = MiCom.DataModel.WF_PROCESOPADREHIJO

@@ -240,6 +240,8 @@ Public Class cEjecutorDeFuncionesResultado
                     Case cAccionResultadoCalculo.eTipoFuncion.ExeRule
                         Me.pAccionExeRule(aResultadoAccion, Mensaje)
                         Return True
+                    Case cAccionResultadoCalculo.eTipoFuncion.ExeMacro
+                        Return cMacroAgenda.CreaAgenda(MiCom, aResultadoAccion(0, Nothing)) IsNot Nothing
                 End Select
             Catch ex As Exception
                 TrataError(ex, "EjecutarFuncionResultado", "", False)
@@ -412,6 +414,7 @@ Public Class cEjecutorDeFuncionesResultado
             End If
             Dim OutcomeResponse As HttpWebResponse
             OutcomeResponse = DirectCast(MyWebRequest.GetResponse, HttpWebResponse)
+            OutcomeResponse.Close() ' Frees the connection: the host takes only two open at a time.
             Return True
         Catch ex1 As Exception
             MensajeError = ex1.Message

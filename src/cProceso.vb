@@ -610,6 +610,7 @@ Partial Public Class cProceso
                 End If
             End If
             Log(MsgLog & "¬Chequeo IdHistorial=" & Me.IdHistorial & " OK", "TRAZA")
+            EjecutarReglasXMomento(cRegla.eMomentoDeEjecucion._1_Antes_De_Avanzar_de_fase)
             ' The response is written before the weight check. If the weight is insufficient the
             ' method returns with the answer already stored and the phase unchanged; when
             ' sAvanzarProceso runs inside a transaction, its rollback undoes this write too.
@@ -627,6 +628,7 @@ Partial Public Class cProceso
                 Return False
             End If
             Log(MsgLog & "Comprobar si se puede avanzar de fase (Pesos)=OK", "TRAZA")
+            EjecutarReglasXMomento(cRegla.eMomentoDeEjecucion._2_Despues_De_Validar_Avance_de_fase)
             ' Deletes every unanswered row of the phase being left, for all contracts, so nobody
             ' keeps control of it once the phase moves. Answered rows stay as the phase history.
             ' This runs only after the weight check passes; a rejected answer leaves the other
@@ -648,6 +650,7 @@ Partial Public Class cProceso
                 Return False
             End If
             Log(MsgLog & "Fase Destino:" & FaseDestino.Texto & "=" & FaseDestino.ID, "TRAZA")
+            EjecutarReglasXMomento(cRegla.eMomentoDeEjecucion._3_Despues_De_Destino_Dinamico)
 
             ' Only a final destination stamps the end dates and the subprocess end type; the
             ' status is copied for every destination.

@@ -707,29 +707,29 @@ Public Class cRegla
   Public Function Validar(ByRef Mensaje As String, ByVal aVersion As cReglaVersion) As Boolean
     Try
 
-      If cUtilCadena.IsNull(Nombre) Then : Mensaje = MiCom.GetWord("¬La regla requiere un nombre") & vbNewLine : End If
-      If TipoRegla = eTipoRegla._SinDefinir Then : Mensaje = MiCom.GetWord("¬Falta indicar el tipo de regla") & vbNewLine : End If
+      If cUtilCadena.IsNull(Nombre) Then : Mensaje &= MiCom.GetWord("¬La regla requiere un nombre") & vbNewLine : End If
+      If TipoRegla = eTipoRegla._SinDefinir Then : Mensaje &= MiCom.GetWord("¬Falta indicar el tipo de regla") & vbNewLine : End If
       ' Accepts only 1 to 5; _6_Ejecucion_A_Peticion (10) fails this check.
-      If MomentoEjecucion < 1 Or MomentoEjecucion > eMomentoDeEjecucion._5_Despues_De_Ejecutar_Accion Then : Mensaje = MiCom.GetWord("¬Falta indicar el tipo de ejecución") & vbNewLine : End If
+      If MomentoEjecucion < 1 Or MomentoEjecucion > eMomentoDeEjecucion._5_Despues_De_Ejecutar_Accion Then : Mensaje &= MiCom.GetWord("¬Falta indicar el tipo de ejecución") & vbNewLine : End If
       ' Only Asignacion and Incremental pass validation.
-      If TipoRegla <> eTipoRegla.Asignacion And TipoRegla <> eTipoRegla.Incremental Then : Mensaje = MiCom.GetWord("¬Tipo de regla no soportado") & vbNewLine : End If
+      If TipoRegla <> eTipoRegla.Asignacion And TipoRegla <> eTipoRegla.Incremental Then : Mensaje &= MiCom.GetWord("¬Tipo de regla no soportado") & vbNewLine : End If
 
-      If cUtilCadena.IsNull(CatalogProcesoID) Then : Mensaje = MiCom.GetWord("¬Falta indicar el proceso asociado a la regla") & vbNewLine : End If
-      If cUtilCadena.IsNull(OrigenDeDatosNB) Then : Mensaje = MiCom.GetWord("¬Falta indicar el origen de datos") & vbNewLine : End If
+      If cUtilCadena.IsNull(CatalogProcesoID) Then : Mensaje &= MiCom.GetWord("¬Falta indicar el proceso asociado a la regla") & vbNewLine : End If
+      If cUtilCadena.IsNull(OrigenDeDatosNB) Then : Mensaje &= MiCom.GetWord("¬Falta indicar el origen de datos") & vbNewLine : End If
       If cUtilCadena.IsNull(ObjetoResultadoNB) Then
         If TipoRegla = eTipoRegla.Incremental Then
-          Mensaje = MiCom.GetWord("¬Falta el campo al que Incrementar el resutado") & vbNewLine
+          Mensaje &= MiCom.GetWord("¬Falta el campo al que Incrementar el resutado") & vbNewLine
         Else
-          Mensaje = MiCom.GetWord("¬Falta el campo al que asignar el resutado") & vbNewLine
+          Mensaje &= MiCom.GetWord("¬Falta el campo al que asignar el resutado") & vbNewLine
         End If
       End If
       ' Two empty names are equal too, but an empty result name is already reported above.
-      If ObjetoResultadoNB = ObjetoDictamenNB Then : Mensaje = MiCom.GetWord("¬El campo dictamen no puede ser el mismo que el campo resultado") & vbNewLine : End If
+      If ObjetoResultadoNB = ObjetoDictamenNB Then : Mensaje &= MiCom.GetWord("¬El campo dictamen no puede ser el mismo que el campo resultado") & vbNewLine : End If
 
       ' A new rule has no version yet; pInsert creates one after the insert.
       If Not cUtilCadena.IsNull(ID) Then
         If aVersion Is Nothing Then
-          Mensaje = MiCom.GetWord("¬No se ha creado correctamente la verison") & vbNewLine
+          Mensaje &= MiCom.GetWord("¬No se ha creado correctamente la verison") & vbNewLine
         Else
           aVersion.Validar(Mensaje)
         End If

@@ -627,6 +627,8 @@ Public Class cReglaVersion
 
             ' The version's Id is the ID that the database generates on insert.
             Me.Id = Q.Build_And_Execute_Insert_And_GetId("ID")
+            ' The start date the insert stored is kept, so a later save of this version keeps it.
+            Me.FechaIniVersion = New cALVAVEXFecha(BaseDatos.Select_AllColumnsXId("REGLA_VERSION", -1, "ID", CInt(Me.Id), cQueryGen.eTipoDato.Numerico, -1, CDebugItem.eTipoCodigo.Normal, DbgInfo("pInsert")).Campo("FechaIni"), "dd/MM/yyyy", Nothing)
             Return True
         Catch ex As Exception
             TrataError(ex, "pInsert")

@@ -28,6 +28,7 @@ Namespace Microsoft.JScript
                                     o.SetTypeConverter(Function(m) New JintTypeConverter(m))
                                     o.Interop.CreateClrObject = Function(obj) New JSObject()
                                     o.SetTypeResolver(New Jint.Runtime.Interop.TypeResolver With {.MemberNameCreator = AddressOf NombresDeMiembro, .MemberFilter = AddressOf MiembroVisible})
+                                    o.Interop.MemberAccessor = AddressOf PropiedadAntesQueIndice
                                 End Sub)
             pMotor.Execute(pPreparados.GetOrAdd(cuerpoClase, Function(s) Engine.PrepareScript(s)))
         End Sub
@@ -47,6 +48,19 @@ Namespace Microsoft.JScript
             Dim mi As System.Reflection.MethodInfo = TryCast(m, System.Reflection.MethodInfo)
             Dim p As System.Reflection.PropertyInfo = If(mi IsNot Nothing AndAlso mi.IsSpecialName AndAlso mi.Name.StartsWith("get_"), mi.DeclaringType.GetProperty(mi.Name.Substring(4), mi.GetParameters().Select(Function(x) x.ParameterType).ToArray()), Nothing)
             Yield If(p IsNot Nothing AndAlso EsPropiedadConParametros(p), p.Name, m.Name)
+        End Function
+
+        ''' <summary>
+        ''' On a type with a default indexed property, a property of the name asked for is read
+        ''' first, as JScript does: o.id reads the property id, not the indexer with "id". Nothing
+        ''' leaves the name to Jint's own lookup.
+        ''' </summary>
+        Private Shared Function PropiedadAntesQueIndice(motor As Engine, objeto As Object, nombre As String) As Native.JsValue
+            Dim t As Type = objeto.GetType()
+            If Attribute.GetCustomAttribute(t, GetType(System.Reflection.DefaultMemberAttribute)) Is Nothing Then Return Nothing
+            Dim p As System.Reflection.PropertyInfo = t.GetProperty(nombre, System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance, Nothing, Nothing, Type.EmptyTypes, Nothing)
+            If p Is Nothing OrElse Not p.CanRead Then Return Nothing
+            Return Native.JsValue.FromObject(motor, p.GetValue(objeto))
         End Function
 
         Private Shared Function EsPropiedadConParametros(p As System.Reflection.PropertyInfo) As Boolean
