@@ -58,6 +58,8 @@ CREATE TABLE wf_catalogrespuesta (
     dynaformulariodesigner             varchar(255),
     dynaformulariodesignerigualfase    integer NOT NULL DEFAULT 0,
     dynadestino                        varchar(255),
+    validador                          text,
+    sqlvisible                         text,
     descrespuesta                      text,
     confirmaravancefase                integer NOT NULL DEFAULT 0,
     firmadocumentos                    varchar(1000),

@@ -44,6 +44,11 @@ Public Class CalculosTests
         ' The same field in SQL: the form's values replace the variables.
         Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "select case when [@VALMELOR!importe] > 1000 then 'alta' else 'baja' end"}
         Assert.Equal("alta", Campo.EjecutarCalculo().Resultado)
+
+        ' A script reads the form's own properties and may end with a value of its own.
+        Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf &
+            "$result.value = $F.name + '/' + $F.id + '/' + $F.enabled;" & vbCrLf & "return true;"}
+        Assert.Equal("calcregla.ficha/1/true", Campo.EjecutarCalculo().Resultado)
         Com.BaseDatos.Cerrar()
     End Sub
 
@@ -116,6 +121,15 @@ Public Class CalculosTests
         Assert.True(Ejecutor.ExeRule(R.ID, IdAgenda, Mensaje, Traza), Mensaje)
         Assert.Equal(DBNull.Value, Com.BaseDatos.Select_AllRows("CALCREGLA").Campo("categoria"))
         Assert.Contains("eval=""0""", Traza)
+
+        ' A macro that a calculation returns creates its agenda entry.
+        Com.BaseDatos.EjecutarComando("INSERT INTO macroagenda (nombre, dni, tipo, modo, duracion, asunto) VALUES ('macro regla', 12345678, 3, 0, 15, 'Avisar de la regla')")
+        Dim IdMacro As String = New cSelect_(Com.BaseDatos, "SELECT max(id) FROM macroagenda WHERE nombre = 'macro regla'").Campo(0).ToString
+        Dim Creadas As String = "SELECT count(*) FROM agenda WHERE asunto = 'Avisar de la regla'"
+        Dim Antes As Long = CLng(New cSelect_(Com.BaseDatos, Creadas).Campo(0))
+        Assert.True(Ejecutor.EjecutarFuncionesResultado(New cCalculoAccionResultados(Com.BaseDatos, "[@VALMELORFunc!ExeMacro(" & IdMacro & ")]"), Mensaje), Mensaje)
+        Assert.Equal(Antes + 1, CLng(New cSelect_(Com.BaseDatos, Creadas).Campo(0)))
+        Com.BaseDatos.EjecutarComando("DELETE FROM macroagenda WHERE nombre = 'macro regla'")
         Com.BaseDatos.Cerrar()
     End Sub
 End Class

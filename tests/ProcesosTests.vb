@@ -65,6 +65,27 @@ Public Class ProcesosTests
         Com.BaseDatos.Cerrar()
     End Sub
 
+    ''' <summary>
+    ''' An answer hidden by its SQLVISIBLE is not one the phase offers, and one whose VALIDADOR
+    ''' answers a text is refused with that text.
+    ''' </summary>
+    <Fact>
+    Public Sub OcultaOValidaLaRespuestaConSuSQL()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Fase1 As cCatalogProcesoFase = Nothing, Fase2 As cCatalogProcesoFase = Nothing, Respuesta As cCatalogProcesoRespuesta = Nothing
+        Dim IdAgenda As String = pIniciarProceso(Com, Fase1, Respuesta, Fase2)
+        Dim Mensaje As String = String.Empty
+
+        Com.BaseDatos.EjecutarComando("UPDATE wf_catalogrespuesta SET sqlvisible = 'select 0' WHERE id = " & CInt(Respuesta.Id))
+        Assert.Null(cProceso.sAvanzarProceso_(Com, IdAgenda, Respuesta.Id, "De acuerdo", True, False, True, False, True, Mensaje, String.Empty))
+        Assert.Equal("Bifurcación incorrecta", Mensaje)
+
+        Com.BaseDatos.EjecutarComando("UPDATE wf_catalogrespuesta SET sqlvisible = 'select 1', validador = 'select ''Falta el importe''' WHERE id = " & CInt(Respuesta.Id))
+        Assert.Null(cProceso.sAvanzarProceso_(Com, IdAgenda, Respuesta.Id, "De acuerdo", True, False, True, False, True, Mensaje, String.Empty))
+        Assert.Equal("Falta el importe", Mensaje)
+        Com.BaseDatos.Cerrar()
+    End Sub
+
     <Fact>
     Public Sub DelegaLaFaseYQuienLaCedeYaNoPuedeAvanzarla()
         Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
