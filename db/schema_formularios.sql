@@ -323,3 +323,16 @@ BEGIN
         PERFORM plan_pc_generaresquemaxmlformulario(f, 0);
     END LOOP;
 END$$;
+
+-- The fixed data types (ids up to cCatalogFormularioTipoDatos.LIMITETIPOSFIJOS, 106), those that
+-- eTipoCampoformulario names, with the predefined control (TIPOCONTROL_PREDEFINIDOS): the
+-- readers that join this table take a field's type from these rows.
+INSERT INTO catalogformulariotipodatos (id, nombre, catalogtipocontrol) VALUES
+    (1, 'Texto', '1'), (2, 'Numérico entero', '1'), (3, 'Numérico decimal', '1'), (4, 'Fecha', '1'),
+    (5, 'Fecha y hora', '1'), (6, 'Fecha, hora y segundos', '1'), (7, 'Hora', '1'), (11, 'Sí/No', '1'),
+    (14, 'Texto largo', '1'), (15, 'NIF', '1'), (16, 'Imagen', '1'), (17, 'eMail', '1'), (18, 'Web', '1'),
+    (19, 'Comisión', '1'), (20, 'CIF/NIF', '1'), (21, 'Código cuenta cliente', '1'),
+    (22, 'Código cuenta cliente corto', '1'), (23, 'Texto HTML', '1'), (25, 'Lista', '1'),
+    (26, 'Editor de código', '1'), (27, 'Diagrama', '1'), (28, 'Diagrama de proceso', '1'),
+    (101, 'Selector de empleados', '1'), (102, 'Selector de clientes', '1'), (103, 'Selector de objetivos', '1'),
+    (104, 'Selector de contactos', '1'), (105, 'Selector de archivos', '1'), (106, 'Formulario', '1');

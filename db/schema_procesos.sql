@@ -200,7 +200,10 @@ CREATE TABLE wf_procesocatalogtiporol (
 -- Its phases and answers are made by cCatalogProceso.CrearNuevaFase and CrearNuevaBifurcacion.
 INSERT INTO wf_catalogproceso (id, nombre) VALUES (900, 'Solicitud');
 CREATE TABLE wf_proceso_900 (
-    agenda integer PRIMARY KEY
+    agenda integer PRIMARY KEY,
+    importe integer,
+    minimo  integer,
+    motivo  varchar(255)
 );
 INSERT INTO wf_catalog_tiporol (id, tipo, descripcion) VALUES (1, 2, 'Creador');
 
@@ -212,3 +215,13 @@ ALTER TABLE catalogformulariodesignertablaanexa ADD COLUMN IF NOT EXISTS nbtabla
 -- contract takes an id of its own, clear of those the seed's contracts get.
 INSERT INTO personal (dni, nombre, apellidos) VALUES (90000001, 'Luis', 'Martín Ruiz');
 INSERT INTO contrato (id, dni, tarjeta, falta, fbaja) VALUES (900, 90000001, '0900', 20240101, 0);
+
+-- The form of catalog process 900 (named "workflow<id>.<form>" on its table WF_PROCESO_900, as
+-- cCatalogProceso reads its process data): an amount, the minimum it is compared with and a
+-- reason, the fields that the process's rules read and write.
+INSERT INTO catalogformulariodesignertablaanexa (catalogformulariodesigner, tablaanexa, nbcampoid, nbtablaoriginal)
+    VALUES ('workflow900.solicitud', 'WF_PROCESO_900', 'AGENDA', 'WF_PROCESO_900');
+INSERT INTO catalogformulariodesigner (nombre, campo, titulo, tipo, rorden) VALUES
+    ('workflow900.solicitud', 'importe', 'Importe', 2, 1), ('workflow900.solicitud', 'minimo', 'Mínimo', 2, 2),
+    ('workflow900.solicitud', 'motivo', 'Motivo', 1, 3);
+SELECT plan_pc_generaresquemaxmlformulario('workflow900.solicitud');

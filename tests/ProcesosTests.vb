@@ -86,6 +86,76 @@ Public Class ProcesosTests
         Com.BaseDatos.Cerrar()
     End Sub
 
+    ''' <summary>
+    ''' With the rules engine on, as a page advances a process: the fields of the process form are
+    ''' its data, and one assignment rule on the answer for each moment of the advance (1 to 5)
+    ''' runs and is logged on the answered step. The first compares two fields of the form
+    ''' (importe above minimo) and writes its result.
+    ''' </summary>
+    <Fact>
+    Public Sub AplicaLasReglasDeCadaMomentoDelAvance()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        RepositoriosTests.pConfig(BD, "CONFIG_PROCESO_MOTOR_DE_REGLAS", String.Empty)
+        Try
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim Fase1 As cCatalogProcesoFase = Nothing, Fase2 As cCatalogProcesoFase = Nothing, Respuesta As cCatalogProcesoRespuesta = Nothing
+            Dim IdAgenda As String = pIniciarProceso(Com, Fase1, Respuesta, Fase2)
+            Dim Mensaje As String = String.Empty
+            BD.EjecutarComando("UPDATE wf_proceso_900 SET importe = 1500, minimo = 1000 WHERE agenda = " & CInt(IdAgenda))
+            BD.EjecutarComando("DELETE FROM regla_origendedatos WHERE nombre = 'workflow900.solicitud'")
+            BD.EjecutarComando("INSERT INTO regla_origendedatos (nombre, titulo, tipo, proceso) VALUES ('workflow900.solicitud', 'Solicitud', 0, 900)")
+
+            Dim Versiones As New List(Of String)
+            For Momento As Integer = 1 To 5
+                Dim R As New cRegla(Com) With {.Nombre = "Momento " & Momento, .TipoRegla = cRegla.eTipoRegla.Asignacion, .Estado = True, .CatalogProcesoID = "900",
+                                               .OrigenDeDatosNB = "workflow900.solicitud", .ObjetoResultadoNB = "motivo", .MomentoEjecucion = Momento}
+                For Each A As cReglaAplicacion In R.GetAplicaciones(False)
+                    A.Seleccionado = (A.IdElemento = Respuesta.Id)
+                Next
+                Assert.True(R.Save(False, Mensaje, Nothing), Mensaje)
+                Dim R2 As New cRegla(Com)
+                Assert.True(R2.LoadXId(R.ID))
+                Versiones.Add(R2.VersionActual.Id)
+                If Momento = 1 Then
+                    Dim Cond As cReglaCondicion = R2.VersionActual.AniadirCondicionSiguiente(Nothing, Mensaje)
+                    Cond.TipoOperadorCondicion = cReglaCondicion.eTipoReglaOperadorCondicion.Mayor
+                    Cond.TipoOperador1 = cReglaCondicion.eTipoOperador.Campo
+                    Cond.ActualizaOperadorPrincipal_("importe")
+                    Cond.TipoOperador2 = cReglaCondicion.eTipoOperador.Campo
+                    Cond.NombreOperador2 = "minimo"
+                    Assert.True(Cond.DatoResultado_.MiDato.ModificarDato("ALTA", Mensaje), Mensaje)
+                    Assert.True(Cond.Save(Mensaje), Mensaje)
+                End If
+            Next
+
+            ' As the page does: the rules of the answer are readied on the process it advances.
+            Dim Agenda As New cAgenda(Com)
+            Assert.True(Agenda.LoadXId(IdAgenda), Agenda.UltimoError)
+            Dim Nombres As New List(Of String)
+            For Each D As cDatoProceso In Agenda.Proceso.DatosProceso
+                Nombres.Add(D.Nombre)
+            Next
+            Assert.Equal({"IMPORTE", "MINIMO", "MOTIVO"}, Nombres.ToArray())
+            Agenda.Proceso.InicializaEjecucionDeReglas_(Agenda.Proceso.CatalogFase(False).Bifurcaciones(Respuesta.Id))
+            Dim Fase As cCatalogProcesoFase = cProceso.sAvanzarProceso_(Com, Agenda.Proceso, Respuesta.Id, "De acuerdo", True, False, True, True, True, Mensaje, IO.Path.GetTempPath)
+            Assert.True(Fase IsNot Nothing, Mensaje)
+            Assert.Equal(Fase2.ID, Fase.ID)
+
+            Assert.Equal("ALTA", New cSelect_(BD, "SELECT motivo FROM wf_proceso_900 WHERE agenda = " & CInt(IdAgenda)).Campo(0).ToString)
+            Dim Log As cSelect_ = New cSelect_(BD, "SELECT r.idreglaversion, r.error FROM wf_historialproceso_regla r JOIN wf_historialproceso h ON h.id = r.idhistorial " &
+                                                   "WHERE h.agenda = " & CInt(IdAgenda) & " ORDER BY r.id")
+            Dim Ejecutadas As New List(Of String)
+            While Not Log.EOF
+                Ejecutadas.Add(Log.Campo(0).ToString & ":" & Log.Campo(1).ToString)
+                Log.MoveNext()
+            End While
+            Assert.Equal(Versiones.ConvertAll(Function(V) V & ":0").ToArray(), Ejecutadas.ToArray())
+        Finally
+            RepositoriosTests.pQuitarConfig(BD, "CONFIG_PROCESO_MOTOR_DE_REGLAS")
+            BD.Cerrar()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DelegaLaFaseYQuienLaCedeYaNoPuedeAvanzarla()
         Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
