@@ -347,8 +347,9 @@ BEGIN
 END$$;
 
 -- The fixed data types (ids up to cCatalogFormularioTipoDatos.LIMITETIPOSFIJOS, 106), those that
--- eTipoCampoformulario names, with the predefined control (TIPOCONTROL_PREDEFINIDOS): the
--- readers that join this table take a field's type from these rows.
+-- eTipoCampoformulario names, with the control that cCatalogFormularioTipoDatos gives them
+-- (TIPOCONTROL_PREDEFINIDOS, and "2" for the selectors 101-106): the readers that join this
+-- table take a field's type from these rows.
 INSERT INTO catalogformulariotipodatos (id, nombre, catalogtipocontrol) VALUES
     (1, 'Texto', '1'), (2, 'Numérico entero', '1'), (3, 'Numérico decimal', '1'), (4, 'Fecha', '1'),
     (5, 'Fecha y hora', '1'), (6, 'Fecha, hora y segundos', '1'), (7, 'Hora', '1'), (11, 'Sí/No', '1'),
@@ -356,5 +357,5 @@ INSERT INTO catalogformulariotipodatos (id, nombre, catalogtipocontrol) VALUES
     (19, 'Comisión', '1'), (20, 'CIF/NIF', '1'), (21, 'Código cuenta cliente', '1'),
     (22, 'Código cuenta cliente corto', '1'), (23, 'Texto HTML', '1'), (25, 'Lista', '1'),
     (26, 'Editor de código', '1'), (27, 'Diagrama', '1'), (28, 'Diagrama de proceso', '1'),
-    (101, 'Selector de empleados', '1'), (102, 'Selector de clientes', '1'), (103, 'Selector de objetivos', '1'),
-    (104, 'Selector de contactos', '1'), (105, 'Selector de archivos', '1'), (106, 'Formulario', '1');
+    (101, 'Selector de empleados', '2'), (102, 'Selector de clientes', '2'), (103, 'Selector de objetivos', '2'),
+    (104, 'Selector de contactos', '2'), (105, 'Selector de archivos', '2'), (106, 'Formulario', '2');
