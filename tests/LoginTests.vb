@@ -4,7 +4,7 @@ Imports _Apunte
 
 ''' <summary>
 ''' Signing in as every caller of the library does: session on the database, configuration from
-''' the settings, then cLogin with the seed user of db/seed.sql.
+''' the settings, then cLogin with the seed user of db/seed.sql; and the licence behind it.
 ''' </summary>
 Public Class LoginTests
     Private Shared Function pValidar(Com As cComunArea, Dni As String, Pass As String, ByRef Mensaje As String) As Boolean
@@ -36,6 +36,24 @@ Public Class LoginTests
             Assert.Equal(0, CInt(Fila.Campo("correcto")))
         Next
         BD.Cerrar()
+    End Sub
+
+    ''' <summary>
+    ''' With no licence row, the current licence is the placeholder, which is not all right, and
+    ''' the project's use is refused against its limits.
+    ''' </summary>
+    <Fact>
+    Public Sub SinLicenciaNadaPasaLaComprobacion()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Mensaje As String = String.Empty
+        Dim Licencia As cLicInfo = cLicInfo.CargarLicenciaActual(Com, Mensaje)
+        Assert.Equal("No hay licencia", Mensaje)
+        Assert.Equal("No", Licencia.LDetail.Nombre)
+        Assert.False(Licencia.LicenciaTodoOk)
+        Dim Limites As New cLicInfo.cLicValoresProyecto(Com)
+        Assert.False(Limites.ValidarLimitesDelProyecto(Licencia.LDetail, Mensaje))
+        Assert.Contains("Límite de usuarios rebasado", Mensaje)
+        Com.BaseDatos.Cerrar()
     End Sub
 
     <Fact>

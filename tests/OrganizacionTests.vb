@@ -6,8 +6,8 @@ Imports _Apunte
 ''' <summary>
 ''' Organisation, people and the session around them, reached as a page does: session on the
 ''' database, configuration, sign-in of the seed user of db/seed.sql (contract 1), then the areas
-''' tree, the staff searches, the session settings and the developer sign-in. Rows of their own
-''' use keys from 9170 up and are removed at the end.
+''' tree, the staff searches, the session settings, its extra databases and the developer
+''' sign-in. Rows of their own use keys from 9170 up and are removed at the end.
 ''' </summary>
 Public Class OrganizacionTests
     <Fact>
@@ -83,6 +83,37 @@ Public Class OrganizacionTests
         Finally
             BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O AND dni IN (12345678, 91700002)", Parametros:=New Hashtable From {{"O", Clave}})
             BD.EjecutarComando("DELETE FROM usuario_pref WHERE dni = 12345678 AND clave = 'pref_desplegar_bifurcaciones'")
+            BD.Cerrar()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A further database named in SYS_CONN, here this same test database, is opened by its
+    ''' name; a name that is not there gives none, and removing it is harmless.
+    ''' </summary>
+    <Fact>
+    Public Sub UnaBaseDeDatosAdicionalSeAbrePorSuNombre()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Dim Cadena As String = System.Configuration.ConfigurationManager.ConnectionStrings("apunte").ConnectionString
+        Dim Extra As cbasedatos = Nothing
+        Try
+            BD.EjecutarComando("INSERT INTO sys_conn (name, typestring, typeconn, typedb, cadenaconex) VALUES ('extra9173', 'plan', @T, @B, @C)",
+                               Parametros:=New Hashtable From {{"T", cConexionString.GetParametro(Cadena, "tipoconn")}, {"B", cConexionString.GetParametro(Cadena, "tipobd")}, {"C", Cadena}})
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Extra = Com.AdicionalDataBase("extra9173")
+            Assert.Equal("extra9173", New cSelect_(Extra, "SELECT name FROM sys_conn WHERE name = 'extra9173'").Campo(0).ToString)
+            Assert.Null(Com.AdicionalDataBase("falta9173"))
+
+            Dim Bases As New cAdicionalDataBases(Com)
+            Assert.True(Bases.BDExisteYFunciona("extra9173"))
+            Dim Abierta As cbasedatos = Bases("extra9173")
+            Assert.True(Bases.BDRemove("extra9173"))
+            Assert.Equal(ConnectionState.Closed, Abierta.Estado)
+            Assert.False(Bases.BDExisteYFunciona("falta9173"))
+            Assert.True(Bases.BDRemove("falta9173"))
+        Finally
+            If Extra IsNot Nothing Then Extra.Cerrar()
+            BD.EjecutarComando("DELETE FROM sys_conn WHERE name = 'extra9173'")
             BD.Cerrar()
         End Try
     End Sub

@@ -156,6 +156,47 @@ Public Class ProcesosTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Who holds a role: the second phase is given a group role (TIPO 3) whose one member, a
+    ''' static role (TIPO 1) of the seed's contract, weighs 3 in the group. Once the process reaches
+    ''' that phase, the role names that contract with that weight, and the phase counts it toward
+    ''' its own answer. Role rows use ids from 9180 up and are removed at the end.
+    ''' </summary>
+    <Fact>
+    Public Sub ElRolDeLaFaseDaSusContratosYElPesoQueCuenta()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim BD As cbasedatos = Com.BaseDatos
+        Try
+            BD.EjecutarComando("INSERT INTO wf_catalog_tiporol (id, tipo, id_tipo, descripcion) VALUES (9180, 1, @C, 'Técnico'), (9181, 3, 9182, 'Revisores')",
+                               Parametros:=New Hashtable From {{"C", CInt(Com.MiContratoId)}})
+            BD.EjecutarComando("INSERT INTO wf_grupotiporol_tiporol (catalog_grupotiporol, catalog_tiporol, peso) VALUES (9182, 9180, 3)")
+            Dim Fase1 As cCatalogProcesoFase = Nothing, Fase2 As cCatalogProcesoFase = Nothing, Respuesta As cCatalogProcesoRespuesta = Nothing
+            Dim IdAgenda As String = pIniciarProceso(Com, Fase1, Respuesta, Fase2)
+            Fase2.Tipo_RolID = "9181"
+            Assert.True(Fase2.Save())
+            Dim Mensaje As String = String.Empty
+            Assert.True(cProceso.sAvanzarProceso_(Com, IdAgenda, Respuesta.Id, "De acuerdo", True, False, True, False, True, Mensaje, String.Empty) IsNot Nothing, Mensaje)
+
+            Dim Agenda As New cAgenda(Com)
+            Assert.True(Agenda.LoadXId(IdAgenda), Agenda.UltimoError)
+            Dim Rol As cCatalogRol = cCatalogRol.GetApropiateRolObject(Com, "9181", Agenda.Proceso)
+            Assert.IsType(Of cCatalogRolGrupo)(Rol)
+            Dim Contratos As Collection = Rol.ContratosRol
+            Assert.Equal(1, Contratos.Count)
+            Dim Contrato As cContratoRolInfo = Contratos(1)
+            Assert.Equal(Com.MiContratoId.ToString, Contrato.IdContrato)
+            Assert.Equal(3, Contrato.Peso)
+
+            Dim Siguiente As cCatalogProcesoRespuesta = Agenda.Proceso.CatalogProceso.CrearNuevaBifurcacion(Fase2.ID, String.Empty, Mensaje)
+            Assert.True(Siguiente IsNot Nothing, Mensaje)
+            Assert.Equal(3L, Agenda.Proceso.CatalogFase(False).PesoAcumulado(Siguiente.Id))
+        Finally
+            BD.EjecutarComando("DELETE FROM wf_grupotiporol_tiporol WHERE catalog_grupotiporol = 9182")
+            BD.EjecutarComando("DELETE FROM wf_catalog_tiporol WHERE id IN (9180, 9181)")
+            BD.Cerrar()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DelegaLaFaseYQuienLaCedeYaNoPuedeAvanzarla()
         Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())

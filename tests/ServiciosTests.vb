@@ -3,7 +3,8 @@ Imports _Comunes
 Imports _Apunte
 
 ''' <summary>
-''' The background job, the Excel import into a plan and the web-service procedures, each called
+''' The background job, the Excel import into a plan, the web-service procedures and the timed
+''' notices, each called
 ''' as the program calls it after signing in with the seed user of db/seed.sql.
 ''' </summary>
 Public Class ServiciosTests
@@ -108,6 +109,37 @@ Public Class ServiciosTests
             BD.Cerrar()
         End Try
     End Sub
+    ''' <summary>
+    ''' Timed notices as the session's MisAvisos raises them: the signed-in contract gets a notice
+    ''' from its own active definition only, unseen until it is seen, and the shortest period of
+    ''' all active definitions is the one to poll at.
+    ''' </summary>
+    <Fact>
+    Public Sub LosAvisosDelContratoSalenDeSusDefinicionesActivas()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            Dim Com As cComunArea = IniciarSesion(BD)
+            BD.EjecutarComando("INSERT INTO timer_definicion (id, titulo, idformulario, idboton, periodo, activo, contrato) VALUES " &
+                               "(9190, 'Revisar', 'ficha9190', 7, 60000, 1, @C), (9191, 'Parado', 'ficha9191', 8, 500, 0, @C), (9192, 'Ajeno', 'ficha9192', 9, 30000, 1, 900)",
+                               Parametros:=New Hashtable From {{"C", CInt(Com.MiContratoId)}})
+            Dim Avisos As cSysTimerAvisos = Com.MisAvisos
+            Avisos.Actualizar(CInt(Com.MiContratoId), Nothing)
+            Dim Aviso As cSysTimerAviso = Avisos.Lista.Single()
+            Assert.Equal("ficha9190", Aviso.IdFormulario)
+            Assert.Equal(7, Aviso.IdBoton)
+            Assert.False(Aviso.Visto)
+            Avisos.Actualizar(CInt(Com.MiContratoId), True)
+            Assert.Empty(Avisos.Lista)
+            Avisos.Actualizar(CInt(Com.MiContratoId), False)
+            Assert.Equal("Revisar", Avisos.Lista.Single().Titulo)
+            Assert.Equal(30000, Avisos.PeriodoMinimo)
+        Finally
+            BD.EjecutarComando("DELETE FROM timer_aviso WHERE definicion IN (9190, 9191, 9192)")
+            BD.EjecutarComando("DELETE FROM timer_definicion WHERE id IN (9190, 9191, 9192)")
+            BD.Cerrar()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub BorraLasPestanasSinPadreConSusHijasYLiberaSusCampos()
         Dim BD As cbasedatos = AbrirBaseDeDatos()
