@@ -110,13 +110,14 @@ Public Class cGrupoRoles
     End Function
 
     ''' <summary>
-    ''' The group id must convert to Integer. Errors return False without being reported and may
-    ''' leave pRolesDelGrupo partly filled.
+    ''' The group id must convert to Integer. Errors are reported, return False and leave
+    ''' pRolesDelGrupo as Nothing.
     ''' </summary>
     Public Function Leer_RolesDelGrupo(ByVal aBd As _Comunes.cbasedatos, ByVal aIdGrupo As String, Optional ByRef aProceso As cProceso = Nothing) As Boolean
         '---------------------------------------------------
         'Función: Leer_RolesDelGrupo
         '---------------------------------------------------------------------------------------
+        Dim amiselect As _Comunes.cSelect_ = Nothing
         Try
 
             Dim mSeleccion As _Comunes.cQueryGen = NewQueryGen
@@ -134,7 +135,7 @@ Public Class cGrupoRoles
             mSeleccion.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.cEnDesarrollo
             mSeleccion.DbgInfo = DbgInfo("Leer_RolesDelGrupo", "IdGrupo=" & aIdGrupo)
 
-            Dim amiselect As _Comunes.cSelect_ = mSeleccion.Build_And_Execute_Select()
+            amiselect = mSeleccion.Build_And_Execute_Select()
             pRolesDelGrupo = New Collection
             Dim x As Boolean
 
@@ -142,11 +143,9 @@ Public Class cGrupoRoles
                 ' Each member role is built for the given process, so dynamic members resolve
                 ' against that agenda.
                 Dim mRolDelGrupo As cCatalogRol = cCatalogRol.GetApropiateRolObject(MiCom, amiselect.Campo("Id").ToString, aProceso)
-                ' The weight comes from the group link and replaces the member role's own Peso.
-                mRolDelGrupo.Peso = CInt(amiselect.CampoNum("Peso", 1))
-
-
                 If Not mRolDelGrupo Is Nothing Then
+                    ' The weight comes from the group link and replaces the member role's own Peso.
+                    mRolDelGrupo.Peso = CInt(amiselect.CampoNum("Peso", 1))
                     ' A role listed twice in the group keeps its first occurrence and weight.
                     x = pRolesDelGrupo.Contains(mRolDelGrupo.Id)
                     If Not x Then
@@ -155,13 +154,15 @@ Public Class cGrupoRoles
                 End If
                 amiselect.MoveNext()
             End While
-            amiselect.Close()
 
             Return True
 
         Catch ex As Exception
-
+            TrataError(ex, "Leer_RolesDelGrupo", "", True)
+            pRolesDelGrupo = Nothing
             Return False
+        Finally
+            If amiselect IsNot Nothing Then amiselect.Close()
         End Try
 
     End Function
