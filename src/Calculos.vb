@@ -453,6 +453,7 @@ Public Class cCalculo_Campo
             ' Missing columns fall back to the defaults: asynchronous, and type -1.
             Me.Asincrono = Sel.CampoBoolSiExiste("asincrono", True, True)
             Me.TipoEnDefinicion = Sel.CampoNumSiExiste("tipo", -1)
+            Return True
 
         Catch ex As Exception
             TrataError(ex, "LoadXRow")
@@ -471,6 +472,7 @@ Public Class cCalculo_Campo
             Me.Asincrono = cUtilXML.BoolAttribute(aXMLCalc, "asincrono", True)
             Me.Orden = cUtilXML.IntAttribute(aXMLCalc, "orden", 0)
             Me.TipoEnDefinicion = cUtilXML.IntAttribute(aXMLCalc, "tipo", -1)
+            Return True
         Catch ex As Exception
             TrataError(ex, "LoadXXML")
         End Try
