@@ -392,7 +392,7 @@ End Class
     Protected Sub Leer_Roles_JSCRIPT()
         Try
             Dim claveError As String = String.Empty
-            Dim resultado As cCalcResultadoScript_RolParemetrizable = New cCalculoScriptEvaluator_RolParemetrizable(MiCom, MiProceso.Formulario_De_Referencia_solo_tiene_valor_Durante_El_Avance_De_Fase, MiProceso).EvaluaScript(pTxtSql, claveError)
+            Dim resultado As cCalcResultadoScript_RolParemetrizable = New cCalculoScriptEvaluator_RolParemetrizable(MiCom, If(MiProceso IsNot Nothing, MiProceso.Formulario_De_Referencia_solo_tiene_valor_Durante_El_Avance_De_Fase, Nothing), MiProceso).EvaluaScript(pTxtSql, claveError)
             ' A script that returns no result leaves the role with no contracts.
             If resultado Is Nothing Then Return
             For Each linea As cCalcResultadoScript_RolParemetrizable.CCalcListDatosItem In resultado._____datos
@@ -417,6 +417,7 @@ End Class
                 pTxtSql = s.Campo("TxtSql").ToString
                 pCatalogProceso = s.CampoBool("CatalogProceso")
             End If
+            s.Close()
         End If
     End Sub
 
