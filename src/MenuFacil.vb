@@ -165,7 +165,7 @@ Public Class MenuFacil
                     'ACTUALIZAMOS LOS CHECKS.
                     dtGeneral = BaseDatos.AbrirSelect("SELECT ID, POSICIONSUPERIOR, POSICIONIZQUIERDA, TEXTO, COLORFONDO, COLORTEXTO, COLORBORDE, CURVATURA, SQLCARGA, SQLCLIC " & _
                                                       "FROM MENUFACILCHECK " & _
-                                                      "WHERE ID = " & _id.ToString, 20)
+                                                      "WHERE IDMENUFACIL = " & _id.ToString, 20)
                     ' Finding no checks is normal: the loop simply adds nothing and the menu still
                     ' counts as loaded.
                     If dtGeneral IsNot Nothing Then
