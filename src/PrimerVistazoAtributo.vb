@@ -327,10 +327,15 @@ Public Class cPrimerVistazoAtributo
           If nodoHijo Is Nothing Then
 
             ' Each child narrows its parent's condition: the first "where " is removed
-            ' (case-insensitive, once), the rest is bracketed, and column = value is appended. For
+            ' (case-insensitive, once), the rest, if any, is bracketed, and column = value is appended. For
             ' example, "WHERE A=1" with NBCLIENTE 'ACME' gives "WHERE (A=1) AND NBCLIENTE='ACME'".
             ' Single quotes in the value are doubled.
-            SqlCond = "WHERE (" & Replace(SqlCond, "where ", "", 1, 1, CompareMethod.Text) & ") AND " & OrdenSelCol
+            Dim CondPadre As String = Trim(Replace(SqlCond, "where ", "", 1, 1, CompareMethod.Text))
+            If CondPadre = "" Then
+              SqlCond = "WHERE " & OrdenSelCol
+            Else
+              SqlCond = "WHERE (" & CondPadre & ") AND " & OrdenSelCol
+            End If
             Dim Item As String
 
 
