@@ -48,14 +48,16 @@ Public Class SampleJob
     ' IDisposable
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not Me.disposedValue Then
-            ' This expects Execute to have run first, because miTask is Nothing before that.
+            ' miTask is Nothing until Execute has run, so its state is only read once it exists.
             Dim Estado = micom.BaseDatos.Estado
             Dim nombre = micom.MiEmpleadoObject.NombreCompleto
             Dim ahora = micom.BaseDatos.Now
-            Dim a = miTask.IsCompleted
-            Dim b = miTask.IsFaulted
-            Dim c = miTask.IsCanceled
-            Dim e = miTask.Status
+            If miTask IsNot Nothing Then
+                Dim a = miTask.IsCompleted
+                Dim b = miTask.IsFaulted
+                Dim c = miTask.IsCanceled
+                Dim e = miTask.Status
+            End If
 
 
         End If
