@@ -240,7 +240,7 @@ Public Class cAccionResultadoCalculo
                 Exit Sub
             End If
 
-            If strFunc.Contains("[@VALMELORFunc!") Then
+            If Str.Contains("[@VALMELORFunc!") Then
                 TiPoFuncion = eTipoFuncion.SinFuncion
                 Parametros = Nothing
                 strFunc = Str
