@@ -9,7 +9,7 @@ Public Class cAgendaArchivo
        Inherits cClaseBaseConCCom
 
 	Protected pId As String = String.Empty
-	Public Nombre As String = "2"
+	Public Nombre As String = String.Empty
 	Public Fecha As New cALVAVEXFecha
 	Public Descripcion As String = String.Empty
 	Public TipoOrigen As eTipoOrigenArchivo = eTipoOrigenArchivo.Agenda
@@ -122,7 +122,15 @@ Public Class cAgendaArchivo
 			' storage key and WHERE ID= clause from the new Id.
 			Me.pId = qg.Build_And_Execute_Insert_And_GetId("ID")
 
-               If Not InsertFichero() Then Return False
+               If Not InsertFichero() Then
+                   Dim qd As cQueryGen = NewQueryGen()
+                   qd.TipoOperacion = cQueryGen.eTipoOperacion.sqlDELETE
+                   qd.Table = "ARCHIVO"
+                   qd.WhereCondition.Condiciones.Add(New cQueryGen.cCond("ID", cQueryGen.eTipoCond.Igual, qd.AddParam(New cQueryGen.cParam("PID", CInt(Me.pId), cQueryGen.eTipoDato.Numerico))))
+                   qd.Build_And_Execute_Delete()
+                   Me.pId = ""
+                   Return False
+               End If
 
                Modificado = False
 			If Me.TipoOrigen = eTipoOrigenArchivo.Agenda Then cAuditoria.LogAudit_Agenda_(MiCom, Me.IdOrigen, cAuditoria.eAuditoriaAccion.AniadirArchivo, pId, Nombre)
@@ -393,6 +401,7 @@ Public Class cAgendaArchivo
                qg1.DbgInfo = "cAgenda|LeerArchivosXOrigen(" & IdOrigen & ")"
 
 			Dim sel As cSelect_ = qg1.Build_And_Execute_Select()
+			Try
 			While Not sel.EOF
 				Dim Api As New cAgendaArchivo(aCom)
 				If Api.LoadXRow(sel) Then
@@ -404,6 +413,9 @@ Public Class cAgendaArchivo
 				End If
 				sel.MoveNext()
 			End While
+			Finally
+				sel.Close()
+			End Try
 			Return Col
 		Catch ex As Exception
                aCom.Log(ex)
