@@ -147,7 +147,7 @@ Public Class cAgendaTrabajo
                 Return False
             End If
 
-            Me.CuandoIncorpora = New cALVAVEXFecha(Now) 'Ojo que aqui asignamos el valor pero su valor real lo coge de la BBDD
+            Me.CuandoIncorpora = Nothing 'Ojo que aqui vaciamos el valor para que su valor real lo coja de la BBDD
 
             Dim oQG = Me.NewQueryGen()
             With oQG
