@@ -186,7 +186,7 @@ Public Class cArea
 
 			For Each A As cArea In pAreasInferiores
 				aColAreas.Add(A, A.Id)
-				A.pTodasLasAreasInferiores(aColAreas)
+				If A.pTodasLasAreasInferiores(aColAreas) Is Nothing Then Return Nothing
 			Next A
 			Return aColAreas
 		Catch ex As Exception
