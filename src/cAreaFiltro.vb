@@ -96,6 +96,8 @@ Public Class cAreaFiltro
 
 			Return col
 		Catch ex As Exception
+			Dim af As New cAreaFiltro(acom)
+			af.TrataError(ex, "LeerAreaFiltros", "", True)
 			Return Nothing
 		End Try
 	End Function
