@@ -88,7 +88,9 @@ Public Class cBusqueda
             ' CInt rejects non-numeric ids through the catch and normalizes the text, so "07"
             ' is queried as 7.
             Dim SelId As _Comunes.cSelect_ = Me.BaseDatos.Select_AllColumnsXId("BUSQUEDA", -1, "ID", CStr(CInt(IdBusqueda)), _Comunes.cQueryGen.eTipoDato.CampoEntero, -1, 21, DbgInfo("LoadXId", IdBusqueda))
-            Return Me.LoadXRow(SelId)
+            Dim Cargado As Boolean = Me.LoadXRow(SelId)
+            SelId.Close()
+            Return Cargado
         Catch ex As Exception
             Me.TrataError(ex, "LoadXId:" & IdBusqueda)
             Return False
@@ -188,6 +190,7 @@ Public Class cBusqueda
                 rtn = rtn & Sel.Campo(0).ToString() & ","
                 Sel.MoveNext()
             End While
+            Sel.Close()
             If rtn <> "" Then
                 rtn = rtn.Substring(0, rtn.Length - 1)
             End If
@@ -244,6 +247,7 @@ Public Class cBusqueda
                 End If
                 Sel.MoveNext()
             End While
+            Sel.Close()
             'Nuevo 17/05/11
             pFiltrarBusquedas(acom, aNBTabla, rtn)
 
