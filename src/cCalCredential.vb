@@ -37,8 +37,9 @@ Public Class cCalCredential
     Set(ByVal value As String)
       If (value Is Nothing) Then
         pDomain = String.Empty
+      Else
+        pDomain = value
       End If
-      pDomain = value
     End Set
   End Property
 
@@ -50,8 +51,9 @@ Public Class cCalCredential
     Set(ByVal value As String)
       If (value Is Nothing) Then
         pUser = String.Empty
+      Else
+        pUser = value
       End If
-      pUser = value
     End Set
   End Property
 
@@ -63,8 +65,9 @@ Public Class cCalCredential
     Set(ByVal value As String)
       If (value Is Nothing) Then
         pPass = String.Empty
+      Else
+        pPass = value
       End If
-      pPass = value
     End Set
   End Property
 
