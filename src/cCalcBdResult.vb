@@ -183,6 +183,8 @@ Public Class cCalcBdResult
         Try
             If obj Is DBNull.Value Then
                 Return altValue
+            ElseIf obj Is Nothing Then
+                Return IIf(AltValueCuandoError, altValue, Nothing)
             Else
                 Return obj
             End If
