@@ -125,7 +125,7 @@ Public Class cCalcCampoYDato
             Else
                 pC.VisibleCalculo = valor
                 If pResultadoAsociado IsNot Nothing Then
-                    pResultadoAsociado.visible = Not valor
+                    pResultadoAsociado.visible = valor
                 End If
             End If
         End Set
@@ -144,7 +144,7 @@ Public Class cCalcCampoYDato
             Else
                 pC.SetObligatorio_ = valor
                 If pResultadoAsociado IsNot Nothing Then
-                    pResultadoAsociado.required = Not valor
+                    pResultadoAsociado.required = valor
                 End If
             End If
         End Set
