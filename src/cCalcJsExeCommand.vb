@@ -102,8 +102,8 @@ Public Class cCalcJsExeCommand
     pUser = IIf(IsNull(aDomain), String.Empty, aDomain & "\") & aUser
     If (aPassword IsNot Nothing) Then
       pPasswordTRAZA = aPassword
-      ' The SecureString is appended to and never cleared, so calling credential twice
-      ' concatenates both passwords.
+      ' The SecureString is cleared before appending, so only the latest password is kept.
+      pPassword.Clear()
       For i = 0 To aPassword.Length - 1
         pPassword.AppendChar(aPassword.Chars(i))
       Next
@@ -176,25 +176,31 @@ Public Class cCalcJsExeCommand
       ExeProcess.Start()
 
       'Redirect Output
+      Dim readTask As System.Threading.Tasks.Task(Of String) = Nothing
       If (pRedirectOutput) Then
         MiCom.Log("ExeShell RedirectOutput BEGIN", "TRAZA", "", "")
-        ' Output is read to the end before waiting. Waiting first could deadlock once the pipe
-        ' buffer fills. ReadToEnd blocks until the program closes its output, so the timeout
-        ' does not limit this step.
-        pOutput = ExeProcess.StandardOutput.ReadToEnd
+        ' Output is read asynchronously while waiting, so the pipe buffer cannot fill and
+        ' deadlock, and the timeout also limits this step.
+        readTask = ExeProcess.StandardOutput.ReadToEndAsync()
         MiCom.Log("ExeShell RedirectOutput END", "TRAZA", "", "")
       End If
 
       If (pTimeout > 0) Then
         MiCom.Log("ExeShell Set Timeout" & pTimeout, "TRAZA", "", "")
         MiCom.Log("ExeShell WaitForExit", "TRAZA", "", "")
-        ' If the timeout expires, the program is not killed. The call returns True and the
-        ' program keeps running.
-        ExeProcess.WaitForExit(pTimeout)
+        ' If the timeout expires, the program is killed and start returns False.
+        If Not ExeProcess.WaitForExit(pTimeout) OrElse
+           (readTask IsNot Nothing AndAlso Not readTask.Wait(pTimeout)) Then
+          If Not ExeProcess.HasExited Then ExeProcess.Kill()
+          pMsjError = "Timeout " & pTimeout
+          MiCom.Log("ExeShell Timeout" & pTimeout, "TRAZA", "", "")
+          Return False
+        End If
       Else
         MiCom.Log("ExeShell WaitForExit", "TRAZA", "", "")
         ExeProcess.WaitForExit()
       End If
+      If (readTask IsNot Nothing) Then pOutput = readTask.Result
       MiCom.Log("ExeShell End", "TRAZA", "", "")
       MiCom.Log("ExeShell Output:" & pOutput, "TRAZA", "", "")
       Return True
