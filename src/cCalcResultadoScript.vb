@@ -79,7 +79,7 @@ Public Class cCalcResultadoScript_CatalogProcesoBoton_Definicion
     Public Property visible() As Boolean
         Get
             If pBoton Is Nothing Then
-                Return String.Empty
+                Return False
             Else
                 Return pBoton.Visible
             End If
