@@ -47,7 +47,7 @@ Public Class cCalculoResultado
             Escritura = IIf(sel.CampoSiExiste(1, Nothing) Is DBNull.Value, -1, sel.CampoSiExiste(1, Nothing))
             PonerFoco = IIf(sel.CampoSiExiste(2, Nothing) Is DBNull.Value, -1, sel.CampoSiExiste(2, Nothing))
             Visible = IIf(sel.CampoSiExiste(3, Nothing) Is DBNull.Value, -1, sel.CampoSiExiste(3, Nothing))
-            Mensaje = sel.CampoSiExiste(4, Nothing).ToString
+            Mensaje = sel.CampoSiExiste(4, String.Empty).ToString
             Obligatorio = IIf(sel.CampoSiExiste(5, Nothing) Is DBNull.Value, -1, sel.CampoSiExiste(5, Nothing))
             NivelDeError = IIf(sel.CampoSiExiste(6, Nothing) Is DBNull.Value, -1, sel.CampoSiExiste(6, Nothing))
             ' A message that arrives without a level gets level 0, so a message always carries
@@ -55,7 +55,7 @@ Public Class cCalculoResultado
             If NivelDeError < 0 And Not cUtilCadena.IsNull(Mensaje) Then
                 NivelDeError = 0
             End If
-            CssClass = sel.CampoSiExiste(7, Nothing).ToString
+            CssClass = sel.CampoSiExiste(7, String.Empty).ToString
         End If
     End Sub
 
