@@ -121,8 +121,7 @@ Imports [hlp] = _Comunes.cFuncionesAux
 
             'Evalua el script
             Dim Evaluator As New cCalculoScriptEvaluator_Etiqueta_OnClick(MiCom, aFormulario, Pro)
-            Dim StrMsg As String = String.Empty
-            Dim ResultadoScript As cCalcResultadoScript = Evaluator.EvaluaScript(aStrScript, StrMsg)
+            Dim ResultadoScript As cCalcResultadoScript = Evaluator.EvaluaScript(aStrScript, aMensaje)
 
             'el resultado debe ser la funcion a ejecutar
             If ResultadoScript Is Nothing Then
@@ -233,8 +232,7 @@ End Class
     Public Function ResultadoCalculoXElementoSeleccionado_JSCRIP(ByVal aStrScript As String, ByVal aIdElementoSeleccionado As String, ByVal aAgenda As cAgenda, ByVal aProceso As cProceso, ByVal aFormulario As cCatalogFormulario, ByRef aMensaje As String) As Object
         Try
             Dim eval As New cCalculoScriptEvaluator_AccionAlEditarCampoFormulario(MiCom, aIdElementoSeleccionado, aFormulario, aProceso)
-            Dim strMensaje As String = String.Empty
-            Dim Resultado As cCalcResultadoScript = eval.EvaluaScript(aStrScript, strMensaje)
+            Dim Resultado As cCalcResultadoScript = eval.EvaluaScript(aStrScript, aMensaje)
 
             If Resultado Is Nothing Then Return String.Empty
 
