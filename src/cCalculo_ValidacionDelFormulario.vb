@@ -95,7 +95,10 @@ Imports _Comunes
             evaluator.IdElementoSeleccionado = Me.IdSeleccionado
             Dim Resultado As cCalcResultadoScript_FormularioValidador = CType(evaluator.EvaluaScript(aStrScript, aMensaje), cCalcResultadoScript_FormularioValidador)
             'el resultado debe ser la funcion a ejecutar
-            If Resultado Is Nothing Then Return String.Empty
+            If Resultado Is Nothing Then
+                Me.Resultado = Nothing
+                Return String.Empty
+            End If
             Me.Resultado = New cCalculoValidacionFormularioResultado(MiCom, Resultado)
             Return Me.Resultado
         Catch ex As Exception
