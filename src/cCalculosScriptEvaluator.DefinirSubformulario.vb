@@ -58,7 +58,7 @@ Public Class cCalcResultadoScript_DefinirSubformulario
             Return IIf(pVisible < 0, True, pVisible > 0)
         End Get
         Set(value As Boolean)
-            pVisible = CInt(value)
+            pVisible = IIf(value, 1, 0)
         End Set
     End Property
 
