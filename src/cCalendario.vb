@@ -246,7 +246,7 @@ Partial Public Class cCalendario
                     ' An event is listed only under the day it starts, even when it ends on a
                     ' later day.
                     Dim dia As Date = f_ini.Truncar
-                    If f_ini.Fecha >= pFechaIncio_diasFiltrados And f_ini.Fecha <= pFechaFin_diasFiltrados Then
+                    If dia >= pFechaIncio_diasFiltrados And dia <= pFechaFin_diasFiltrados Then
                         Dim f_fin As New cALVAVEXFechaHora(sel.Campo(1))
                         f_fin = cTimeZoneInfo.TimezoneSistema_A_TimeZoneUsuario(f_fin, MiCom.MiEmpleadoObject.TimeZone)
                         Dim Titulo As String = sel.CampoSiExiste(2, String.Empty)
