@@ -242,9 +242,9 @@ Partial Public Class cCatalogFormulario
       BaseDatos.BeginTransaction()
       For Each t As cCatalogFormularioTab In FOrigen.Tabs
         Dim newTab As cCatalogFormularioTab = t.Clonar(conCalculo, conPa, msjerror, Me)
-        ' Offsets the source order by the current tab count so copied tabs sort after those
+        ' Offsets the source order by the tab count before copying so copied tabs sort after those
         ' already on this form.
-        newTab.Orden = t.Orden + Tabs.Count
+        newTab.Orden = t.Orden + numTabsAtrasDeEstaEnAnteriores
         newTab.MiFormulario = Me
         ' Keyed by tab Id. Adding an Id that is already in the Collection throws, and the copy is
         ' rolled back.
@@ -263,7 +263,7 @@ Partial Public Class cCatalogFormulario
       For Each ocampo As cCatalogProcesoCampo In FOrigen.CamposFormulario
         ' Only fields outside any tab or block are copied here. Fields inside tabs are cloned
         ' together with their tab.
-        If ocampo.MiTabBloqueContenedor Is Nothing AndAlso (Not FOrigen.CamposFormulario.Contains(ocampo.Nombre)) Then
+        If ocampo.MiTabBloqueContenedor Is Nothing AndAlso (Not Me.CamposFormulario.Contains(ocampo.Nombre)) Then
           Dim ncampo As cCatalogProcesoCampo = ocampo.clonar(False)
           ncampo.MiFormulario = Me
           ' The copied field takes its column name as its ID.
