@@ -57,13 +57,13 @@ Partial Public Class cCatalogFormulario
             Prop.Estado = eEstadoModificacion.Nuevo
             Select Case Prop.TipoEvento
                 Case cFormularioEventoCampo.eTipoEventoCampo.Formulario_Calculo_General_Del_formulario
-                    ' The check goes through the public getter, which can load the structure or
-                    ' answer from FormularioCondicional. Creation and the write go to this form's
-                    ' own field.
-                    If Me.CalculoGeneralDelFormulario Is Nothing Then Me.pCalculoGeneralDelFormulario = New cCalculo_GeneralDelFormulario(Me.MiCom)
+                    ' The public getter is read first, which can load the structure. The check,
+                    ' creation and the write then go to this form's own field.
+                    Dim CalculoCargado As cCalculo_GeneralDelFormulario = Me.CalculoGeneralDelFormulario
+                    If Me.pCalculoGeneralDelFormulario Is Nothing Then Me.pCalculoGeneralDelFormulario = New cCalculo_GeneralDelFormulario(Me.MiCom)
                     ' The state is decided before the new text is written. Moving the assignment
                     ' above this check would report every edit as Modificado.
-                    If cUtilCadena.IsNotNull(Me.CalculoGeneralDelFormulario.StrCalculo) Then Prop.Estado = eEstadoModificacion.Modificado
+                    If cUtilCadena.IsNotNull(Me.pCalculoGeneralDelFormulario.StrCalculo) Then Prop.Estado = eEstadoModificacion.Modificado
                     Me.pCalculoGeneralDelFormulario.StrCalculo = Prop.Valor
 
 
