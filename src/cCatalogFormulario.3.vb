@@ -479,9 +479,9 @@ Partial Public Class cCatalogFormulario
 
 	Public Overridable Sub MarcarCamposTipocomputed()
 		Dim NoCamposPksSelectCols As String
-		Dim SelCamposComputed As cSelect_
+		Dim SelCamposComputed As cSelect_ = Nothing
 
-		' Any error ends the marking silently, and the columns not yet reached stay unmarked.
+		' Any error ends the marking and is logged and thrown, so the structure load fails.
 		Try
 			NoCamposPksSelectCols = String.Empty
 
@@ -511,7 +511,9 @@ Partial Public Class cCatalogFormulario
                 Loop
             End If
         Catch ex As Exception
-
+            TrataError(ex, "MarcarCamposTipocomputed", "", False)
+        Finally
+            If Not SelCamposComputed Is Nothing Then SelCamposComputed.Close()
         End Try
     End Sub
 
@@ -568,8 +570,8 @@ Partial Public Class cCatalogFormulario
                         End If
                     End If
 
-                    sel.MoveNext()
                 End If
+                sel.MoveNext()
             End While
 
             ' The recursive call returns at once when this level linked no parent.
