@@ -236,7 +236,7 @@ Partial Public Class cCatalogFormulario
                                         ' bare, and any other is quoted with doubled quotes, e.g.
                                         ' O'Neil becomes 'O''Neil'.
                                         Dim SqlPadreIdValue As String = CType(IIf(PadreIdValue = "", "NULL", IIf(IsNumeric(PadreIdValue), PadreIdValue, "'" & PadreIdValue.Replace("'", "''") & "'")), String)
-                                        Dim Sql As String = "INSERT INTO " & TablaDatos & " (" & ListaNombres & IIf(PadreIdNbColumn = "", "", "," & PadreIdNbColumn) & ") " & " VALUES (" & ListaValores & IIf(PadreIdNbColumn = "", "", "," & SqlPadreIdValue) & "); " & " SELECT @@IDENTITY;"
+                                        Dim Sql As String = "INSERT INTO " & TablaDatos & " (" & ListaNombres & IIf(PadreIdNbColumn = "", "", "," & PadreIdNbColumn) & ") " & " VALUES (" & ListaValores & IIf(PadreIdNbColumn = "", "", "," & SqlPadreIdValue) & "); " & " SELECT SCOPE_IDENTITY();"
                                         Dim SqlInsert = New cSelect_(BaseDatos, Sql)
                                         If Not SqlInsert.EOF Then
                                             ' With several groups, each INSERT overwrites the id
