@@ -264,7 +264,12 @@ Partial Public Class cCatalogFormulario
                             End If
                         End If
 
-                        oCampoFormulario.ComprobarSiFormulariosEditablesEstanCompletos_(Mensaje)
+                        Dim MensajeCampo As String = String.Empty
+                        If Not oCampoFormulario.ComprobarSiFormulariosEditablesEstanCompletos_(MensajeCampo) Then
+                            sError = sError & IIf(sError = String.Empty,
+                                                  IIf(Subformulario, String.Empty, MiCom.GetWord(ErrFaltanDatosObligatorios) & ".") & vbNewLine & "" _
+                                                  , "-") & MensajeCampo & vbNewLine
+                        End If
                     End If
                     Dim OmitirObligatorio As Object = MiCampo.PropiedadesAvanzadas.ItemValueBool("omitmandatoryval", False)
                     If MiCampo.Obligatorio_ And MiCampo.Visible_ And Not MiCampo.Sololectura_ And Not OmitirObligatorio Then
@@ -373,6 +378,8 @@ Partial Public Class cCatalogFormulario
                     Dim Sel As New _Comunes.cSelect_(Me.BaseDatos, elNuevoComparador)
                     If Not Sel.EOF Then NbNuevoFormularioAmostrar = Sel.Campo(0).ToString.Trim
                 Catch ex As Exception
+                    TrataError(ex, "ActualizarFormularioCondicional", "", False)
+                    Return False
                 End Try
             End If
 
@@ -478,7 +485,8 @@ Partial Public Class cCatalogFormulario
             Return DatosComparacion
 
         Catch ex As Exception
-            Return Nothing
+            TrataError(ex, "Get_DatosComparacion", "", False)
+            Throw
         End Try
     End Function
 
