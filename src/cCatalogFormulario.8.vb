@@ -296,13 +296,16 @@ Partial Public Class cCatalogFormulario
             Dim sql As String = "SELECT FORMULARIO FROM CATALOGFORMULARIODESIGNERELEMENTODISENO WHERE ID=" & cUtilCadena.SQL(IdEtiqueta, True, -1)
             Dim rs As New cSelect_(aCom.BaseDatos, sql)
             If rs.EOF Then
+                rs.Close()
                 Mensaje = ErrLaEtiquetaNoExiste
                 Return Nothing
             End If
+            Dim NbFormulario As String = rs.Campo(0).ToString()
+            rs.Close()
             ' aFormulario is ByRef, so the caller receives the built form even when a later step
             ' fails.
             aFormulario = New cCatalogFormulario(aCom)
-            If Not aFormulario.LoadXNombre(rs.Campo(0).ToString(), Nothing, True, False, String.Empty, String.Empty, True) Then
+            If Not aFormulario.LoadXNombre(NbFormulario, Nothing, True, False, String.Empty, String.Empty, True) Then
                 Mensaje = ErrCargarFormulario
                 Return Nothing
             End If
