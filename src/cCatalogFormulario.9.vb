@@ -444,6 +444,8 @@ Partial Public Class cCatalogFormulario
 				BaseDatos.rollbacktransaction()
 				TrataError(ex, "Save", "", False)
 				Return False
+			Else
+				Throw
 			End If
 		End Try
 
