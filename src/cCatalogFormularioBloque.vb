@@ -242,7 +242,7 @@ Imports _Comunes.cDatosParaMenuCtx
             newCtr.ColumnName = nbcampo
 
             newCtr.SubTipo = subtipo
-            newCtr.idbloque = Me.idBloqueContenedor
+            newCtr.idbloque = Me.Id
             newCtr.Orden = Me.ControlesOrdenados.Count() + 1
             newCtr.MiTabBloqueContenedor = Me
             newCtr.primeroenlinea = False
@@ -414,6 +414,7 @@ Imports _Comunes.cDatosParaMenuCtx
                 Dim BL As cCatalogFormularioBloque = CType(aVar, cCatalogFormularioBloque)
                 Dim cbloque As cCatalogFormularioBloque = BL.Clonar(ConCalculos, ConPA, msjerror, nuevoBLoque)
                 nuevoBLoque.AddBloqueHijo(cbloque)
+                cbloque.Save(False, True)
 
                 If ConPA Then
                     cbloque.ClonarPropiedadesDesde(BL)
@@ -516,6 +517,7 @@ Imports _Comunes.cDatosParaMenuCtx
         Else
             Me.Orden = Sel.CampoNumSiExiste("ORDEN", "0")
         End If
+        Return True
     End Function
 
     ''' <summary>
@@ -538,7 +540,7 @@ Imports _Comunes.cDatosParaMenuCtx
                 End If
             End If
         End If
-        Me.Calculo_OnLoad.StrCalculo = PropiedadCalculo.Valor
+        If Me.Calculo_OnLoad IsNot Nothing Then Me.Calculo_OnLoad.StrCalculo = PropiedadCalculo.Valor
         Return PropiedadCalculo.Save(Me)
 
 
@@ -693,12 +695,13 @@ Imports _Comunes.cDatosParaMenuCtx
 
     ''' <summary>
     ''' A calculation result, when present, decides visibility and is cached in
-    ''' VisibleByCalculo. Otherwise the stored pVisible is returned.
+    ''' VisibleByCalculo. Without a calculation a VisibleByCalculo already set decides.
+    ''' Otherwise the stored pVisible is returned.
     ''' </summary>
     Public Property Visible() As Boolean
         Get
             If Me.Calculo_OnLoad Is Nothing Then
-                Return pVisible
+                Return If(VisibleByCalculo, pVisible)
 
             Else
                 If Calculo_OnLoad.Resultado Is Nothing Then
@@ -710,6 +713,7 @@ Imports _Comunes.cDatosParaMenuCtx
         End Get
         Set(ByVal Value As Boolean)
             Me.VisibleByCalculo = Value
+            Me.pVisible = Value
         End Set
     End Property
     Public Property SoloLectura() As Boolean
@@ -885,8 +889,8 @@ Imports _Comunes.cDatosParaMenuCtx
     ''' <summary>
     ''' Writes two rows. The block row in CATALOGFORMULARIOTAB goes first, because its generated
     ''' ID is needed for the link row in the annex table, which holds the form name and ORDEN.
-    ''' CambioDeId runs only after both inserts succeed. On failure the transaction is rolled
-    ''' back even when the caller passed InTransaction True, and the old Id is returned.
+    ''' CambioDeId runs only after both inserts succeed. On failure a transaction opened here is
+    ''' rolled back, and the old Id is returned.
     ''' </summary>
     Public Overridable Function Insert_PA(ByVal InTransaction As Boolean) As String
         Try
@@ -932,7 +936,9 @@ Imports _Comunes.cDatosParaMenuCtx
                 Call Me.BaseDatos.CommitTransaction()
             End If
         Catch ex As Exception
-            Call Me.BaseDatos.rollbacktransaction()
+            If Not InTransaction Then
+                Call Me.BaseDatos.rollbacktransaction()
+            End If
             TrataError(ex, "Insert", "", False)
         End Try
         Return Me.Id
@@ -942,7 +948,7 @@ Imports _Comunes.cDatosParaMenuCtx
     ''' Writes one row in CATALOGFORMULARIOTAB with the responsive columns. The annex link row
     ''' is written only when Tipo is Tab. PADRE is NULL for a block without a container and
     ''' CInt(idBloqueContenedor) otherwise, so the container must be inserted first. On failure
-    ''' the transaction is rolled back even when the caller owns it, and the old Id is returned.
+    ''' a transaction opened here is rolled back, and the old Id is returned.
     ''' </summary>
     Public Overridable Function Insert_RESP(ByVal InTransaction As Boolean) As String
         Try
@@ -1017,7 +1023,9 @@ Imports _Comunes.cDatosParaMenuCtx
                 Call Me.BaseDatos.CommitTransaction()
             End If
         Catch ex As Exception
-            Call Me.BaseDatos.rollbacktransaction()
+            If Not InTransaction Then
+                Call Me.BaseDatos.rollbacktransaction()
+            End If
             TrataError(ex, "Insert", "", False)
         End Try
         Return Me.Id
@@ -1114,7 +1122,7 @@ Imports _Comunes.cDatosParaMenuCtx
 
     ''' <summary>
     ''' Title, CSS and TIPO go to the block row. ORDEN is kept only in the annex row for this
-    ''' form and block. Rolls back even when the caller owns the transaction.
+    ''' form and block. Rolls back only a transaction opened here.
     ''' </summary>
     Public Overridable Function Update_PA(ByVal InTransaction As Boolean) As Boolean
         Try
@@ -1161,7 +1169,9 @@ Imports _Comunes.cDatosParaMenuCtx
             End If
             Return True
         Catch ex As Exception
-            Call Me.BaseDatos.rollbacktransaction()
+            If Not InTransaction Then
+                Call Me.BaseDatos.rollbacktransaction()
+            End If
             TrataError(ex, "Update", "", False)
             Return False
         End Try
@@ -1243,7 +1253,9 @@ Imports _Comunes.cDatosParaMenuCtx
             End If
             Return True
         Catch ex As Exception
-            Call Me.BaseDatos.rollbacktransaction()
+            If Not InTransaction Then
+                Call Me.BaseDatos.rollbacktransaction()
+            End If
             TrataError(ex, "Update", "", False)
             Return False
         End Try
@@ -1492,7 +1504,7 @@ Imports _Comunes.cDatosParaMenuCtx
                 ' Registers the title string under the current Id.
                 cSQLDesigner.InsertSysCadena(Me.MiCom.BaseDatos, Me.Titulo, Me.Id)
             Case "CFDBQT_CALC_LOAD"
-                Me.Calculo_OnLoad.StrCalculo = P.Valor
+                If Me.Calculo_OnLoad IsNot Nothing Then Me.Calculo_OnLoad.StrCalculo = P.Valor
         End Select
 
 
