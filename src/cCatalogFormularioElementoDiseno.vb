@@ -346,7 +346,11 @@ Imports _Comunes
             Q.DbgInfo = Me.DbgInfo("LoadXId", aIdElement)
             Dim Sel As _Comunes.cSelect_ = Q.Build_And_Execute_Select()
             '--
-            Return Me.LoadXRow(Sel, aIndResponsive <> 0)
+            Try
+                Return Me.LoadXRow(Sel, aIndResponsive <> 0)
+            Finally
+                If Not Sel Is Nothing Then Sel.Close()
+            End Try
         Catch ex As Exception
             TrataError(ex, "LoadXId", "", False)
             Return False
@@ -621,7 +625,7 @@ Imports _Comunes
             End If
             Q.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.cQueryGen
             Q.DbgInfo = "cCatalogFormularioElementoDiseno|ElementosDisenoXFormulario_BBDD(" & aFormulario.Nombre & ")"
-            Sel = Q.Build_And_Execute_Select()
+            Dim Sel As _Comunes.cSelect_ = Q.Build_And_Execute_Select()
             While Not Sel.EOF
                 Dim EDTYPE As eTipoElementoDiseno = CInt(Sel.Campo("CatalogElementoDiseno"))
                 Dim aED As cCatalogFormularioElementoDiseno = cCatalogFormularioElementoDiseno.GetApropateElementodiseno(aCom, EDTYPE)
@@ -1126,6 +1130,7 @@ Imports _Comunes
                 ValoresParaCombo = resultado.Item("CFDED_CSSCLASS").ValoresParaCombo
                 resultado.Item("CFDED_CSSCLASS").ValoresParaCombo = _Comunes.cUtilSortedList.GetListFromSelect(Sel, ValoresParaCombo)
             End If
+            If Not Sel Is Nothing Then Sel.Close()
             resultado.Item("CFDED_CSSCLASS").ValorReal = pCssClass
             resultado.Item("CFDED_MSJCONFIRM").ValorReal = Me.Msjconfirm
             resultado.Item("CFDED_MSJAYUDA").ValorReal = Me.MsjAyuda
@@ -1345,7 +1350,7 @@ Imports _Comunes
             ' element without an id and returns empty.
             pId = NewId
         Catch ex As Exception
-            BaseDatos.rollbacktransaction()
+            If Not intransaction Then BaseDatos.rollbacktransaction()
             TrataError(ex, "Insert_ED_RESP", "", False) : Return String.Empty
         End Try
         Return Id
@@ -1368,7 +1373,7 @@ Imports _Comunes
             Q.Build_And_Execute_Update()
             If Not Intransaction Then BaseDatos.CommitTransaction()
         Catch ex As Exception
-            BaseDatos.rollbacktransaction()
+            If Not Intransaction Then BaseDatos.rollbacktransaction()
             TrataError(ex, "Update", "", False)
         End Try
     End Function
@@ -1510,7 +1515,7 @@ Imports _Comunes
             If Not intransaction Then BaseDatos.CommitTransaction()
             Return True
         Catch ex As Exception
-            BaseDatos.rollbacktransaction()
+            If Not intransaction Then BaseDatos.rollbacktransaction()
             TrataError(ex, "DELETE_ED", "", False) : Return False
         End Try
     End Function
@@ -1532,7 +1537,8 @@ Imports _Comunes
                 Me.Calculo_OnHover.StrCalculo = P.Valor
             Case "CFDED_CALC_VALIDATE"
                 Me.Calculo_Validate.StrCalculo = P.Valor
-            Case "msjayuda"
+            Case "CFDED_MSJAYUDA", "MSJAYUDA"
+                Me.MsjAyuda = P.Valor
                 cSQLDesigner.InsertSysCadena(Me.MiCom.BaseDatos, Me.MsjAyuda, Me.Id)
         End Select
         Return
