@@ -42,7 +42,7 @@ Partial Public Class cCatalogFormularioElementoDiseno_Report
                 End If
                 Return pReportInfo
             Catch ex As Exception
-                pReportInfo = Me.CalculoReport.ResultadoReport.miReportInfo
+                pReportInfo = New cReportInfo(MiCom)
                 TrataError(ex, "ReportInfo", "")
                 Return Nothing
             End Try
