@@ -80,6 +80,7 @@ Public Class cCatalogFormularioElementoDiseno_SubFormulario
 
       Return pFormularioIncrustado
     Catch ex As Exception
+      pFormularioIncrustado = Nothing
       pActualizarDatosUltimoFormulario(pFormularioIncrustado)
       TrataError(ex, "ActualizaFormularioIncrustado")
       Return Nothing
