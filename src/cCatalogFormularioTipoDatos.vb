@@ -338,7 +338,7 @@ Imports _Comunes
   ''' ("abc","3") gives SinAsingnar.
   ''' </summary>
   Public Shared Function str2eTipoCampoformulario(ByVal valor As String, ByVal TipoControl As String) As eTipoCampoformulario
-    If IsNumeric(valor) And IsNumeric(TipoControl) Then
+    If IsNumeric(valor) Then
       Return int2eTipoCampoformulario(Val(valor), TipoControl)
     End If
     Return eTipoCampoformulario.SinAsingnar
@@ -909,7 +909,7 @@ Imports _Comunes
     Cadena = Cadena.Replace(vbCrLf, " ")
     Cadena = Cadena.Replace(vbTab, " ")
     Cadena = Cadena.Replace(vbCr, " ")
-    Cadena = Cadena.Replace(vbCrLf, " ")
+    Cadena = Cadena.Replace(vbLf, " ")
     Cadena = Cadena.Trim
     Cadena = Cadena.Replace("  ", " ")
     Return Cadena
@@ -1109,7 +1109,7 @@ Imports _Comunes
         Return IdNewCombo
 
       End If
-      Return False
+      Return String.Empty
 
     Catch ex As Exception
       Call Me.TrataError(ex, "AniadirValorCombo")
@@ -1457,8 +1457,8 @@ Imports _Comunes
         Dim Valor As String = PA.CampoSiExiste("VALOR", String.Empty)
         ' SQL and TPSQL are optional columns. A missing or null SQL gives "", and a missing or
         ' null TPSQL gives 1.
-        Dim ExpSQL As String = IIf(PA.ExisteCampo("SQL"), IIf(PA.CampoIsNull("SQL"), String.Empty, PA.Campo("SQL")), String.Empty)
-        Dim TipoSql As Integer = IIf(PA.ExisteCampo("TPSQL"), IIf(PA.CampoIsNull("TPSQL"), 1, PA.CampoNum("TPSQL")), 1)
+        Dim ExpSQL As String = If(PA.ExisteCampo("SQL"), If(PA.CampoIsNull("SQL"), String.Empty, PA.Campo("SQL").ToString), String.Empty)
+        Dim TipoSql As Integer = If(PA.ExisteCampo("TPSQL"), If(PA.CampoIsNull("TPSQL"), 1, PA.CampoNum("TPSQL")), 1)
         PropiedadesAvanzadas.Add(Nombre) = New cPropiedadAvanzada(Nombre, Valor, ExpSQL, TipoSql)
         PA.MoveNext()
       Loop
