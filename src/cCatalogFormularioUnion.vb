@@ -64,6 +64,7 @@ Public Class cCatalogFormularioUnion
     Try
       If sel.EOF Then Return False
 
+      pId = sel.Campo("ID").ToString
 
       CatalogFormularioDesignerTablaAnexaPrincipal = sel.Campo("CatalogFormularioDesignerTablaAnexaPrincipal").ToString
       CatalogFormularioDesignerTablaAnexaSecundario = sel.Campo("CatalogFormularioDesignerTablaAnexaSecundario").ToString
@@ -128,9 +129,11 @@ Public Class cCatalogFormularioUnion
 
 
       ' With no matching designer row both values stay Nothing.
-      If sel.EOF Then Return
-      pNBTablaUnion = sel.Campo("Tablaanexa").ToString
-      pNBCampoIDUnion = sel.Campo("NbCampoId").ToString
+      If Not sel.EOF Then
+        pNBTablaUnion = sel.Campo("Tablaanexa").ToString
+        pNBCampoIDUnion = sel.Campo("NbCampoId").ToString
+      End If
+      sel.Close()
 
     Catch ex As Exception
       TrataError(ex, "pGetTablaUnion")
