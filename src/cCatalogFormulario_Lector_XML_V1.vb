@@ -77,7 +77,10 @@ Public Class cCatalogFormulario_Lector_XML_V1
         Try
 
             Dim AuSelect As cSelect_ = BaseDatos.Select_AllColumnsXId(Me.MiCom.DataModel.CATALOGFORMULARIODESIGNERTABLAANEXA, -1, "CATALOGFORMULARIODESIGNER", aNombre.Trim, cQueryGen.eTipoDato.TextNoUnicode, -1, CDebugItem.eTipoCodigo.SistemaReservado, DbgInfo("ObtenerElXMLDeTablaAnexa", aNombre))
-            If AuSelect.EOF Then Return Nothing
+            If AuSelect.EOF Then
+                AuSelect.Close()
+                Return Nothing
+            End If
             ' A missing EsquemaXML column gives an empty string; LoadXml then throws, and the
             ' catch returns Nothing.
             MiFormulario.MiXML = AuSelect.CampoSiExiste("EsquemaXML", String.Empty).ToString
@@ -288,7 +291,7 @@ Public Class cCatalogFormulario_Lector_XML_V1
                     ' An id containing "__" is skipped unless it starts with "_".
                     If Not (Id.Contains("__") And Id.Substring(0, 1) <> "_") Then
                         Dim auCampo As cCatalogProcesoCampo = Me.CargarCampoDelFormulario_XMLV1(n, Tipo)
-                        If ColTipos.Contains(auCampo.TipoCampoId) Then
+                        If auCampo IsNot Nothing AndAlso ColTipos.Contains(auCampo.TipoCampoId) Then
                             Dim autipos As New cCatalogFormularioTipoDatos(MiFormulario)
                             auCampo.LoadTipoDatosXXMLV1(CType(ColTipos.Item(auCampo.TipoCampoId), System.Xml.XmlNode))
                         End If
@@ -809,7 +812,7 @@ Public Class cCatalogFormulario_Lector_XML_V1
                     ' Only design elements with Visible_En_columna take part in the ordering.
                     If Elto.Visible_En_columna = True Then
                         Dim Anadida As Boolean = False
-                        Dim aux As Integer = 0
+                        Dim aux As Integer = 1
 
                         For Each CajaCampoA As Object In Auparte
                             Dim CajaCampo As cCatalogProcesoCampo
@@ -827,7 +830,7 @@ Public Class cCatalogFormulario_Lector_XML_V1
                                 If Elto.Top < CajaCampo.Y Then
                                     If Not Auparte.Contains(Elto.Id) Then Auparte.Add(Elto, Elto.Id, , aux)
                                     Anadida = True : Exit For
-                                ElseIf Elto.Top = (CajaCampo.Y) And Elto.Left > (CajaCampo.X) Then
+                                ElseIf Elto.Top = (CajaCampo.Y) And Elto.Left < (CajaCampo.X) Then
                                     If Not Auparte.Contains(Elto.Id) Then Auparte.Add(Elto, Elto.Id, , aux)
                                     Anadida = True : Exit For
                                 End If
