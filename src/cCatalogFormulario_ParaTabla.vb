@@ -126,7 +126,7 @@ Public Class cCatalogFormulario_ParaTabla
             ' from a known ID. A union-only load never changes the ID.
             If Not CargarSoloLosCamposDeLaUnion Then
                 'Cargo el ID que en esta sobrecarga, se determina por la carga de datos (y no al reves como el resto de formularios)
-                Dim aIdRegistroDatos As String = SelDatos.CampoSiExiste(Me.NbCampoID, Nothing).ToString
+                Dim aIdRegistroDatos As String = Convert.ToString(SelDatos.CampoSiExiste(Me.NbCampoID, Nothing))
                 ' An empty ID in the row, or one equal to the current ID, leaves
                 ' IdRegistroDatos as it was.
                 If aIdRegistroDatos <> "" And aIdRegistroDatos <> IdRegistroDatos Then
@@ -259,7 +259,7 @@ Public Class cCatalogFormulario_ParaTabla
 
                 .pCamposTipoFormulario = Nothing
                 .pTablaDatos = Me.pTablaDatos
-                .pNbTablaOriginal = Me.pTablaDatos
+                .pNbTablaOriginal = Me.pNbTablaOriginal
                 .IdRegistroDatos = Me.IdRegistroDatos
                 .pSinRegistroDeDatos = Me.pSinRegistroDeDatos
                 .IdRegistroDatosPadre = Me.IdRegistroDatosPadre
@@ -450,7 +450,7 @@ Public Class cCatalogFormulario_ParaTabla
                 For Each Ocpc As cCatalogProcesoCampo In Tab.Campos
                     If Clonado.pCamposFormulario.Contains(Ocpc.Nombre) Then
                         TabClon.Campos.Add((Clonado.pCamposFormulario.Item(Ocpc.Nombre)), Ocpc.Nombre)
-                        Ocpc.MiTabBloqueContenedor = Tab
+                        CType(Clonado.pCamposFormulario.Item(Ocpc.Nombre), cCatalogProcesoCampo).MiTabBloqueContenedor = TabClon
                     End If
                 Next
                 ' Tabs are keyed by Id. Two tabs with the same Id make Add throw, and Clonar
