@@ -43,6 +43,7 @@ Public Class cCatalogPro
 
       Q.Columnas.Add(New cQueryGen.cExpCol("value"))
       Q.Columnas.Add(New cQueryGen.cExpCol("nombre"))
+      Q.Columnas.Add(New cQueryGen.cExpCol("tipo"))
 
       Q.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpCol("tipo"), cQueryGen.eTipoCond.Igual, Q.AddParam(pTipo)))
       ' The nombre column is wrapped in cExpColToLower, so Nombre must be in the case that
@@ -51,8 +52,9 @@ Public Class cCatalogPro
 
       Dim s As cSelect_ = Q.Build_And_Execute_Select
       ' Only the first matching row is read. Further rows are ignored.
-      LoadXRow(s)
+      Dim r As Boolean = LoadXRow(s)
       s.Close()
+      Return r
     Catch ex As Exception
       script = String.Empty
       Return False
@@ -81,6 +83,7 @@ Public Class cCatalogPro
         s.MoveNext()
       End While
       s.Close()
+      Return True
     Catch ex As Exception
       script = String.Empty
       Return False
@@ -90,7 +93,12 @@ Public Class cCatalogPro
   Public Function LoadXNombre() As Boolean
     Try
       script = String.Empty
-      Return LoadXRow(BaseDatos.Select_AllColumnsXId("CATALOGPRO", -1, "NOMBRE", Nombre, cQueryGen.eTipoDato.Str, -1, CDebugItem.eTipoCodigo.cCatalogPro, DbgInfo("LoadXNombre", Nombre)))
+      Dim s As cSelect_ = BaseDatos.Select_AllColumnsXId("CATALOGPRO", -1, "NOMBRE", Nombre, cQueryGen.eTipoDato.Str, -1, CDebugItem.eTipoCodigo.cCatalogPro, DbgInfo("LoadXNombre", Nombre))
+      Try
+        Return LoadXRow(s)
+      Finally
+        s.Close()
+      End Try
     Catch ex As Exception
       TrataError(ex, "LoadXNombre", "", False)
     End Try
