@@ -595,6 +595,7 @@ Public Class cCatalogProceso
             qrExtraccion.DbgTipo = eTipoCodigo.tCDChistoria_22
             qrExtraccion.DbgInfo = DbgInfo("pCargarDatosDelProceso", pId)
             Dim SqlSel As cSelect_ = qrExtraccion.Build_And_Execute_Select()
+            Try
             While Not SqlSel.EOF
                 Dim a_CampoName As String = SqlSel.Campo("Campo").ToString.ToLower
                 If Not pDatosProceso.Contains(a_CampoName) Then
@@ -619,6 +620,9 @@ Public Class cCatalogProceso
                 End If
                 SqlSel.MoveNext()
             End While
+            Finally
+                SqlSel.Close()
+            End Try
         Catch ex As Exception
             TrataError(ex, "pCargarDatosDelProceso")
         End Try
@@ -680,7 +684,10 @@ Public Class cCatalogProceso
             Dim SqlSel As cSelect_ = Qr.Build_And_Execute_Select()
             ' An empty result still leaves pFormularios as an empty collection and reports
             ' success.
-            If SqlSel.EOF Then Return True
+            If SqlSel.EOF Then
+                SqlSel.Close()
+                Return True
+            End If
             While Not SqlSel.EOF
                 a_Campo = SqlSel.Campo("CatalogFormularioDesigner").ToString
                 If Not pFormularios.Contains(a_Campo) Then
@@ -759,6 +766,7 @@ Public Class cCatalogProceso
                 End If
                 SqlSel.MoveNext()
             End While
+            SqlSel.Close()
 
             Return True
         Catch ex As Exception
