@@ -102,6 +102,10 @@ Public Class cCatalogProcesoCampo_Archivo
     If LongitudMaxima > 0 Then Subtipito &= LongitudMaxima
 
     If cUtilCadena.IsNotNull(Me.ListaPermitidos) Then Subtipito &= "|" & Me.ListaPermitidos
+    If FirmaElectronica Then
+      If cUtilCadena.IsNull(Me.ListaPermitidos) Then Subtipito &= "|"
+      Subtipito &= "|1"
+    End If
     Return Subtipito
 
   End Function
@@ -242,6 +246,7 @@ Public Class cCatalogProcesoCampo_Archivo
   End Function
 
   Public Function CargarFichero(ByVal mystream As System.IO.Stream, ByVal nbfile As String, ByVal Extension As String, ByVal tamfile As Long, ByRef mensaje As String) As String
+    Dim closeAfterServe As Boolean = False
 
     Try
       If ComprobarPropiedadesFichero(nbfile, Extension, tamfile, mensaje) = False Then Return String.Empty
@@ -261,17 +266,20 @@ Public Class cCatalogProcesoCampo_Archivo
 
       ' Needs a stream that reports Length and Position; it copies until the position reaches
       ' the length.
-      While (mystream.Position < mystream.Length)
+      Try
+        While (mystream.Position < mystream.Length)
 
-        Dim bytes(chunksize) As Byte
-        Dim readbytes As Integer = mystream.Read(bytes, 0, chunksize)
-        ' Only the bytes actually read are written, so a short final read adds no padding.
-        myfile.Write(bytes, 0, readbytes)
-      End While
+          Dim bytes(chunksize) As Byte
+          Dim readbytes As Integer = mystream.Read(bytes, 0, chunksize)
+          ' Only the bytes actually read are written, so a short final read adds no padding.
+          myfile.Write(bytes, 0, readbytes)
+        End While
 
-      myfile.Flush()
-      myfile.Close()
-      myfile.Dispose()
+        myfile.Flush()
+      Finally
+        myfile.Close()
+        myfile.Dispose()
+      End Try
 
      
       ' Until saved, the data item keeps the temporary path; ObjValor and NombreFicheroTemporal
@@ -291,7 +299,7 @@ Public Class cCatalogProcesoCampo_Archivo
       ' The connection is reopened only if closed, and closed afterwards only if it was reopened
       ' here.
       If Me.Guardar_Automaticamente Or ForzarGuardadoAutomatico = True Then
-        Dim closeAfterServe As Boolean = False
+        closeAfterServe = False
 
         If BaseDatos.Estado = cBaseDatos.eEstado.Cerrado Then
           BaseDatos.ReAbrir()
@@ -326,8 +334,8 @@ Public Class cCatalogProcesoCampo_Archivo
 
 
     Catch ex As Exception
-      ' Closes the connection on any error, even one the caller had opened.
-      BaseDatos.Cerrar()
+      ' Closes the connection on error only if it was reopened here.
+      If closeAfterServe Then BaseDatos.Cerrar()
       mensaje = "ERROR: " & ex.Message
 
     End Try
