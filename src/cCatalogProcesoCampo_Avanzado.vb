@@ -23,7 +23,7 @@ Public Class cCatalogProcesoCampo_Avanzado
 
       Dim VVSubtipo() As String = SubTipo.Split("|".ToCharArray)
       If VVSubtipo Is Nothing Then : Return False
-      ElseIf VVSubtipo.Length < 4 Then : Return True
+      ElseIf VVSubtipo.Length < 3 Then : Return True
       Else
         Dim v As String
         If VVSubtipo.Length > 2 Then
