@@ -494,7 +494,7 @@ Public Class cCalculo_ConFuncionesComoResultados
             Dim Evaluator As New cCalculoScriptEvaluator_Etiqueta_OnClick(MiCom, aFormulario, CP)
             Dim sMensaje As String = String.Empty
             Dim aResultadoScript As cCalcResultadoScript_ConFuncionesComoResultado = _
-                                Evaluator.EvaluaScript(aStrScript, sMensaje)
+                                Evaluator.EvaluaScript(aStrScript, aMensaje)
             If aResultadoScript Is Nothing Then
                 Return String.Empty
 
