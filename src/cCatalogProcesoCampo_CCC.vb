@@ -154,7 +154,9 @@ Public Class cCatalogProcesoCampo_CCCCorto
             If xAtrValor Is Nothing Then
                 Me.MiDatoProceso.ObjValor = Nothing
             Else
-                If Me.ValidarParaCampo(xAtrValor.Value, Me.UltimoError) Then
+                If cUtilCadena.IsNull(xAtrValor.Value) Then
+                    Me.MiDatoProceso.ObjValor = Nothing
+                ElseIf Me.ValidarParaCampo(xAtrValor.Value, Me.UltimoError) Then
                     ' Stored with the same 10-digit padding as ModificarDato, once validation has
                     ' passed.
                     Me.MiDatoProceso.ObjValor = ("0000000000").Substring(0, 10 - xAtrValor.Value.Length) & xAtrValor.Value
