@@ -209,6 +209,7 @@ Public Class cCatalogProcesoCampo_Combo
                     End If
                 Next
             End If
+            Return True
 
         Catch ex As Exception
             TrataError(ex, "ActualizaNodoXML")
@@ -540,8 +541,7 @@ Public Class cCatalogProcesoCampo_Combo
                     Else
                         ResultadoCalculoPadre.Resultado = "[@valmelor!notset]"
                     End If
-                    NivelREcursividad += 1
-                    Str.AppendLine(" " & Me.pCampoPadre.TostringJSAjax_ParaComboPadreHijo(Me, ValorPadre, ResultadoCalculoPadre, AjaxFunction, NivelREcursividad, MensajeDeErrorRepetido))
+                    Str.AppendLine(" " & Me.pCampoPadre.TostringJSAjax_ParaComboPadreHijo(Me, ValorPadre, ResultadoCalculoPadre, AjaxFunction, NivelREcursividad + 1, MensajeDeErrorRepetido))
                 End If
 
                 ' Only the field that started the cascade (level 0) uses the base output.
@@ -563,9 +563,9 @@ Public Class cCatalogProcesoCampo_Combo
 
                             retStr.Append("''")
                         Else
-                            ' Single quotes are doubled so the value stays inside its quoted
+                            ' The value is escaped so it stays inside its quoted
                             ' JavaScript literal.
-                            retStr.Append("'" & Valor_.Replace("'", "''") & "'")
+                            retStr.Append(cUtilCadena.Str2JavascriptParametro(CStr(Valor_), "'"))
                         End If
                     End If
                 Else
