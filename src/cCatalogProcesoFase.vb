@@ -258,7 +258,7 @@ Imports _Comunes.cUtilCadena
         Get
             Try
                 Dim InfoFormularioPrioritarioDeFase As cInfoFormularioDinamico = Nothing
-                If pInfoFormulariosDeLaFase Is Nothing Then
+                If pInfoFormulariosDeLaFase Is Nothing Or ForzarRefresco Then
                     Me.CargarformulariosDeLaFase()
                 End If
                 ' If loading left the field at Nothing, this access throws and the catch
@@ -316,9 +316,9 @@ Imports _Comunes.cUtilCadena
         End Try
     End Sub
     Protected Sub pCargarformularioDynamicoDeLaFase_XSQL()
+        Dim DSel As cSelect_ = Nothing
         Try
             Dim Sql As String
-            Dim DSel As cSelect_
             ' Variables in the SQL text are replaced from the current process agenda.
             ' MiProceso must be set, or the call throws and is reported.
             Sql = cUtilSustituirVariables.SustituirVariables(Me.MiCom, Me.DynaFormularioDesigner, Me.MiProceso.Agenda, String.Empty, Me.MiProceso.CatalogProceso, Nothing, [cDatoProceso].eModoSqlValue.SinAniadirComillas, True, True, True, 0)
@@ -356,6 +356,10 @@ Imports _Comunes.cUtilCadena
             Loop
         Catch ex As Exception
             Me.TrataError(ex, "pCargarformulariosDeLaFase_XSQL")
+        Finally
+            If Not DSel Is Nothing Then
+                DSel.Close()
+            End If
         End Try
     End Sub
     Protected Sub pCargarformularioDynamicoDeLaFase_XJScript()
@@ -448,12 +452,12 @@ Imports _Comunes.cUtilCadena
         Return LoadXId(aIdFase)
     End Function
     Public Function LoadXId(ByVal aIdFase As String) As Boolean
+        Dim Sel As cSelect_ = Nothing
         Try
             If cUtilCadena.IsNull(aIdFase) Then
                 Return False
             Else
                 Dim Q As cQueryGen
-                Dim Sel As cSelect_
                 Q = NewQueryGen()
                 Q.Table = MiCom.DataModel.WF_CATALOGFASE
                 ' A non-numeric id makes CInt throw, and the catch returns False. An empty id
@@ -473,6 +477,10 @@ Imports _Comunes.cUtilCadena
         Catch ex As Exception
             TrataError(ex, "Load:" & aIdFase)
             Return False
+        Finally
+            If Not Sel Is Nothing Then
+                Sel.Close()
+            End If
         End Try
     End Function
     ''' <summary>
@@ -495,7 +503,7 @@ Imports _Comunes.cUtilCadena
         Dim CampoCatalogFormularioDesignerReadOnly As String = MiCom.DataModel.WF_CATALOGFASE_COL_Catalogformulariodesignerreadonly
         ' When the data model reports the column as missing, the literal full column name is
         ' used.
-        If Not MiCom.DataModel.Existe(MiCom.DataModel.WF_CATALOGRESPUESTA, CampoCatalogFormularioDesignerReadOnly) Then
+        If Not MiCom.DataModel.Existe(MiCom.DataModel.WF_CATALOGFASE, CampoCatalogFormularioDesignerReadOnly) Then
             CampoCatalogFormularioDesignerReadOnly = "CATALOGFORMULARIODESIGNERREADONLY"
         End If
         ' Booleans are stored as 1 or 0.
@@ -757,7 +765,7 @@ Imports _Comunes.cUtilCadena
                 ' catch returns 0.
                 Dim PAgenda As New cQueryGen.cParam("PAG", CInt(MiProceso.AgendaId), cQueryGen.eTipoDato.Entero)
                 Dim PFase As New cQueryGen.cParam("PFS", CInt(Me.pId), cQueryGen.eTipoDato.Entero)
-                Dim PRespuesta As New cQueryGen.cParam("PRS", CInt(Me.pCatalogProcesoId), cQueryGen.eTipoDato.Entero)
+                Dim PRespuesta As New cQueryGen.cParam("PRS", CInt(MiProceso.AgendaId), cQueryGen.eTipoDato.Entero)
                 Dim PContrato As New cQueryGen.cParam("PCR", "-1", cQueryGen.eTipoDato.Entero)
                 MQ.Parameters.Add(PAgenda)
                 MQ.Parameters.Add(PFase)
@@ -830,6 +838,7 @@ Imports _Comunes.cUtilCadena
     End Function
     Public Shared Function FasesXProceso(ByRef aCom As cComunArea, ByRef aCatalogProceso As cCatalogProceso) As Collection
         FasesXProceso = Nothing
+        Dim DSel As cSelect_ = Nothing
         Try
             Dim catalogFase As cCatalogProcesoFase
             FasesXProceso = New Collection
@@ -841,7 +850,7 @@ Imports _Comunes.cUtilCadena
             Q.OrderBy = cQueryGen._Str2ListOfColumns("NIVEL,ID")
             Q.DbgTipo = CDebugItem.eTipoCodigo.Select
             Q.DbgInfo = "cCatalogProceso|FasesXProceso(CatalogProceso=" & aCatalogProceso.Id & ")"
-            Dim DSel As cSelect_ = Q.Build_And_Execute_Select
+            DSel = Q.Build_And_Execute_Select
             Do While Not DSel.EOF
                 catalogFase = New cCatalogProcesoFase(aCom)
                 If catalogFase.LoadXRow(DSel) Then
@@ -857,6 +866,10 @@ Imports _Comunes.cUtilCadena
             ' Any error returns Nothing, not a partial collection.
             cClaseBase.TrataErrorSTATIC(ex, aCom, "FasesXProceso", False)
             Return Nothing
+        Finally
+            If Not DSel Is Nothing Then
+                DSel.Close()
+            End If
         End Try
     End Function
     Protected pDatosComparacion As Collection = Nothing
@@ -867,6 +880,7 @@ Imports _Comunes.cUtilCadena
     Public ancho As Integer = 0
     ReadOnly Property DatosComparacion() As Collection
         Get
+            Dim Sel As cSelect_ = Nothing
             Try
                 ' Recomputed on every read. The previous result is dropped first, so a failed
                 ' read leaves the field at Nothing.
@@ -890,7 +904,7 @@ Imports _Comunes.cUtilCadena
                 Q.WhereCondition.Condiciones.Add(New cQueryGen.cCond("AGENDA", cQueryGen.eTipoCond.Equal, Q.AddParam(New cQueryGen.cParam("PIDAG", CInt(IDAGCP), cQueryGen.eTipoDato.Entero))))
                 Q.DbgTipo = CDebugItem.eTipoCodigo.Select
                 Q.DbgInfo = DbgInfo("DatosComparacion", "Agenda=" & IDAGCP)
-                Dim Sel As cSelect_ = Q.Build_And_Execute_Select
+                Sel = Q.Build_And_Execute_Select
                 If Sel.EOF Then
                     Return Nothing
                 Else
@@ -907,9 +921,13 @@ Imports _Comunes.cUtilCadena
                     Return pDatosComparacion
                 End If
             Catch ex As Exception
-                ' Errors are swallowed without TrataError, so a failure looks the same as
-                ' having no data.
+                ' Errors are reported; TrataError throws them on to the caller.
+                TrataError(ex, "DatosComparacion")
                 Return Nothing
+            Finally
+                If Not Sel Is Nothing Then
+                    Sel.Close()
+                End If
             End Try
         End Get
     End Property
