@@ -297,7 +297,7 @@ Partial Public Class cCatalogProcesoRespuesta
                         pIdFaseDynaDestino = "."
                         Return Nothing
                     End If
-                    pIdFaseDynaDestino = CStr(IIf(CDbl(Result.nextPhaseId) <= 0, pIdFaseDynaDestino, Result.nextPhaseId))
+                    pIdFaseDynaDestino = CStr(IIf(CDbl(Result.nextPhaseId) <= 0, ".", Result.nextPhaseId))
                 Else
                     Dim MiAgenda As cAgenda = MiProceso.Agenda
                     Dim MiCatalogo As cCatalogProceso = MiProceso.CatalogProceso
@@ -674,6 +674,8 @@ Partial Public Class cCatalogProcesoRespuesta
                     Sel.MoveNext()
                 End While
             Catch exSel As Exception
+                pInfoFormulariosDinamicosDeLaBifurcacion = Nothing
+                TrataError(exSel, "pCargarformularioDynamicoDeLaFase_XSQL")
                 Exit Sub
             End Try
         Catch ex As Exception
