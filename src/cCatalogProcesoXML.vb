@@ -23,7 +23,7 @@ Imports _Comunes.cUtilidades
             Return New cQueryGen.cParam2Insert_Expr(New cQueryGen.cExpNull, NbColumn)
          End If
          ' Booleans are written as integer 1/0, so the column only ever receives 0, 1 or NULL.
-         Return New cQueryGen.cParam2Insert(String.Empty, IIf(ObjValor, 1, 0), cQueryGen.eTipoDato.NumericoEntero, NbColumn)
+         Return New cQueryGen.cParam2Insert(String.Empty, IIf(pObj2Boolean(ObjValor), 1, 0), cQueryGen.eTipoDato.NumericoEntero, NbColumn)
       End Get
    End Property
 
@@ -38,7 +38,7 @@ Imports _Comunes.cUtilidades
          If ObjValor Is System.DBNull.Value Or IsNothing(ObjValor) Then
             Return "NULL"
          End If
-         Return IIf(ObjValor, "1", "0")
+         Return IIf(pObj2Boolean(ObjValor), "1", "0")
       End Get
    End Property
 
@@ -46,7 +46,7 @@ Imports _Comunes.cUtilidades
       Get
          If ObjValor Is System.DBNull.Value Or IsNothing(ObjValor) Then _
                  Return String.Empty
-         Return IIf(ObjValor, "1", "0")
+         Return IIf(pObj2Boolean(ObjValor), "1", "0")
       End Get
    End Property
 
@@ -60,7 +60,7 @@ Imports _Comunes.cUtilidades
       Get
          ' Null reads as False here, while IsNull still reports it as empty.
          If ObjValor Is System.DBNull.Value Or IsNothing(ObjValor) Then Return False
-         Return CBool(ObjValor)
+         Return pObj2Boolean(ObjValor)
       End Get
    End Property
 
@@ -92,7 +92,7 @@ Imports _Comunes.cUtilidades
             Return True
          End If
       End If
-      Return CBool(ObjValor)
+      Return CBool(Obj)
    End Function
 
    ''' <summary>
@@ -136,11 +136,11 @@ Imports _Comunes.cUtilidades
 
    ''' <summary>
    ''' Orders True above False: only True compared with False/null gives True. When both sides
-   ''' are Nothing this returns True, as in SoyIgualQue.
+   ''' are Nothing this returns False, as they are equal.
    ''' </summary>
    Public Overrides Function SoyMayorQue(ByVal Obj As Object) As Boolean
       If IsNothing(Obj) And IsNothing(ObjValor) Then
-         Return True
+         Return False
       ElseIf TypeOf Obj Is cDatoProceso Then
          Return SoyMayorQue(CType(Obj, cDatoProceso).ObjValor)
       End If
@@ -156,7 +156,7 @@ Imports _Comunes.cUtilidades
    ''' </summary>
    Public Overrides Function SoyMenorQue(ByVal Obj As Object) As Boolean
       If IsNothing(Obj) And IsNothing(ObjValor) Then
-         Return True
+         Return False
       ElseIf TypeOf Obj Is cDatoProceso Then
          Return SoyMenorQue(CType(Obj, cDatoProceso).ObjValor)
       End If
@@ -250,10 +250,10 @@ End Class
             ' early. Change is still checked against the previous key.
             If TypeOf (value) Is String Then
                If DirectCast(value, String).ToLower.Trim = "null" Then
-                  If pObj2Compare(value) <> SQLprevio Then Marcar_HaCambiado()
+                  If String.Empty <> SQLprevio Then Marcar_HaCambiado()
                   Exit Property
                ElseIf DirectCast(value, String).Trim = String.Empty Then
-                  If pObj2Compare(value) <> SQLprevio Then Marcar_HaCambiado()
+                  If String.Empty <> SQLprevio Then Marcar_HaCambiado()
                   Exit Property
                End If
             End If
@@ -309,9 +309,9 @@ End Class
                                     New cQueryGen.cExpCol("ID", , Alias_TB)))
       ' Builds NOMBRE & ' ' & APELLIDOS, with ISNULL applied to each part.
       Dim ExpF As New cQueryGen.cExpFuncion("&")
-      ExpF.ParametrosDeFuncion.Add(New cQueryGen.cExpFuncion("ISNULL", Alias_TB & ".NOMBRE"))
+      ExpF.ParametrosDeFuncion.Add(New cQueryGen.cExpFuncion("ISNULL", New Object() {Alias_TB & ".NOMBRE", "''"}))
       ExpF.ParametrosDeFuncion.Add(New cQueryGen.cExp("' '"))
-      ExpF.ParametrosDeFuncion.Add(New cQueryGen.cExpFuncion("ISNULL", Alias_TB & ".APELLIDOS"))
+      ExpF.ParametrosDeFuncion.Add(New cQueryGen.cExpFuncion("ISNULL", New Object() {Alias_TB & ".APELLIDOS", "''"}))
       ExpF.AliasAs = aAliasAs
       Return Q.AddColumna(ExpF)
    End Function
@@ -419,10 +419,10 @@ End Class
             pObjValor = Nothing
             If TypeOf (value) Is String Then
                If DirectCast(value, String).ToLower.Trim = "null" Then
-                  If pObj2Compare(value) <> SQLprevio Then Marcar_HaCambiado()
+                  If String.Empty <> SQLprevio Then Marcar_HaCambiado()
                   Exit Property
                ElseIf DirectCast(value, String).Trim = String.Empty Then
-                  If pObj2Compare(value) <> SQLprevio Then Marcar_HaCambiado()
+                  If String.Empty <> SQLprevio Then Marcar_HaCambiado()
                   Exit Property
                End If
             End If
