@@ -130,6 +130,7 @@ End Class
             Dim s As String = String.Empty
             Dim B As cContratoRolInfo
             Dim ss As String = String.Empty
+            If pContratosRol Is Nothing Then Return s
             For Each B In pContratosRol
                 s = s & ss & B.IdContrato
                 ss = ","
