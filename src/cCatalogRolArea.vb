@@ -36,11 +36,15 @@ Public Class cCatalogRolArea
 
             Dim aMiSelect As _Comunes.cSelect_ = mSeleccion.Build_And_Execute_Select()
 
+            Try
             While Not aMiSelect.EOF
                 ' Each contract is added with weight 1, not the role's Peso.
                 Me.AddContrato(aMiSelect.Campo("ID").ToString, 1)
                 aMiSelect.MoveNext()
             End While
+            Finally
+                aMiSelect.Close()
+            End Try
 
         Catch ex As Exception
             ' On failure the role has no contract collection at all, rather than an empty one.
