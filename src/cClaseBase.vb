@@ -81,7 +81,7 @@ Imports _Comunes
         End If
         ' The log always gets the full text from ToString(True), while the stored text follows
         ' ModoMensajeErrorAvanzado.
-        Me.pUltimoError = aAlvavexEx.ToString(aCom.ModoMensajeErrorAvanzado)
+        Me.pUltimoError = aAlvavexEx.ToString(If(aCom IsNot Nothing, aCom.ModoMensajeErrorAvanzado, True))
         If Not OmitirExcepcion Then
             Throw aAlvavexEx
 
@@ -118,8 +118,9 @@ Imports _Comunes
     End Function
     Public Function DbgInfo(ByVal Fname As String, ByVal ParamArray aParamValues() As Object) As String
         If aParamValues Is Nothing Then Return DbgInfo(Fname)
-        Dim res As String = DbgInfo(Fname)
+        Dim res As String = DbgInfo(Fname) & "("
         For i As Integer = 0 To aParamValues.Length - 1
+            If i > 0 Then res &= ","
             res &= NDbgInfoAux(aParamValues(i))
         Next
         Return res & ")"
