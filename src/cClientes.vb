@@ -8,9 +8,12 @@ Imports _Comunes.cUtilCadena
 <Serializable()> Public Class cClientes
     Inherits cClaseBase
     Private Shared UltContrato As Long = 0
+    Private Shared UltQuery As String = String.Empty
+    Private Shared UltSoloFavoritos As Boolean = False
+    Private Shared ReadOnly CacheLock As New Object
 
     ''' <summary>
-    ''' Holds the last built list; the generated-query path adds to it and never clears it.
+    ''' Holds the last list built by the procedure path.
     ''' </summary>
     Private Shared UltClientesDisponibles As New Collection
 
@@ -32,15 +35,16 @@ Imports _Comunes.cUtilCadena
     Private Shared Function pOLD_STYLE_ListaClientesDisponibles(ByRef BD As _Comunes.cbasedatos, ByVal pAgeContratoID As Long, ByVal SoloFavoritos As Boolean, _
                                                     Optional ByVal ForzarRefresco As Boolean = True, Optional ByVal Top As Integer = 0, Optional ByVal Query As String = "") As Collection
         Try
+            SyncLock CacheLock
             Dim sel As New _Comunes.cSelect_
             Dim rs As String = String.Empty
             ' Contract 0 gets a new empty collection and leaves the cache as it is.
             If pAgeContratoID = 0 Then
                 Return New Collection
             End If
-            ' A cached list is reused only when the contract matches and ForzarRefresco is False.
-            ' It then holds the results of the call that built it.
-            If (UltContrato <> pAgeContratoID) Or (ForzarRefresco) Then
+            ' A cached list is reused only when the contract, query and favourites flag match and
+            ' ForzarRefresco is False. It then holds the results of the call that built it.
+            If (UltContrato <> pAgeContratoID) Or (ForzarRefresco) Or (UltQuery <> Query) Or (UltSoloFavoritos <> SoloFavoritos) Then
                 Dim mstrClienteName As String
 
                 Dim ID As Long
@@ -101,6 +105,8 @@ Imports _Comunes.cUtilCadena
                 End If
                 sel.Close()
                 UltContrato = pAgeContratoID
+                UltQuery = Query
+                UltSoloFavoritos = SoloFavoritos
                 UltClientesDisponibles = New Collection
                 Dim c As Integer = 0
                 Dim qcriteria As String = "*"
@@ -133,6 +139,7 @@ Imports _Comunes.cUtilCadena
                 Loop
             End If
             Return UltClientesDisponibles
+            End SyncLock
         Catch ex As Exception
             ' Any failure returns Nothing rather than an empty collection.
             Return Nothing
@@ -155,25 +162,27 @@ Imports _Comunes.cUtilCadena
                 If IsNumeric(Query) Then
                     ' With a numeric query, the name test and the id test are joined with OR.
                     NewGen.WhereCondition.Booleancond = cQueryGen.eBooleanCond.orCond
-                    NewGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("ID=" & Query))
+                    NewGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("ID=" & CLng(Query)))
                 End If
             End If
             NewGen.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.CodigoProgramador
             NewGen.DbgInfo = "cClientes|pListaClientesDisponibles"
             Dim sel As _Comunes.cSelect_ = NewGen.Build_And_Execute_Select
+            Dim lista As New Collection
 
             Do While Not sel.EOF
                 Dim nCte As New cCliente(BD)
                 nCte.Id = sel.Campo("ID").ToString
                 nCte.RazonSocial = sel.Campo("RAZONSOCIAL").ToString
-                ' Rows build up across calls; an id already present is skipped so the key does not
+                ' An id already present is skipped so the key does not
                 ' clash.
-                If Not UltClientesDisponibles.Contains(nCte.Id) Then
-                    UltClientesDisponibles.Add(nCte, nCte.Id)
+                If Not lista.Contains(nCte.Id) Then
+                    lista.Add(nCte, nCte.Id)
                 End If
                 sel.MoveNext()
             Loop
-            Return UltClientesDisponibles
+            sel.Close()
+            Return lista
         Catch ex As Exception
             Return Nothing
         End Try
