@@ -578,7 +578,7 @@ Imports System.Collections.Specialized
         pOrganigramaEmpleados = Nothing
         pOrganigramaTipoDocumento = Nothing
         pDefProcesoAcciones = Nothing
-        pConexionesBaseDeDatos = Nothing
+        pConexionesBaseDeDatos = New cAdicionalDataBases(Me)
         Config = Nothing
         MisIconos = Nothing
         _MiMenuFacil = Nothing
@@ -944,8 +944,9 @@ Imports System.Collections.Specialized
     Public Config As cConfiguracion = Nothing
     Public MiLogger As cLoggerPlan = Nothing
     Public Function LeerOpciones() As Boolean
+        Dim rs As cSelect_ = Nothing
         Try
-            Dim rs As New cSelect_
+            rs = New cSelect_
             Dim Valor As String
             Dim Texto As String
             LeerOpciones = True
@@ -1035,8 +1036,10 @@ Imports System.Collections.Specialized
                 rs.MoveNext()
             End While
             rs.Close()
+            rs = Nothing
 
         Catch ex As Exception
+            If rs IsNot Nothing Then rs.Close()
             TrataError(ex, "LeerOpciones")
             LeerOpciones = False
 
@@ -1194,6 +1197,7 @@ Imports System.Collections.Specialized
             Next
 
             pSUPERADMINISTRADOR = Sel.Campo("SuperUsuario") = 1
+            Return True
 
         Catch ex As Exception
             TrataError(ex, "AsignarPermisos")
@@ -1837,7 +1841,7 @@ Imports System.Collections.Specialized
                     Return "dd/MM/" & AnnoYear
                 ElseIf shortdatePattern Like "M*d*y*" Then
                     Return "MM/dd/" & AnnoYear
-                ElseIf shortdatePattern Like "y*m*d" Then
+                ElseIf shortdatePattern Like "y*M*d" Then
                     Return AnnoYear & "/MM/dd"
                 End If
             End If
@@ -2004,7 +2008,7 @@ Imports System.Collections.Specialized
             End If
 
         Else
-            Return "ASPX_DISABLED"
+            Return 1
         End If
 
     End Function
@@ -2545,6 +2549,7 @@ Imports System.Collections.Specialized
                 rs.MoveNext()
 
             End While
+            rs.Close()
             ' The default zone is always present; when missing it is added after the query rows.
             Dim pxDefecto As cTimeZoneInfo = Me.TimeZoneXDefecto
             If pxDefecto IsNot Nothing Then
