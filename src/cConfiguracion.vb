@@ -36,6 +36,7 @@ Public Class cConfiguracion
                     End If
                 End If
             Next
+            Return True
         Catch ex As Exception
             Return False
         End Try
