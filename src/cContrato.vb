@@ -14,8 +14,9 @@ Public Class cContrato
     Public pArea As cArea = Nothing
 
     Public Function Load(ByRef BD As cBaseDatos, ByVal IDContrato As String) As Boolean
+        Dim qs As cSelect_ = Nothing
         Try
-            Dim qs As cSelect_ = BD.Select_AllColumnsXId("CONTRATO", , "ID", IDContrato, , , , Me.DbgInfo("Load", IDContrato))
+            qs = BD.Select_AllColumnsXId("CONTRATO", , "ID", IDContrato, , , , Me.DbgInfo("Load", IDContrato))
             If qs.EOF Then Return False
 
             Me.pId = IDContrato
@@ -29,6 +30,8 @@ Public Class cContrato
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            If qs IsNot Nothing Then qs.Close()
         End Try
 
     End Function
