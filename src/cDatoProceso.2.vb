@@ -265,7 +265,7 @@ Public Class cDatoProcesoNumeroDecimal
         End Try
     End Function
     Public Overloads Overrides Function SoyMayorQue(ByVal Obj As Object) As Boolean
-        If Obj Is Nothing And ObjValor Is Nothing Then Return True
+        If Obj Is Nothing And ObjValor Is Nothing Then Return False
         If TypeOf (Obj) Is cDatoProceso Then
             Return SoyMayorQue(CType(Obj, cDatoProceso).ObjValor)
         End If
@@ -279,7 +279,7 @@ Public Class cDatoProcesoNumeroDecimal
         End Try
     End Function
     Public Overloads Overrides Function SoyMenorQue(ByVal Obj As Object) As Boolean
-        If Obj Is Nothing And ObjValor Is Nothing Then Return True
+        If Obj Is Nothing And ObjValor Is Nothing Then Return False
         If TypeOf (Obj) Is cDatoProceso Then
             Return SoyMenorQue(CType(Obj, cDatoProceso).ObjValor)
         End If
@@ -379,8 +379,7 @@ Public Class cDatoProcesoNumeroEntero
     Public Overrides Function CreateColumn(ByVal MiTipoDato As cCatalogFormularioTipoDatos, ByVal MiTabla As String, ByVal noseusa As Integer, ByVal Null As Boolean) As Boolean
         Dim sDeclare As String = MiTipoDato.TipoSQL
         If cUtilCadena.IsNull(sDeclare) Then sDeclare = BaseDatos.Declare_INT_Column()
-        BaseDatos.AddColumn(Me.pMiFormulario.TablaDatos, fColumnName, sDeclare, Null)
-        Return True
+        Return BaseDatos.AddColumn(Me.pMiFormulario.TablaDatos, fColumnName, sDeclare, Null)
     End Function
 
     Protected Overloads Overrides Function pObj2Compare(ByVal Obj As Object) As String
@@ -432,10 +431,10 @@ Public Class cDatoProcesoProyecto
                 If TypeOf (Value) Is String Then
                     ' The text "null" (any case) and blank text both clear the project.
                     If CStr(Value).ToLower.Trim = "null" Then
-                        If Me.pObj2Compare(Value) <> vOldValorAComparar Then Marcar_HaCambiado()
+                        If String.Empty <> vOldValorAComparar Then Marcar_HaCambiado()
                         Exit Property
                     ElseIf CStr(Value).Trim = String.Empty Then
-                        If Me.pObj2Compare(Value) <> vOldValorAComparar Then Marcar_HaCambiado()
+                        If String.Empty <> vOldValorAComparar Then Marcar_HaCambiado()
                         Exit Property
                     End If
                 End If
@@ -449,6 +448,7 @@ Public Class cDatoProcesoProyecto
                             pIDProyectoValue = Value
                         Else
                             pObjValor = Nothing
+                            pIDProyectoValue = Value
                         End If
                     End If
                 End If
@@ -515,7 +515,6 @@ Public Class cDatoProcesoProyecto
         Return Obj.ToString
     End Function
     Public Overrides Function CreateColumn(ByVal MiTipoDato As cCatalogFormularioTipoDatos, ByVal MiTabla As String, ByVal noseusa As Integer, ByVal Null As Boolean) As Boolean
-        BaseDatos.AddColumn(Me.pMiFormulario.TablaDatos, fColumnName, BaseDatos.Declare_INT_Column, Null)
-        Return True
+        Return BaseDatos.AddColumn(Me.pMiFormulario.TablaDatos, fColumnName, BaseDatos.Declare_INT_Column, Null)
     End Function
 End Class
