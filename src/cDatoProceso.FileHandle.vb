@@ -182,6 +182,7 @@ Public Class cDatoProcesoArchivo_FileHandle
 
             Catch ex As Exception
                 ' This inner catch returns False without filling Mensaje.
+                fOut.Close()
                 TrataError(Error_1003, "SubirFichero")
                 Return False
             End Try
@@ -278,6 +279,7 @@ Public Class cDatoProcesoArchivo_FileHandle
                 fIn.Close()
 
             Catch ex As Exception
+                fIn.Close()
                 TrataError(Error_1003, "BajarFichero")
                 Return False
             End Try
@@ -377,10 +379,10 @@ Public Class cDatoProcesoArchivo_FileHandle
             ' ignoring case and surrounding spaces.
             If Not IsNull(Origen) And Not IsNull(Destino) And Origen.ToLower.Trim <> Destino.ToLower.Trim Then
 
-                In_ &= IIf(IsNull(In_), String.Empty, ",") & SQL(Origen)
-                ' The copy result is not checked, so the request is cleared whether or not the
-                ' copy succeeded.
-                CopiarFichero(Origen, Destino, Mensaje)
+                ' Only requests whose copy succeeded are cleared; failed ones stay pending.
+                If CopiarFichero(Origen, Destino, Mensaje) Then
+                    In_ &= IIf(IsNull(In_), String.Empty, ",") & SQL(Origen)
+                End If
 
             End If
 
