@@ -729,6 +729,16 @@ Imports _Comunes
       miclass = New cDatoProceso(MiCom, pTipo)
     ElseIf TypeOf Me Is cDatoProcesoCampoAvanzado Then
       miclass = New cDatoProceso(MiCom, pTipo)
+    ElseIf TypeOf Me Is cDatoProcesoContacto Then
+      miclass = New cDatoProcesoContacto(MiCom, pTipo)
+    ElseIf TypeOf Me Is cDatoProcesoCliente Then
+      miclass = New cDatoProcesoCliente(MiCom, pTipo)
+    ElseIf TypeOf Me Is cDatoProcesoDiagramaProceso Then
+      miclass = New cDatoProcesoDiagramaProceso(MiCom, pTipo)
+    ElseIf TypeOf Me Is cDatoProcesoEditorCodigo Then
+      miclass = New cDatoProcesoEditorCodigo(MiCom, pTipo)
+    Else
+      miclass = New cDatoProceso(MiCom, pTipo)
     End If
     'Copiamos los valores
     miclass.pObjValor = pObjValor
