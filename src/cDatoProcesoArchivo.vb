@@ -258,7 +258,7 @@ Public Class cDatoProcesoArchivo
                     Return D2.SubirFichero(Buffer, "NO_SE_USA", lastid)
 
                 Case Else
-                    Return BaseDatos.GuardarArchivo(Me.TablaDatos, Me.fColumnDatosName, " WHERE " & Me.NombreIdColumn & "=" & _Comunes.cUtilCadena.SQL(Me.IdRegistroDatos, Not IsNumeric(Me.IdRegistroDatos)), Buffer)
+                    i = BaseDatos.GuardarArchivo(Me.TablaDatos, Me.fColumnDatosName, " WHERE " & Me.NombreIdColumn & "=" & _Comunes.cUtilCadena.SQL(Me.IdRegistroDatos, Not IsNumeric(Me.IdRegistroDatos)), Buffer)
             End Select
 
             Me.Log("cDatoProcesoArchivo.Subirfichero.Buffer.Fin:" & MiMsg, "TRAZA")
@@ -279,6 +279,7 @@ Public Class cDatoProcesoArchivo
                 TrataError(MiCom.GetWord("¬No se ha podido cargar el archivo ") _
                    , "SubirFichero." & Nombre, "", False)
             End If
+            Return i
         Catch ex As Exception
             TrataError(ex, "SubirFichero")
             Return False
@@ -334,6 +335,7 @@ Public Class cDatoProcesoArchivo
             Else
                 pId = New cQueryGen.cParam("PIDVAL", CStr(Me.IdRegistroDatos), cQueryGen.eTipoDato.Str)
             End If
+            Q.Parameters.Add(pId)
 
             Q.WhereCondition.Condiciones.Add(New cQueryGen.cCond(Me.NombreIdColumn, cQueryGen.eTipoCond.Equal, pId))
 
@@ -374,7 +376,7 @@ Public Class cDatoProcesoArchivo
                     If ObjValor Is Nothing Then Return False
 
                     Dim pvar As String = ObjValor.ToString
-                    Dim D2 As New cDatoProcesoArchivo_FileHandle_V2_(MiCom, Me.TablaDatos, Me.fColumnDatosName, " WHERE " & Me.NombreIdColumn & "=" & Me.IdRegistroDatos _
+                    Dim D2 As New cDatoProcesoArchivo_FileHandle_V2_(MiCom, Me.TablaDatos, Me.fColumnDatosName, " WHERE " & Me.NombreIdColumn & "=" & _Comunes.cUtilCadena.SQL(Me.IdRegistroDatos, Not IsNumeric(Me.IdRegistroDatos)) _
                                                                     , Me.NombreIdColumn, Me.IdRegistroDatos, pvar)
 
                     Return D2.BajarFichero(Rutafichero, "NO_SE_USA", lastver)
@@ -385,7 +387,7 @@ Public Class cDatoProcesoArchivo
                     If ObjValor Is Nothing Then Return False
                     Dim pvar As String = ObjValor.ToString
 
-                    Dim D2 As New cDatoProcesoArchivo_FileHandle_DORNETECLivelink(MiCom, Me.TablaDatos, Me.fColumnDatosName, " WHERE " & Me.NombreIdColumn & "=" & Me.IdRegistroDatos _
+                    Dim D2 As New cDatoProcesoArchivo_FileHandle_DORNETECLivelink(MiCom, Me.TablaDatos, Me.fColumnDatosName, " WHERE " & Me.NombreIdColumn & "=" & _Comunes.cUtilCadena.SQL(Me.IdRegistroDatos, Not IsNumeric(Me.IdRegistroDatos)) _
                                                                     , Me.NombreIdColumn, Me.IdRegistroDatos, pvar)
 
                     Return D2.BajarFichero(Rutafichero, Me.IdentifDocumento, lastver)
@@ -447,8 +449,7 @@ Public Class cDatoProcesoArchivo
     Public ReadOnly Property fColumnDatosName() As String
         Get
             ' The default is the field column plus "DATOS", e.g. DOC gives DOCDATOS. The advanced
-            ' property file_datacolumnname overrides it. CreateColumn at 583 always creates the
-            ' "DATOS" name.
+            ' property file_datacolumnname overrides it. CreateColumn creates this same name.
             Dim Ret As String = Me.fColumnName & "DATOS"
             Dim mCampo As cCatalogProcesoCampo = Me.IntentaEncontrarElCampo
             If Not mCampo Is Nothing Then
@@ -660,7 +661,7 @@ Public Class cDatoProcesoArchivo
         ' The table comes from the form, not from Me.TablaDatos. AddColumn exceptions propagate,
         ' since nothing here catches them.
         BaseDatos.AddColumn(Me.pMiFormulario.TablaDatos, Me.fColumnName, s, Null)
-        BaseDatos.AddColumn(Me.pMiFormulario.TablaDatos, Me.fColumnName & "DATOS", BaseDatos.Declare_BINARY_Column, Null)
+        BaseDatos.AddColumn(Me.pMiFormulario.TablaDatos, Me.fColumnDatosName, BaseDatos.Declare_BINARY_Column, Null)
         Return True
     End Function
 End Class
