@@ -144,7 +144,7 @@ Public Class cDatoProcesoArchivo_FileHandle_V2_
       Return Salida
     Catch ex As Exception
       Me.TrataError(ex.Message, "pGetNewId", "")
-      Return False
+      Return String.Empty
     End Try
   End Function
 
@@ -261,7 +261,7 @@ Public Class cDatoProcesoArchivo_FileHandle_V2_
         Return False
       End If
 
-      Call Me.pSetIdentif(Mensaje)
+      If Not Me.pSetIdentif(Mensaje) Then Return False
 
       Inf = Nothing
       Return True
@@ -296,7 +296,7 @@ Public Class cDatoProcesoArchivo_FileHandle_V2_
         Return False
       End If
 
-      Call Me.pSetIdentif(Mensaje)
+      If Not Me.pSetIdentif(Mensaje) Then Return False
 
       Return True
     Catch ex As Exception
@@ -335,7 +335,7 @@ Public Class cDatoProcesoArchivo_FileHandle_V2_
       End If
       Iden = rutadestinodificheros & pNombreFicheroDestino
 
-      If EsNuevo = False And pNombreFicheroLeido.ToLower.Trim <> pNombreFicheroDestino.ToLower.Trim Then
+      If EsNuevo = False And Not EsDuplicado And pNombreFicheroLeido.ToLower.Trim <> pNombreFicheroDestino.ToLower.Trim Then
         Dim rutaSourceAnterior As String
         rutaSourceAnterior = Me.RutaBase.Trim & IIf(cUtilCadena.IsNull(pNombreDirectorioLeido), "", "\" & Me.pNombreDirectorioLeido)
         If rutaSourceAnterior.ToCharArray()(rutaSourceAnterior.Length - 1) <> "\" Then
