@@ -188,13 +188,13 @@ Public Class cDatoProcesoCampoAvanzado
     ''' </summary>
     Public ReadOnly Property Campos(Optional ByVal ForzarRefresco As Boolean = False) As Microsoft.VisualBasic.Collection
         Get
-            If pFormulario.CamposFormulario Is Nothing Or ForzarRefresco Then CargarEstructuraFormulario()
+            If pFormulario.CamposFormulario Is Nothing Or ForzarRefresco Then CargarEstructuraFormulario(True)
             Return pFormulario.CamposFormulario
         End Get
     End Property
     Public ReadOnly Property Datos(Optional ByVal ForzarRefresco As Boolean = False) As Microsoft.VisualBasic.Collection
         Get
-            If pFormulario.DatosFormulario Is Nothing Or ForzarRefresco Then CargarEstructuraFormulario()
+            If pFormulario.DatosFormulario Is Nothing Or ForzarRefresco Then CargarEstructuraFormulario(ForzarRefresco)
             Return pFormulario.DatosFormulario
         End Get
     End Property
