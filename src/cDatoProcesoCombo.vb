@@ -63,8 +63,8 @@ Public Class cDatoProcesoCombo
             Return pObjValor
         End Get
         Set(ByVal value As Object)
-            ' The old value is captured before assignment. The change check compares the incoming
-            ' value, so clearing a multiple field stores the default yet compares against Nothing.
+            ' The old value is captured before assignment. When clearing, the change check compares
+            ' the stored value, so a multiple field is compared by its default.
             Dim h = pObj2Compare(pObjValor)
             If value Is System.DBNull.Value OrElse value Is Nothing Then
                 ' Multiple runs first and refreshes DefValueMultiple before it is read. Nothing or
@@ -74,7 +74,7 @@ Public Class cDatoProcesoCombo
                 Else
                     pObjValor = Nothing
                 End If
-                If (pObj2Compare(value)) <> h Then Marcar_HaCambiado()
+                If (pObj2Compare(pObjValor)) <> h Then Marcar_HaCambiado()
             Else
                 ' " 5 " is stored as "5".
                 pObjValor = (value.ToString.Trim)
