@@ -102,7 +102,6 @@ Public Class cDatoProcesoComboAbierto
                     ' An empty Id means typed text, which is read from the Cadena attribute.
                     ' If Cadena is absent, the text is empty.
                     If cUtilCadena.IsNull(IdValor.Value) Then
-                        pHayUnValorEstablecido = True
                         pObjValor = CLAVEPARAVALORESTABLECIDO
                         cadenaValor = NL(0).Attributes(PROPERTY_CADENA)
                         If Not cadenaValor Is Nothing Then
@@ -110,6 +109,7 @@ Public Class cDatoProcesoComboAbierto
                         Else
                             ValorEstablecido = String.Empty
                         End If
+                        pHayUnValorEstablecido = True
                     Else
                         pObjValor = IdValor.Value
                         ValorEstablecido = String.Empty
