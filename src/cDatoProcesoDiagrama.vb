@@ -3,7 +3,7 @@ Imports cDiagrama
 
 ''' <summary>
 ''' Linked diagram value. It is stored as the diagram id in an INT column, and pIDDiagrama mirrors
-''' the id of the loaded diagram.
+''' the assigned diagram id, whether or not that diagram loads.
 ''' </summary>
 <Serializable()>
 Public Class cDatoProcesoDiagrama
@@ -41,10 +41,10 @@ Public Class cDatoProcesoDiagrama
                 If value Is DBNull.Value Then Exit Property
                 If TypeOf value Is String Then
                     If CType(value, String).ToLower.Trim = "null" Then
-                        If pObj2Compare(value) <> OrgCompare Then Marcar_HaCambiado()
+                        If String.Empty <> OrgCompare Then Marcar_HaCambiado()
                         Exit Property
                     ElseIf CType(value, String).Trim = String.Empty Then
-                        If pObj2Compare(value) <> OrgCompare Then Marcar_HaCambiado()
+                        If String.Empty <> OrgCompare Then Marcar_HaCambiado()
                         Exit Property
                     End If
 
@@ -60,6 +60,7 @@ Public Class cDatoProcesoDiagrama
                         pIDDiagrama = CType(pObjValor, cDiagrama).Id
                     Else
                         pObjValor = Nothing
+                        pIDDiagrama = CStr(value)
                     End If
                 End If
 
