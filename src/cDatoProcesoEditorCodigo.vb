@@ -30,7 +30,9 @@ Public Class cDatoProcesoEditorCodigo
 
     Public ReadOnly Property pTipoCodigo() As _Apunte.cCatalogProcesoCampo_EditorCodigo.eTipoCodigo
         Get
-            If pObjValor.ToString.ToLower.StartsWith("/*[type=jscript]*/") Then
+            If pObjValor Is Nothing Then
+                Return _Apunte.cCatalogProcesoCampo_EditorCodigo.eTipoCodigo.SQL
+            ElseIf pObjValor.ToString.ToLower.StartsWith("/*[type=jscript]*/") Then
                 Return _Apunte.cCatalogProcesoCampo_EditorCodigo.eTipoCodigo.JS
             ElseIf pObjValor.ToString.ToLower.StartsWith("/*[type=css]*/") Then
                 Return _Apunte.cCatalogProcesoCampo_EditorCodigo.eTipoCodigo.CSS
