@@ -69,10 +69,9 @@ Public Class cDatoProcesoFechaBase
             End If
 
             If IsNumeric(MiObj) Then
-                ' The length of the Long decides the type, so leading zeros are lost. For
-                ' example, "0930" becomes 930, which has 3 digits and falls through to
-                ' Date.MinValue.
-                Select Case CLng(MiObj).ToString.Length
+                ' The digit count decides the type. For a string it is taken from the
+                ' original text, so "0930" keeps 4 digits and is read as a time.
+                Select Case If(TypeOf Obj Is String, CStr(Obj).Trim.Length, CLng(MiObj).ToString.Length)
                     Case 4
                         Return pObj2Date(New cALVAVEXHora(CLng(MiObj)))
                     Case 8
@@ -108,9 +107,9 @@ Public Class cDatoProcesoFechaBase
         End If
     End Function
     Public Overrides Function SoyMayorQue(ByVal Obj As Object) As Boolean
-        ' Two Nothing values return True here, just as they do in SoyIgualQue and SoyMenorQue.
+        ' Two Nothing values are equal, so they return False here, as they do in SoyMenorQue.
         If Obj Is Nothing And ObjValor Is Nothing Then
-            Return True
+            Return False
         ElseIf TypeOf Obj Is cDatoProceso Then
             Return SoyMayorQue(DirectCast(Obj, cDatoProceso).ObjValor)
         Else
@@ -124,7 +123,7 @@ Public Class cDatoProcesoFechaBase
     End Function
     Public Overrides Function SoyMenorQue(ByVal Obj As Object) As Boolean
         If Obj Is Nothing And ObjValor Is Nothing Then
-            Return True
+            Return False
         ElseIf TypeOf Obj Is cDatoProceso Then
             Return SoyMenorQue(DirectCast(Obj, cDatoProceso).ObjValor)
         Else
