@@ -591,6 +591,7 @@ Public Class cDatoProcesoFormulario
 
             Catch ex As Exception
                 Mensaje = ex.Message
+                Resultado = False
 
                 BaseDatos.RollbackTransaction()
                 DatoFormulario.IdRegistroDatos = String.Empty
