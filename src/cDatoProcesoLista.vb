@@ -40,7 +40,7 @@ Public Class cDatoProcesoLista
         Dim Cadena As String = MiTipoDato.TipoSQL
 
         If cUtilCadena.IsNull(Cadena) Then
-            Cadena = BaseDatos.Declare_INT_Column()(255)
+            Cadena = BaseDatos.Declare_VARCHAR_Column(255)
         End If
 
         ' A CHAR type with no length gets 255. For example, "NVARCHAR" becomes "NVARCHAR(255)",
