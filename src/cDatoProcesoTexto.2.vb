@@ -46,6 +46,9 @@ Public Class cDatoProcesoTexto
             If LongitudMaxima > 0 AndAlso value IsNot Nothing AndAlso value.ToString.Length > LongitudMaxima Then
                 ' With a limit of 5, "abcdefg" is stored as "abcde".
                 pObjValor = value.ToString.Substring(0, LongitudMaxima)
+                If (MiCom.Habilitado("FORMATO_TEXTO_MAYUSCULAS") And pTipo = eTipoCampoformulario.Texto) _
+                    Or (MiCom.Habilitado("FORMATO_TEXTOLARGO_MAYUSCULAS") And pTipo = eTipoCampoformulario.TextoLargo) Then _
+                    pObjValor = pObjValor.ToString.ToUpper
                 If pObj2Compare(pObjValor) <> vCurrent Then Marcar_HaCambiado()
             Else
                 If value Is DBNull.Value Or value Is Nothing Then
@@ -144,9 +147,9 @@ Public Class cDatoProcesoTexto
     Public Overrides Function SoyMayorQue(ByVal Obj As Object) As Boolean
         Dim bol As Boolean
 
-        ' Two Nothing values also return True here, the same as in SoyIgualQue.
+        ' Two Nothing values are equal, so they return False here.
         If Obj Is Nothing And ObjValor Is Nothing Then
-            bol = True
+            bol = False
         ElseIf TypeOf Obj Is cDatoProceso Then
             bol = SoyMayorQue(DirectCast(Obj, cDatoProceso).ObjValor)
         Else
@@ -163,9 +166,9 @@ Public Class cDatoProcesoTexto
     Public Overrides Function SoyMenorQue(ByVal Obj As Object) As Boolean
         Dim bol As Boolean
 
-        ' Two Nothing values also return True here, the same as in SoyIgualQue.
+        ' Two Nothing values are equal, so they return False here.
         If Obj Is Nothing And ObjValor Is Nothing Then
-            bol = True
+            bol = False
         ElseIf TypeOf Obj Is cDatoProceso Then
             bol = SoyMenorQue(DirectCast(Obj, cDatoProceso).ObjValor)
         Else
