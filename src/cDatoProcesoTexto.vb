@@ -30,7 +30,7 @@ Public Class cDatoProcesoDiagramaProceso
                         Exit Property
                     End If
                 End If
-                If Me.pObj2Compare(Value) <> sInicial Then
+                If Me.pObj2Compare(Me.pObjValor) <> sInicial Then
                     Me.Marcar_HaCambiado()
                 End If
             Catch ex As Exception
@@ -62,14 +62,17 @@ Public Class cDatoProcesoDiagramaProceso
     End Function
 
     ''' <summary>
-    ''' The text goes out unquoted. When the field is empty, it is the SQL keyword NULL.
+    ''' The text goes out with inner quotes doubled, and quoted when Modo asks for quotes. When the
+    ''' field is empty, it is the SQL keyword NULL.
     ''' </summary>
     Public Overrides ReadOnly Property SQlValue(ByVal Modo As cDatoProceso.eModoSqlValue) As String
         Get
             If Me.pObjValor Is Nothing Then
                 Return "NULL"
+            ElseIf Modo = eModoSqlValue.AniadirComillas Then
+                Return "'" & Me.pObjValor.ToString.Replace("'", "''") & "'"
             Else
-                Return Me.pObjValor.ToString
+                Return Me.pObjValor.ToString.Replace("'", "''")
             End If
         End Get
     End Property
