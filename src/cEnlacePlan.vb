@@ -34,10 +34,10 @@
       ' IsNumeric but are outside Integer range still make CInt throw; the catch turns that into
       ' False.
       If Not IsNumeric(aId) Then Return False
-      pId = aId
       ' CInt normalises the id before querying, so "007" is looked up as "7".
       Dim Sel_ As _Comunes.cSelect_ = BaseDatos.Select_AllColumnsXId("ENLACEWEB", -1, "ID", CStr(CInt(aId)), _Comunes.cQueryGen.eTipoDato.Entero, -1, _Comunes.CDebugItem.eTipoCodigo.CodigoDeNegocio, DbgInfo("LoadXId", aId))
       If Sel_.EOF Then Return False
+      pId = aId
       pParametro = Sel_.Campo("parametro").ToString.Trim
       ' If the table has no token column, Tk becomes an empty string instead of failing.
       pTk = Sel_.CampoSiExiste("token", String.Empty).ToString.Trim
@@ -95,6 +95,7 @@ End Class
     MyBase.new(BD)
   End Sub 'New
   Public Overrides Function LoadXId(ByVal aId As String) As Boolean
+    pValues.Clear()
     If Not MyBase.LoadXId(aId) Then Return False
     ' A row whose parameter is empty counts as a failed load even though the row exists.
     Return AnalizaParametro()
@@ -124,7 +125,7 @@ End Class
   Public Function Querystring(ByVal Clave As String) As String
     ' A missing key returns Nothing, not an empty string.
     If (pValues.Contains(Clave.ToLower.Trim)) Then
-      Return pValues.Item(Clave)
+      Return pValues.Item(Clave.ToLower.Trim)
     Else
       Return Nothing
     End If
