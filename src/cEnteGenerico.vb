@@ -93,12 +93,12 @@ Public Class cEnteGenerico
       If Not pValues.Contains(Campo) Then Return Nothing
       Dim value_ As Object = pValues.Item(Campo)
       If value_ Is Nothing Then Return False
-      ' Only empty text or "0" counts as false. Any other text, including "false", counts as true.
-      If value_.tostring.trim = String.Empty Or value_.tostring.trim = "0" Then Return False
+      ' Only empty text, "0" or "false" counts as false. Any other text counts as true.
+      If value_.tostring.trim = String.Empty Or value_.tostring.trim = "0" Or String.Compare(value_.tostring.trim, "false", True) = 0 Then Return False
       Return True
     Catch ex As Exception
       TrataError(ex, "GetValue(" & Campo & ")")
-      Return String.Empty
+      Return False
     End Try
   End Function 'Load De Un Valor Sin Conversiones Borde, asume que el valor es Valido.
   '------------------------------------------------------------------------------  
