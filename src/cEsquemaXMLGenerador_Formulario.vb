@@ -95,9 +95,10 @@ Public Class cEsquemaXMLGenerador_Formulario
       ' loaded only once.
       If Not SoloGenerarXML And Not mEsquemas_XML.Contains(mXCatalogformulariodesigner) Then
         PCompCatalogformulariodesigner.Value = mXCatalogformulariodesigner
-        Qct.Build_And_Execute_Select()
+        Dim mSelEsq As cSelect_ = Qct.Build_And_Execute_Select()
         ' Only ESQUEMAXML is selected, so column 0 of the first row is the layout text.
-        Dim mEsqSec As String = Qct.Build_And_Execute_Select().Campo(0).ToString
+        Dim mEsqSec As String = mSelEsq.Campo(0).ToString
+        mSelEsq.Close()
         Dim mEsq As New cEsquemaXMLGenerador_Formulario(acom, mXCatalogformulariodesigner, mEsqSec)
         mEsquemas_XML.Add(mEsq, mEsq.Id)
       End If
@@ -134,7 +135,7 @@ Public Class cEsquemaXMLGenerador_Formulario
     mQCT.Columnas.Add(New cQueryGen.cExp("F.*"))
     mQCT.AliasAs = "F"
 
-    Dim mJOIN As New cQueryGen.cJoin("PA", aCom.DataModel.CATALOGFORMULARIODESIGNERTABLAANEXA_PA, cQueryGen.eTipoJoin.Full_Join)
+    Dim mJOIN As New cQueryGen.cJoin("PA", aCom.DataModel.CATALOGFORMULARIODESIGNERTABLAANEXA_PA, cQueryGen.eTipoJoin.Left_Join)
     mJOIN.OnCondition.Booleancond = cQueryGen.eBooleanCond.And
     mJOIN.OnCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("F.CATALOGFORMULARIODESIGNER=PA.CATALOGFORMULARIODESIGNER"))
     mJOIN.OnCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("PA.PROPIEDAD='responsive'"))
