@@ -33,6 +33,7 @@ Public Class cEsquemaXMLGenerador_Formulario_XML4
     End Sub
 
     Public Shared Function GenerarEsquemaXML_Formularios_Responsive(ByVal acom As cComunArea, ByVal NBFormulario As String) As Collection
+        Dim Sel As _Comunes.cSelect_ = Nothing
         Try
             ' Starting layout values handed to CargarConfiguracion. Each generator below is
             ' built with whatever they hold afterwards.
@@ -57,7 +58,7 @@ Public Class cEsquemaXMLGenerador_Formulario_XML4
             ' restricted to that name.
             Dim GenerarTodo As Boolean = cUtilCadena.IsNull(NBFormulario)
 
-            Dim Sel As _Comunes.cSelect_ = cEsquemaXMLGenerador_Formulario.TodosLosFormularios_Responsive(acom, NBFormulario)
+            Sel = cEsquemaXMLGenerador_Formulario.TodosLosFormularios_Responsive(acom, NBFormulario)
             '---------------------------------------------------------------------------------------------------------------------------
             '---------- FORMULARIOS --------------------------------------------------------------------------------------------
             '---------------------------------------------------------------------------------------------------------------------------
@@ -178,7 +179,7 @@ Public Class cEsquemaXMLGenerador_Formulario_XML4
                 Sel = TodosLosBloquesYTabs_XML4_OLD(acom, NBFormulario)
             End If
             While Not Sel.EOF
-                Dim ClaveForm As String = Sel.Campo("RFORMULARIO").ToString.ToLower.Trim().Replace(" ", String.Empty)
+                Dim ClaveForm As String = Sel.CampoSiExiste("RFORMULARIO", Sel.CampoSiExiste("CATALOGFORMULARIODESIGNER", String.Empty)).ToString.ToLower.Trim().Replace(" ", String.Empty)
                 Dim ClaveTab As String = Sel.Campo("id").ToString
                 ' A missing tipo column defaults to tab. Every value other than "1" counts as
                 ' a tab.
@@ -416,6 +417,12 @@ Public Class cEsquemaXMLGenerador_Formulario_XML4
         Catch ex As Exception
             ' On any error the result is Nothing, not an empty collection, so callers must
             ' tell the two apart.
+            If Sel IsNot Nothing Then
+                Try
+                    Sel.Close()
+                Catch
+                End Try
+            End If
             Call cClaseBase.TrataErrorSTATIC(ex, acom, "GenerarEsquemaXML_Formularios_XML3", False)
             Return Nothing
         End Try
@@ -425,11 +432,10 @@ Public Class cEsquemaXMLGenerador_Formulario_XML4
         Dim aQ As _Comunes.cQueryGen = aCom.BaseDatos.NewQueryGenerator
         aQ.Table = aCom.DataModel.CATALOGFORMULARIOTAB
         If cUtilCadena.IsNotNull(NBFormulario) Then
-            ' The lower-cased column is compared with the name normalized the same way as the
-            ' Lista keys.
+            ' The lower-cased column is compared with the lower-cased, trimmed name.
             aQ.WhereCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpColToLower("RFORMULARIO"), _
                                                                   cQueryGen.eTipoCond.Equal, _
-                                                                  aQ.AddParam(New cQueryGen.cParam("PN", NBFormulario.ToLower.Trim().Replace(" ", String.Empty), _
+                                                                  aQ.AddParam(New cQueryGen.cParam("PN", NBFormulario.ToLower.Trim(), _
                                                                                                    _Comunes.cQueryGen.eTipoDato.String))))
         End If
         ' Rows come grouped by form and then in RORDEN order. This sets the order of the tab
