@@ -195,6 +195,7 @@ Public Class cEsquemaXMLGenerador_Proceso_DPLAN2XML2
             ' is True.
             If Not (pRespuestas.Contains(IdRespuesta)) Then Return True
             AniadirTipoRol(Rol, pRespuestas(IdRespuesta))
+            Return True
         Catch ex As Exception
             TrataError(ex, "LoadRolNotificadoXFase. (IdRespuesta:" + IdRespuesta + ", IdRol:" + Rol.id + ")")
             Return False
@@ -252,6 +253,7 @@ Public Class cEsquemaXMLGenerador_Proceso_DPLAN2XML2
         Public Function LoadXRow(ByRef Sel As cSelect_) As Boolean
             IdRespuesta = Sel.Campo("CATALOG_RESPUESTA").ToString
             IdRol = Sel.Campo("CATALOG_TIPOROL").ToString
+            Return True
         End Function
     End Class
 
