@@ -200,7 +200,7 @@ End Class
             If pIdentity Is Nothing Then
                 CrearIdentity()
             End If
-            Return pIdentity.ClaveToken
+            Return If(pIdentity Is Nothing, String.Empty, pIdentity.ClaveToken)
         End Get
     End Property
     Protected Sub CrearIdentity()
