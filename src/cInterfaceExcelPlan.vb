@@ -124,6 +124,7 @@ Public Class cInterfaceExcelPlan
             BorrarExcel()
             Return True
         Catch ex As Exception
+            BorrarExcel()
             TrataError(ex, "ProcesarExcel")
             Return False
         End Try
@@ -142,12 +143,12 @@ Public Class cInterfaceExcelPlan
                     btBinary = drResultado(0)
                     '--- continua extension 
                     If drResultado.FieldCount > 1 Then
-                        ext = drResultado(1).ToString
-                        ext = ext.Substring(ext.LastIndexOf("."))
+                        Dim nombreFichero As String = drResultado(1).ToString
+                        If nombreFichero.LastIndexOf(".") >= 0 Then ext = nombreFichero.Substring(nombreFichero.LastIndexOf("."))
                     End If
                     RutaExcel = pRutaTmpFiles & "\" & Guid.NewGuid.ToString & ext
 
-                    Dim fsExcel As New System.IO.FileStream(RutaExcel, IO.FileMode.Create, IO.FileAccess.Write)
+                    Using fsExcel As New System.IO.FileStream(RutaExcel, IO.FileMode.Create, IO.FileAccess.Write)
                     If MiCom.Habilitado("CONFIG_FILE_MODO_PLAN3") Then
                         fsExcel.Write(btBinary, 0, btBinary.Length - 1)
 
@@ -155,6 +156,7 @@ Public Class cInterfaceExcelPlan
                         fsExcel.Write(btBinary, 0, btBinary.Length)
                     End If
                     fsExcel.Close()
+                    End Using
 
                 End If
             Else
@@ -203,7 +205,8 @@ Public Class cInterfaceExcelPlan
     Private Sub CopiarExcel()
         Try
             If System.IO.File.Exists(pInfo.RutaFichero) Then
-                Dim ext As String = pInfo.RutaFichero.Substring(pInfo.RutaFichero.LastIndexOf("."))
+                Dim ext As String = pInfo.Extension
+                If pInfo.RutaFichero.LastIndexOf(".") >= 0 Then ext = pInfo.RutaFichero.Substring(pInfo.RutaFichero.LastIndexOf("."))
                 RutaExcel = pRutaTmpFiles & "\" & Guid.NewGuid.ToString & ext
                 System.IO.File.Copy(pInfo.RutaFichero, RutaExcel)
             Else
