@@ -124,6 +124,7 @@ Public Class cLoggerBD
 				Io.DbgTipo = CDebugItem.eTipoCodigo.FrameWork
 				Io.Build_And_Execute_Delete()
 			End If
+			Return True
 		Catch ex As Exception
 		End Try
 		Return False
