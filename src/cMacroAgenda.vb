@@ -72,17 +72,19 @@ Public Class cMacroAgenda
 
     ''' <summary>
     ''' Returns Nothing when the template is missing or anything throws. Exceptions from CrearXMacro
-    ''' are swallowed without being reported.
+    ''' are reported before Nothing is returned.
     ''' </summary>
     Public Shared Function CreaAgenda(ByVal acom As cComunArea, ByVal aIdMacro As String) As cAgenda
+        Dim MiMacroAgenda As cMacroAgenda = Nothing
         Try
-            Dim MiMacroAgenda As New cMacroAgenda(acom.BaseDatos)
+            MiMacroAgenda = New cMacroAgenda(acom.BaseDatos)
             If Not MiMacroAgenda.LoadXId(aIdMacro) Then
                 Return Nothing
             Else
                 Return cAgenda.CrearXMacro(MiMacroAgenda, acom, "")
             End If
         Catch ex As Exception
+            If MiMacroAgenda IsNot Nothing Then MiMacroAgenda.TrataError(ex, "CreaAgenda:" & aIdMacro, "", True)
             Return Nothing
         End Try
     End Function
