@@ -358,11 +358,14 @@ Public Class cOrganigramaAreas
             pMiReferenciaAlOrganigrama.Fecha = Date.Now
             ' The entry is replaced only after the chart is fully built. If the load throws,
             ' the previous entry stays in the hashtable.
-            If pOrganigramaXAplicacion.Contains(pIdentificadorDeAplicacion) Then pOrganigramaXAplicacion.Remove(pIdentificadorDeAplicacion)
-            pOrganigramaXAplicacion.Add(pIdentificadorDeAplicacion, pMiReferenciaAlOrganigrama)
+            SyncLock pOrganigramaXAplicacion.SyncRoot
+                If pOrganigramaXAplicacion.Contains(pIdentificadorDeAplicacion) Then pOrganigramaXAplicacion.Remove(pIdentificadorDeAplicacion)
+                pOrganigramaXAplicacion.Add(pIdentificadorDeAplicacion, pMiReferenciaAlOrganigrama)
+            End SyncLock
             Return True
 
         Catch ex As Exception
+            pMiReferenciaAlOrganigrama = Nothing
             Me.TrataError(ex, "CargarTodasLasAreas")
             Return False
         End Try
@@ -378,7 +381,11 @@ Public Class cOrganigramaAreas
             ' the entry makes that load rebuild from the database.
             pTimestamp = -1
             pMiReferenciaAlOrganigrama = Nothing
-            If pOrganigramaXAplicacion IsNot Nothing AndAlso pOrganigramaXAplicacion.Contains(pIdentificadorDeAplicacion) Then pOrganigramaXAplicacion.Remove(pIdentificadorDeAplicacion)
+            If pOrganigramaXAplicacion IsNot Nothing Then
+                SyncLock pOrganigramaXAplicacion.SyncRoot
+                    pOrganigramaXAplicacion.Remove(pIdentificadorDeAplicacion)
+                End SyncLock
+            End If
             CargarTodasLasAreas(True)
         Catch ex As Exception
             Me.TrataError(ex, "ForzarActualizacion")
@@ -528,11 +535,14 @@ Public Class cOrganigramaEmpleados
                 oRsEmp.MoveNext()
             Loop
             pMiRef2OrganigramaEmpleado.Fecha = Date.Now
-            If pOrganigramaEmpleadoXAplicacion.Contains(pIdentificadorDeAplicacion) Then pOrganigramaEmpleadoXAplicacion.Remove(pIdentificadorDeAplicacion)
-            pOrganigramaEmpleadoXAplicacion.Add(pIdentificadorDeAplicacion, pMiRef2OrganigramaEmpleado)
+            SyncLock pOrganigramaEmpleadoXAplicacion.SyncRoot
+                If pOrganigramaEmpleadoXAplicacion.Contains(pIdentificadorDeAplicacion) Then pOrganigramaEmpleadoXAplicacion.Remove(pIdentificadorDeAplicacion)
+                pOrganigramaEmpleadoXAplicacion.Add(pIdentificadorDeAplicacion, pMiRef2OrganigramaEmpleado)
+            End SyncLock
             Return True
 
         Catch ex As Exception
+            pMiRef2OrganigramaEmpleado = Nothing
             Me.TrataError(ex.Message)
             Return False
         End Try
@@ -546,7 +556,11 @@ Public Class cOrganigramaEmpleados
         ' reread the configuration and rebuild from the database.
         pTimestamp = -1
         pMiRef2OrganigramaEmpleado = Nothing
-        If pOrganigramaEmpleadoXAplicacion IsNot Nothing AndAlso pOrganigramaEmpleadoXAplicacion.Contains(pIdentificadorDeAplicacion) Then pOrganigramaEmpleadoXAplicacion.Remove(pIdentificadorDeAplicacion)
+        If pOrganigramaEmpleadoXAplicacion IsNot Nothing Then
+            SyncLock pOrganigramaEmpleadoXAplicacion.SyncRoot
+                pOrganigramaEmpleadoXAplicacion.Remove(pIdentificadorDeAplicacion)
+            End SyncLock
+        End If
         CargarTodosLosEmpleados(True)
 
     End Sub
