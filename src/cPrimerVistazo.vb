@@ -262,7 +262,10 @@ Public Class cPrimerVistazo
 
             Dim q As String = "EXEC dbo.PC_PRIMERVISTAZO_FILTRO " & cont
             Dim s As New cSelect_(acom.BaseDatos, q)
-            If s.EOF Then Return ""
+            If s.EOF Then
+                s.Close()
+                Return ""
+            End If
             While Not s.EOF
                 Dim vO As String = s.Campo(0).ToString.Trim
                 ' A single "*" row overrides every other row.
