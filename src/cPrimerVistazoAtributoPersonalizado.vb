@@ -31,6 +31,7 @@ Imports _Comunes
 		Try
             Me.TSQL = sel.CampoSiExiste("TSQL", Nothing).ToString()
             Me.TSQL4Count = sel.CampoSiExiste("TSQL4Count", Nothing).ToString()
+            Return True
 		Catch ex As Exception
             TrataError(ex, "LoadXRow", "", False)
             Return False
@@ -60,6 +61,8 @@ Imports _Comunes
                     Sel.Close()
                     Return NumeroElementosNodo
                 End If
+                Sel.Close()
+                Sel = Nothing
             End If
 
 
@@ -72,6 +75,7 @@ Imports _Comunes
 			Return NumeroElementosNodo
 			
 		Catch ex As Exception
+            If Sel IsNot Nothing Then Sel.Close()
             TrataError(ex, "NumeroElementosNodo", "", False)
             Return -1
         End Try
