@@ -238,6 +238,7 @@ End Class
         'where tipofase=2 and Tipofinal<=3 and comercialId=getworker_id() and finalizado=0
         'group by fase,nombre,descriptivo,proyectoId,productoNb,proyectoNb,clienteNb
         'order by secuencia
+        Dim Sel As _Comunes.cSelect_ = Nothing
         Try
             Dim aArray As New ArrayList
             Dim q As _Comunes.cQueryGen = aBd.NewQueryGenerator
@@ -252,7 +253,7 @@ End Class
             q.OrderBy.Add(New _Comunes.cQueryGen.cExpCol("SECUENCIA", Nothing, Nothing, _Comunes.cQueryGen.eTipoOrderBy.asc))
             q.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.Select4
             q.DbgInfo = "cPrimerVistazoMisOportunidades|CargarOportunidadesXDNI(" & aDNI & ")"
-            Dim Sel As _Comunes.cSelect_ = q.Build_And_Execute_Select
+            Sel = q.Build_And_Execute_Select
             Do Until Sel.EOF
                 Dim aOp As New cPrimerVistazoMisOportunidades
                 ' A row that fails to load is skipped, but the cursor still advances, so the loop
@@ -265,6 +266,8 @@ End Class
             Return aArray
         Catch ex As Exception
             Return Nothing
+        Finally
+            If Sel IsNot Nothing Then Sel.Close()
         End Try
     End Function
 
