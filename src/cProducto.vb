@@ -46,8 +46,8 @@
     ''' </summary>
     Public Function LoadXId(ByVal aIdProducto As String) As Boolean
         'Carga en la clase propiedades desde
+        Dim Sel As _Comunes.cSelect_ = Nothing
         Try
-            Dim Sel As _Comunes.cSelect_
             'Cargar registro actual
             Sel = Me.BaseDatos.Select_AllColumnsXId( _
                 "CATALOGPRODUCTO", -1, "ID", CInt(aIdProducto), _Comunes.cQueryGen.eTipoDato.Numero, -1, _Comunes.CDebugItem.eTipoCodigo.Select6, DbgInfo("LoadXId", aIdProducto))
@@ -66,6 +66,8 @@
         Catch ex As Exception
             TrataError(ex, "LoadXId", "", False)
             Return False
+        Finally
+            If Sel IsNot Nothing Then Sel.Close()
         End Try
     End Function
 
@@ -79,6 +81,7 @@
     ByVal pAgeContratoID As String, _
     ByVal IdCliente As String, _
     ByVal SoloFavoritosNOAPLICA As Boolean) As Collection
+        Dim Sel As _Comunes.cSelect_ = Nothing
         Try
             Dim aColl As New Collection
             Dim aQuery As _Comunes.cQueryGen = aBD.NewQueryGenerator
@@ -113,23 +116,24 @@
             aQuery.OrderBy = _Comunes.cQueryGen._Str2ListOfColumns("PROYECTO.NOMBRE,CATALOGPRODUCTO.NOMBRE")
             aQuery.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.Select6
             aQuery.DbgInfo = "cProducto|ListaProductosDisponibles(" & pAgeContratoID & ")"
-            Dim Sel As _Comunes.cSelect_ = aQuery.Build_And_Execute_Select
+            Sel = aQuery.Build_And_Execute_Select
             Do Until Sel.EOF
                 Dim aProducto As New cProducto(aBD)
                 aProducto.Id = Sel.Campo("PROYECTOID").ToString
                 aProducto.pProyectoId = Sel.Campo("PRODUCTO").ToString
                 aProducto.Nombre = Sel.Campo("PRODUCTONB").ToString
                 aProducto.ProyectoNb = Sel.Campo("PROYECTONB").ToString
-                ' A repeated project id, for example two RECURSO rows for one project, makes Add
-                ' throw. The catch then returns an empty collection, not a partial one.
-                aColl.Add(aProducto, aProducto.Id)
+                ' A repeated project id, for example two RECURSO rows for one project, is added
+                ' only once.
+                If Not aColl.Contains(aProducto.Id) Then aColl.Add(aProducto, aProducto.Id)
                 Sel.MoveNext()
             Loop
-            Sel.Close()
             Return aColl
         Catch ex As Exception
             ' Any failure gives an empty collection, which looks the same as a query with no rows.
             Return New Collection
+        Finally
+            If Sel IsNot Nothing Then Sel.Close()
         End Try
     End Function
 
