@@ -291,6 +291,8 @@ Imports _Comunes
             Sel.MoveNext()
         Loop
 
+        Return True
+
     End Function
 
     Public Shared Function SelRow2PropiedadAvanzada(ByVal Sel As _Comunes.cSelect_) As cPropiedadAvanzada
@@ -317,7 +319,7 @@ Imports _Comunes
 
         If Items.Contains(Clave.ToLower.Trim) Then
             aPropiedad = CType(Items.Item(Clave.ToLower.Trim), cPropiedadAvanzada)
-            Return aPropiedad.Calcular_Value_(aCom, Nothing, Nothing, Nothing)
+            Return aPropiedad.Calcular_Value_(aCom, aAgenda, aCatProceso, aFormulario)
         Else
             Return String.Empty
         End If
@@ -364,6 +366,8 @@ Imports _Comunes
         If Not ItemsBorrados.Contains(AKey) Then
             ItemsBorrados.Add(aAuditorPrecondicionScriptBD.Nombre, aAuditorPrecondicionScriptBD)
         End If
+
+        Return True
 
     End Function
 
@@ -536,7 +540,7 @@ Imports _Comunes
                     blnRes = Me.Update(Prop, ObjetoCalificado)
                 End If
             Else
-                blnRes = IIf(cUtilCadena.IsNull(P.Valor), Me.Insert(Prop, ObjetoCalificado), False)
+                If Not cUtilCadena.IsNull(P.Valor) Then blnRes = Me.Insert(Prop, ObjetoCalificado)
 
             End If
 
