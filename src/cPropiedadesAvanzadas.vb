@@ -307,7 +307,7 @@ Public Class cPropiedad_CalculoFormulario : Inherits cPropiedad_Calculo
             Dim mst As cQueryGen = otp.BaseDatos.NewQueryGenerator
             ' At form level the calculation is keyed by the form's Nombre. The script is sent
             ' with its engine marker from CalculoCompleto.
-            cSQLDesigner.UpdateCalculo(otp.MiCom, mst, CatalogFormularioDesigner, otp.Nombre, CalculoCompleto, TipoEvento)
+            cSQLDesigner.UpdateCalculo(otp.MiCom, mst, otp.Nombre, otp.Nombre, CalculoCompleto, TipoEvento)
             ' Form-level calculations are tagged CodigoDisenio, while element and tab
             ' calculations use CodigoNecesario.
             mst.DbgTipo = CDebugItem.eTipoCodigo.CodigoDisenio
