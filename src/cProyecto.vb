@@ -87,10 +87,12 @@
             Dim aSel As _Comunes.cSelect_
             aSel = BaseDatos.Select_AllColumnsXId("PROYECTO", -1, "ID", CInt(aIdProyecto), _
             _Comunes.cQueryGen.eTipoDato.Numero, -1, _Comunes.CDebugItem.eTipoCodigo.Select6, DbgInfo("LoadXId", aIdProyecto))
+            Dim aOk As Boolean = False
             If Not aSel.EOF Then
-                Return LoadXRow(aSel)
+                aOk = LoadXRow(aSel)
             End If
-            Return False
+            aSel.Close()
+            Return aOk
         Catch ex As Exception
             TrataError(ex, "LoadXId(" & aIdProyecto & ")", "", False)
             Return False
@@ -115,7 +117,7 @@
             IdResponsableFacturacion = Sel.Campo("ResponsableFacturacion").ToString '"RESPFAC"
             IdResponsableComercial = Sel.Campo("ResponsableComercial").ToString '"RESPCOMERCIAL"
             IdProducto = Sel.Campo("Producto").ToString '"PRODUCTO"
-            pIdCliente = Sel.Campo("Cliente").ToString '"CLIENTE"
+            IdCliente = Sel.Campo("Cliente").ToString '"CLIENTE"
 
             Privado = Sel.CampoBool("Privado")
             ' Clears the cached product so Producto reloads for the new IdProducto.
@@ -142,6 +144,7 @@
         'WHERE PROYECTO.Estado <> 0 AND RECURSO.CONTRATO = @AGECONTRATOID 
         'ORDER BY PROYECTO.NOMBRE
         '@AGECONTRATOID
+        Dim Sel As _Comunes.cSelect_ = Nothing
         Try
             Dim aColl As New Collection
             Dim aQuery As _Comunes.cQueryGen = aCom.BaseDatos.NewQueryGenerator
@@ -163,7 +166,7 @@
             aQuery.OrderBy = _Comunes.cQueryGen._Str2ListOfColumns("CLIENTE.RAZONSOCIAL,PROYECTO.NOMBRE")
             aQuery.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.Select6
             aQuery.DbgInfo = "cProducto|ListaProyectosDisponibles(" & pAgeContratoID & ")"
-            Dim Sel As _Comunes.cSelect_ = aQuery.Build_And_Execute_Select
+            Sel = aQuery.Build_And_Execute_Select
             Do Until Sel.EOF
                 Dim aProyecto As New cProyecto(aCom)
                 aProyecto.Id = Sel.Campo("PROYECTOID").ToString
@@ -172,15 +175,15 @@
                 ' without loading the client.
                 aProyecto.pIdCliente = Sel.Campo("CLIENTEID").ToString
                 aProyecto.NBClienteParaListaRapida = Sel.Campo("CLIENTENB").ToString
-                ' A repeated project id makes Add throw, and the whole result becomes an empty
-                ' collection.
-                aColl.Add(aProyecto, aProyecto.Id)
+                ' A repeated project id is skipped.
+                If Not aColl.Contains(aProyecto.Id) Then aColl.Add(aProyecto, aProyecto.Id)
                 Sel.MoveNext()
             Loop
-            Sel.Close()
             Return aColl
         Catch ex As Exception
             Return New Collection
+        Finally
+            If Sel IsNot Nothing Then Sel.Close()
         End Try
     End Function
 
@@ -189,8 +192,8 @@
     ''' returns Nothing.
     ''' </summary>
     Public Shared Function ProyectosXCliente(ByVal aCom As cComunArea, ByVal IdCliente As String) As Collection
+        Dim aSel As _Comunes.cSelect_ = Nothing
         Try
-            Dim aSel As _Comunes.cSelect_
             aSel = aCom.BaseDatos.Select_AllColumnsXId("PROYECTO", -1, "CLIENTE", CInt(IdCliente), _Comunes.cQueryGen.eTipoDato.Numero _
             , "NOMBRE", -1, _Comunes.CDebugItem.eTipoCodigo.Select6, "cProyecto|ProyectosXCliente(" & IdCliente & ")")
             ProyectosXCliente = New Collection
@@ -205,6 +208,8 @@
             Return ProyectosXCliente
         Catch ex As Exception
             Return Nothing
+        Finally
+            If aSel IsNot Nothing Then aSel.Close()
         End Try
     End Function
 
