@@ -349,7 +349,10 @@ Partial Public Class cReglaCondicion
             ' Children are deleted before this row, depth first through their own children.
             If BorarTodasLasCondicionesSiguientes Then
                 For Each tmp As cReglaCondicion In CondicionesSiguientes
-                    tmp.Delete(True, Mensaje, False)
+                    If Not tmp.Delete(True, Mensaje, False) Then
+                        If iniciadatrans Then MiCom.BaseDatos.rollbacktransaction()
+                        Return False
+                    End If
                 Next
             End If
 
@@ -379,22 +382,29 @@ Partial Public Class cReglaCondicion
         If RCNew IsNot Nothing Then
             ' An existing entry with the same key is removed first. This moves a re-added
             ' condition to its new position instead of making Add throw on a duplicate key.
-            If CondicionesSiguientes.Contains(RCNew.ID) Then CondicionesSiguientes.Remove(RCNew.ID)
+            If cUtilCadena.IsNotNull(RCNew.ID) AndAlso CondicionesSiguientes.Contains(RCNew.ID) Then CondicionesSiguientes.Remove(RCNew.ID)
+            Dim Insertado As Boolean = False
             Dim Crear As New Collection
             Dim ColAux As Collection = CondicionesSiguientes
             CondicionesSiguientes = Crear
             For Each tmp As cReglaCondicion In ColAux
+                If tmp Is RCNew Then Continue For
                 ' The new condition goes before the first existing one with a greater Orden, so it
                 ' lands after any existing entries with an equal Orden. Example: Orden 1, 3, 5
                 ' plus a new 4 gives 1, 3, 4, 5. A new 6 falls through to the append below.
-                If tmp.Orden > RCNew.Orden AndAlso Not CondicionesSiguientes.Contains(RCNew.ID) Then
-                    CondicionesSiguientes.Add(RCNew, RCNew.ID)
+                If tmp.Orden > RCNew.Orden AndAlso Not Insertado Then
+                    CondicionesSiguientes.Add(RCNew, pClaveCondicion(RCNew))
+                    Insertado = True
                 End If
-                CondicionesSiguientes.Add(tmp, tmp.ID)
+                CondicionesSiguientes.Add(tmp, pClaveCondicion(tmp))
             Next
-            If Not CondicionesSiguientes.Contains(RCNew.ID) Then CondicionesSiguientes.Add(RCNew, RCNew.ID)
+            If Not Insertado Then CondicionesSiguientes.Add(RCNew, pClaveCondicion(RCNew))
         End If
     End Sub
+    Private Shared Function pClaveCondicion(ByVal aCond As cReglaCondicion) As String
+        If cUtilCadena.IsNull(aCond.ID) Then Return Nothing
+        Return aCond.ID
+    End Function
 #End Region
 
     ''' <summary>
@@ -484,6 +494,7 @@ Partial Public Class cReglaCondicion
             ' An unknown name leaves the condition unchanged.
             If DRSelected Is Nothing Then Exit Sub
             NombreOperador1 = DRSelected.Nombre
+            pDatoOperador1 = Nothing
             ' Reading the property fills pDatoOperador1 if it is still empty.
             Dim y = DatoOperador1
             FormularioCondicion.AddCampo(DRSelected.MiCampo)
@@ -709,7 +720,7 @@ Partial Public Class cReglaCondicion
                         End If
                     End If
                     If DOperador3 IsNot Nothing Then
-                        Dim op3nom As String = DatoOperador2.MiCampo.Titulo
+                        Dim op3nom As String = DatoOperador3.MiCampo.Titulo
                         nop.SetAttribute("op3", DOperador3.ToString)
                         nop.SetAttribute("op3nb", op3nom)
                         If TipoOperador3 = eTipoOperador.Campo Then
