@@ -64,6 +64,13 @@ Imports _Comunes
 			' drops the form from the list.
 			jop.OnCondition.Condiciones.Add(New cQueryGen.cCond(New cQueryGen.cExpFuncion("ISNULL", New cQueryGen.cExpCol("TIPO", Nothing, "OD"), New cQueryGen.cExp(0)), cQueryGen.eTipoCond.In, New cQueryGen.cExp(Val(cReglaOrigenDatos.eTipo.RegistroUnico) & "," & Val(cReglaOrigenDatos.eTipo.RegistroMultipleXPadreId))))
 			Consulta.Joins.Add(jop)
+			Dim paramProceso As cQueryGen.cParam = Nothing
+			If (IsNumeric(aIdProceso)) Then
+				paramProceso = Consulta.AddParam(New cQueryGen.cParam("PIDPROCESO", CLng(aIdProceso), cQueryGen.eTipoDato.Numero))
+			Else
+				paramProceso = Consulta.AddParam(New cQueryGen.cParam("PIDPROCESO", aIdProceso, cQueryGen.eTipoDato.Cadena))
+			End If
+			Consulta.WhereCondition.Condiciones.Add(New cQueryGen.cCond("OD.PROCESO", cQueryGen.eTipoCond.Iguala, New cQueryGen.cExpParameter(paramProceso)))
 			' The sort is by column position: 2 is TIPO and 1 is CATALOGFORMULARIODESIGNER.
 			' Adding or reordering columns above changes the sort.
 			Consulta.OrderBy = cQueryGen._Str2ListOfColumns("2,1")
