@@ -55,7 +55,7 @@ Public Class cReglaVersion
         sqH.AliasAs = "H"
         sqH.Columnas.Add(New cQueryGen.cExpCol("IDREGLA", , "V"))
         sqH.Columnas.Add(New cQueryGen.cExp("1", "ENUSO"))
-        sqH.Joins.Add(New cQueryGen.cJoin("V", "REGLA_VERSION", cQueryGen.eTipoJoin.Right, cQueryGen._Str2SimpleCond("V.ID=H.IDREGLAVERSION")))
+        sqH.Joins.Add(New cQueryGen.cJoin("V", "REGLA_VERSION", cQueryGen.eTipoJoin.Internal, cQueryGen._Str2SimpleCond("V.ID=H.IDREGLAVERSION")))
 
         Dim joinRU As New cQueryGen.cJoin
         ' Le aniadimos la primera Condición
@@ -316,10 +316,12 @@ Public Class cReglaVersion
             ' Each clone is saved under this version before it is added, because the collection
             ' key is the ID that Save assigns. This version must therefore already have an Id.
             Me.pCondiciones_ = New Collection
-            pCopiarcondicionesRec(Me.pCondiciones_, aVersionOrigen.GetCondiciones(False), Nothing)
+            If Not pCopiarcondicionesRec(Me.pCondiciones_, aVersionOrigen.GetCondiciones(False), Nothing) Then Return False
             Me.ReordenarCondicionesXPropiedadOrden(Me.pCondiciones_, True)
+            Return True
         Catch ex As Exception
-
+            TrataError(ex, "Copiarcondiciones")
+            Return False
         End Try
     End Function
     Protected Function pCopiarcondicionesRec(ByRef CondicionesResultado As Collection, CondicionesOrigen As Collection, Anterior As cReglaCondicion) As Boolean
@@ -335,11 +337,12 @@ Public Class cReglaVersion
             aCondResult.CondicionAnterior = Anterior
             If Not Anterior Is Nothing Then aCondResult.IDAnterior = Anterior.ID
 
-            aCondResult.Save(Msg)
+            If Not aCondResult.Save(Msg) Then Return False
             CondicionesResultado.Add(aCondResult, aCondResult.ID)
             aCondResult.CondicionesSiguientes = New Collection
-            pCopiarcondicionesRec(aCondResult.CondicionesSiguientes, aCondOrigen.CondicionesSiguientes, aCondResult)
+            If Not pCopiarcondicionesRec(aCondResult.CondicionesSiguientes, aCondOrigen.CondicionesSiguientes, aCondResult) Then Return False
         Next
+        Return True
 
     End Function
 
@@ -652,7 +655,7 @@ Public Class cReglaVersion
             If Me.FechaFinVersion Is Nothing OrElse Me.FechaFinVersion.IsNothing Then
                 Q.Values.Add(New cQueryGen.cParam2Insert_Expr(New cQueryGen.cExpNull, "FECHAFIN"))
             Else
-                Q.Values.Add(New cQueryGen.cParam2Insert("PFI", Me.FechaFinVersion.ToString("yyyyMMddHHmm"), cQueryGen.eTipoDato.Texto, "FECHAFIN"))
+                Q.Values.Add(New cQueryGen.cParam2Insert("PFF", Me.FechaFinVersion.ToString("yyyyMMddHHmm"), cQueryGen.eTipoDato.Texto, "FECHAFIN"))
             End If
 
             Q.WhereCondition.Condiciones.Add(New cQueryGen.cCond("ID", cQueryGen.eTipoCond.EQ, Q.AddParam(New cQueryGen.cParam("PIDRV", CInt(Me.Id), cQueryGen.eTipoDato.Numerico))))
