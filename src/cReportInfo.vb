@@ -131,6 +131,7 @@ Public Class cReportInfo
             Dim Lista() As String = value.Split("&")
             For i As Integer = 0 To Lista.Length - 1
                 Dim elem() As String = Lista(i).Split("=")
+                If elem.Length < 2 Then Continue For
                 strParameters(elem(0).Trim) = elem(1).Trim
             Next
         End Set
@@ -141,7 +142,7 @@ Public Class cReportInfo
             For Each clave As String In strParameters.Keys
                 Dim item As New ListItem
                 item.Nombre = clave
-                item.Valor = strParameters(clave).ToString()
+                item.Valor = Convert.ToString(strParameters(clave))
                 coll.Add(item, item.Nombre)
             Next
             Return coll
@@ -162,6 +163,7 @@ Public Class cReportInfo
             Dim Lista() As String = value.Split("&")
             For i As Integer = 0 To Lista.Length - 1
                 Dim elem() As String = Lista(i).Split("=")
+                If elem.Length < 2 Then Continue For
                 strAtributos(elem(0).Trim.ToLower) = elem(1).Trim
             Next
         End Set
