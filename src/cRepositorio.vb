@@ -356,11 +356,15 @@ Imports _Comunes
         Dim mSQL As String = cUtilSustituirVariables.SustituirVariables_Perfil(MiCom, Me.SQLNbFormulario)
         Dim sel As New _Comunes.cSelect_(Me.BaseDatos, mSQL)
 
-        If Not sel.EOF Then
-            ' Column 0 is the form name; column 1 is an optional button id.
-            NbFormulario = sel.Campo(0).ToString
-            NbButton = CStr(sel.CampoSiExiste(1, String.Empty))
-        End If
+        Try
+            If Not sel.EOF Then
+                ' Column 0 is the form name; column 1 is an optional button id.
+                NbFormulario = sel.Campo(0).ToString
+                NbButton = CStr(sel.CampoSiExiste(1, String.Empty))
+            End If
+        Finally
+            sel.Close()
+        End Try
     End Sub
 
     Protected Sub Get_NBFormulario_JSCRIPT(ByRef NbFormulario As String, ByRef NbButton As String)
@@ -398,11 +402,15 @@ Imports _Comunes
         Dim mSQL As String = cUtilSustituirVariables.SustituirVariables_Perfil(MiCom, Me.SQLIdFormulario)
         Dim sel As New _Comunes.cSelect_(Me.BaseDatos, mSQL)
 
-        If sel.EOF Then
-            Return String.Empty
-        Else
-            Return sel.Campo(0).ToString
-        End If
+        Try
+            If sel.EOF Then
+                Return String.Empty
+            Else
+                Return sel.Campo(0).ToString
+            End If
+        Finally
+            sel.Close()
+        End Try
 
     End Function
     Public Function Get_IdFormulario_JSCRIPT() As String
@@ -459,23 +467,27 @@ Imports _Comunes
         Dim mSQL As String = cUtilSustituirVariables.SustituirVariables_Perfil(MiCom, Me.SQLTitulo)
         Dim sel As New _Comunes.cSelect_(Me.BaseDatos, mSQL)
 
-        ' With no row, pLeidoTitulo stays False, so every later call runs the query again.
-        If sel.EOF Then
-            Return ""
-        Else
-            ' Columns 0 to 5: title, tooltip, extended title, description, image, css class. Only
-            ' column 0 is required.
-            pTitulo = sel.Campo(0).ToString
-            pTooltip = sel.CampoSiExiste(1, String.Empty).ToString
-            pTituloExtendido = sel.CampoSiExiste(2, String.Empty).ToString
-            pDescripcion = sel.CampoSiExiste(3, String.Empty).ToString
-            pImagen = sel.CampoSiExiste(4, String.Empty).ToString
-            pCssClass = sel.CampoSiExiste(5, String.Empty).ToString
-            pLeidoTitulo = True
+        Try
+            ' With no row, pLeidoTitulo stays False, so every later call runs the query again.
+            If sel.EOF Then
+                Return ""
+            Else
+                ' Columns 0 to 5: title, tooltip, extended title, description, image, css class. Only
+                ' column 0 is required.
+                pTitulo = sel.Campo(0).ToString
+                pTooltip = sel.CampoSiExiste(1, String.Empty).ToString
+                pTituloExtendido = sel.CampoSiExiste(2, String.Empty).ToString
+                pDescripcion = sel.CampoSiExiste(3, String.Empty).ToString
+                pImagen = sel.CampoSiExiste(4, String.Empty).ToString
+                pCssClass = sel.CampoSiExiste(5, String.Empty).ToString
+                pLeidoTitulo = True
 
-            Return sel.Campo(0).ToString
+                Return sel.Campo(0).ToString
 
-        End If
+            End If
+        Finally
+            sel.Close()
+        End Try
 
     End Function
 
@@ -565,27 +577,31 @@ Imports _Comunes
             Dim mSQL As String = cUtilSustituirVariables.SustituirVariables_Perfil(MiCom, Me.SQLAcceso)
             Dim sel As New _Comunes.cSelect_(Me.BaseDatos, mSQL)
 
-            If sel.EOF Then
-                Return New cRepositorioInfoEdicion(1, 1, False, False)
+            Try
+                If sel.EOF Then
+                    Return New cRepositorioInfoEdicion(1, 1, False, False)
 
-            Else
+                Else
 
-                ' Column 0 is read access (default 0), column 1 is edit access (defaulting to the
-                ' new instance's value), and column 2 is the add flag, used only for calendars.
-                ' Delete is always False here.
-                RetVal = New cRepositorioInfoEdicion()
-                RetVal.SetLectura = sel.CampoNumSiExiste(0, 0)
-                RetVal.Edicion = sel.CampoNumSiExiste(1, RetVal.Edicion)
-                RetVal.Alta = False
-                RetVal.Borrado = False
+                    ' Column 0 is read access (default 0), column 1 is edit access (defaulting to the
+                    ' new instance's value), and column 2 is the add flag, used only for calendars.
+                    ' Delete is always False here.
+                    RetVal = New cRepositorioInfoEdicion()
+                    RetVal.SetLectura = sel.CampoNumSiExiste(0, 0)
+                    RetVal.Edicion = sel.CampoNumSiExiste(1, RetVal.Edicion)
+                    RetVal.Alta = False
+                    RetVal.Borrado = False
 
-                If Tipo = eTipo.Calendario Then
-                    RetVal.Alta = sel.CampoBoolSiExiste(2, RetVal.Alta)
+                    If Tipo = eTipo.Calendario Then
+                        RetVal.Alta = sel.CampoBoolSiExiste(2, RetVal.Alta)
+                    End If
+
+
+                    Return RetVal
                 End If
-
-
-                Return RetVal
-            End If
+            Finally
+                sel.Close()
+            End Try
 
         Catch error_ As System.Exception
             Me.TrataError(error_, "Get_InfoEdicion_SQL", "", True)
