@@ -197,6 +197,7 @@ Public Class cRepositorioElemento
             Me.pId = _Comunes.cUtilXML.strAttribute(aXMLElem, "id", "")
             Me.IdRepositorio = aRep.Id
             Me.MiRepositorio = aRep
+            Me.OrdenDelElemento = _Comunes.cUtilXML.IntAttribute(aXMLElem, "orden", 0)
             If Not aRepElementPadre Is Nothing Then
                 Me.IdRepositorioSuperior = aRepElementPadre.Id
                 Me.ElementoPadre = aRepElementPadre
@@ -338,6 +339,7 @@ Public Class cRepositorioElemento
                 NodoXClave.ElementoRepositorioContenedor = Me
                 NodoXClave.ArrIDSNodos_Padres = IdsDeNodosRepositoriosPadre
             End If
+            sel.Close()
 
         Catch ex As Exception
             Me.TrataError(ex, "NodoXClave(" & IdRepSuperior & "," & IdNodo & ")")
@@ -407,6 +409,7 @@ Public Class cRepositorioElemento
                 End If
                 sel.MoveNext()
             Loop
+            sel.Close()
             ' This second pass runs only after every row is collected, because a child row may
             ' come before its parent row. A node is linked under its parent only when the parent
             ' is in the same result and is not the node itself. Every other node is returned as a
@@ -497,6 +500,7 @@ Public Class cRepositorioElemento
         If aRep Is Nothing Then Return Nothing
         Dim Temp As New cSortedRepElementCollection
         pTodosLosElementosXRepositorio_BD = New cSortedRepElementCollection
+        Dim Sel As cSelect_ = Nothing
         Try
             With aCom.BaseDatos.NewQueryGenerator
                 .Table = "REPOSITORIOELEMENTO"
@@ -512,7 +516,7 @@ Public Class cRepositorioElemento
                 .DbgTipo = _Comunes.CDebugItem.eTipoCodigo.cmeRepositorios
                 .DbgInfo = "cRepositorio|pTodosLosElementosXRepositorio_BD(IdRep=" & aRep.Id
 
-                Dim Sel As cSelect_ = .Build_And_Execute_Select
+                Sel = .Build_And_Execute_Select
                 Do While Not Sel.EOF
                     Dim RE As New cRepositorioElemento(aCom)
                     RE.MiRepositorio = aRep
@@ -544,6 +548,8 @@ Public Class cRepositorioElemento
         Catch ex As Exception
             TrataErrorSTATIC(ex, aCom, "cEstrucutraOrganigrama.TodasLasEstructuras", False)
             Return Nothing
+        Finally
+            If Not Sel Is Nothing Then Sel.Close()
         End Try
 
     End Function
