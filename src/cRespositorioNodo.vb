@@ -198,7 +198,11 @@ Imports cCalculoScriptEvaluator
         ' The key is taken now, so set Id, the container and the superior fields before adding.
         ' Duplicate keys are ignored silently, and VB Collection keys compare without regard to
         ' case. Only the collection changes; aNodo.NodoPadre is not set here.
-        If Not NodosHijo.Contains(aNodo.clave) Then NodosHijo.Add(aNodo, aNodo.clave)
+        If Not NodosHijo.Contains(aNodo.clave) Then
+            NodosHijo.Add(aNodo, aNodo.clave)
+            Return True
+        End If
+        Return False
     End Function
 
 
