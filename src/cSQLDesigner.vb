@@ -266,13 +266,17 @@ Public Class cSQLDesigner
       Q.DbgInfo = micom.DbgInfo("SELECT", "READ_XML")
       Dim scv As cSelect_ = Q.Build_And_Execute_Select()
 
-      ' Both a missing row and a missing column give the translated "XML No Disponible" text
-      ' instead of an empty string.
-      If scv.EOF Then
-         Return micom.GetWord("XML No Disponible")
-      Else
-         Return scv.CampoSiExiste("xml", micom.GetWord("XML No Disponible"))
-      End If
+      Try
+         ' Both a missing row and a missing column give the translated "XML No Disponible" text
+         ' instead of an empty string.
+         If scv.EOF Then
+            Return micom.GetWord("XML No Disponible")
+         Else
+            Return scv.CampoSiExiste("xml", micom.GetWord("XML No Disponible"))
+         End If
+      Finally
+         scv.Close()
+      End Try
 
    End Function
 
@@ -290,11 +294,15 @@ Public Class cSQLDesigner
         Q.DbgInfo = micom.DbgInfo("SELECT", "READ_XML")
         Dim scv As cSelect_ = Q.Build_And_Execute_Select()
 
-        If scv.EOF Then
-            Return micom.GetWord("XML No Disponible")
-        Else
-            Return scv.CampoSiExiste("EsquemaXML", micom.GetWord("XML No Disponible"))
-        End If
+        Try
+            If scv.EOF Then
+                Return micom.GetWord("XML No Disponible")
+            Else
+                Return scv.CampoSiExiste("EsquemaXML", micom.GetWord("XML No Disponible"))
+            End If
+        Finally
+            scv.Close()
+        End Try
     End Function
 
    '******************************************************************************************--
@@ -320,8 +328,12 @@ Public Class cSQLDesigner
       Q.WhereCondition.Condiciones.Add(New _Comunes.cQueryGen.cCond(New _Comunes.cQueryGen.cExpCol("TIPO"), _Comunes.cQueryGen.eTipoCond.Igual, New _Comunes.cQueryGen.cExpParameter(pTip)))
 
       Dim SRow As _Comunes.cSelect_ = Q.Build_And_Execute_Select
-      ' True as soon as one row matches form + field + type.
-      Return SRow.EOF = False
+      Try
+         ' True as soon as one row matches form + field + type.
+         Return SRow.EOF = False
+      Finally
+         SRow.Close()
+      End Try
 
    End Function
 
@@ -358,9 +370,9 @@ Public Class cSQLDesigner
 
       Q.Table = MiCom.DataModel.CATALOGFORMULARIODESIGNERCALCULO
       Dim pForm As New _Comunes.cQueryGen.cParam2Insert("PCFD", form.ToLower.Trim, _Comunes.cQueryGen.eTipoDato.texto, "CATALOGFORMULARIODESIGNER")
-      ' Campo is stored untrimmed and with its original case, unlike form. Exists, Update and
+      ' Campo is stored trimmed but with its original case, unlike form. Exists, Update and
       ' Delete still find it because they lowercase the CAMPO column.
-      Dim pCampo As New _Comunes.cQueryGen.cParam2Insert("PCAMPO", Campo, _Comunes.cQueryGen.eTipoDato.texto, "CAMPO")
+      Dim pCampo As New _Comunes.cQueryGen.cParam2Insert("PCAMPO", Campo.Trim, _Comunes.cQueryGen.eTipoDato.texto, "CAMPO")
       Dim pTipo As New _Comunes.cQueryGen.cParam2Insert("PTIPO", CInt(Tipo), _Comunes.cQueryGen.eTipoDato.entero, "TIPO")
       Dim pCALC As New _Comunes.cQueryGen.cParam2Insert("PCALC", Calc, _Comunes.cQueryGen.eTipoDato.memo, "CALCULO")
 
@@ -642,10 +654,12 @@ Public Class cSQLDesigner
          Q.DbgTipo = CDebugItem.eTipoCodigo.SELECT_TABLA
          Q.DbgInfo = "EXISTS_SYSCADENA - id: " & id & " - Titulo:" & Titulo
          Dim SR As _Comunes.cSelect_ = Q.Build_And_Execute_Select
+         Dim sinFila As Boolean = SR.EOF
+         SR.Close()
 
          ' Insert only when no row has this exact ID, so repeated calls with the same title add
          ' one row at most.
-         If SR.EOF Then
+         If sinFila Then
             Dim Q2 As _Comunes.cQueryGen = BBDD.NewQueryGenerator
             Dim pId2 As New _Comunes.cQueryGen.cParam2Insert("pID", Titulo, cQueryGen.eTipoDato.texto, "ID")
             ' Drops exactly one leading character, which removes the indicator only while it is
@@ -736,8 +750,8 @@ Public Class cSQLDesigner
          SRow = (Q.Build_And_Execute_Select())
          Return SRow.Count = 0
       Catch ex As Exception
-         ' An error counts as "not referenced", the same answer as an empty result.
-         Return True
+         ' An error counts as "referenced", so a lookup that could not run never reads as unused.
+         Return False
       Finally
          If SRow IsNot Nothing Then SRow.Close()
       End Try
