@@ -14,7 +14,7 @@
         Try
             'La key, con TipoConexion y TipoBd para que pueda usar (SQLEXPRESSions)
             Dim StrConexion As String = String.Empty
-            Dim M As Microsoft.Win32.RegistryKey = _
+            Using M As Microsoft.Win32.RegistryKey = _
             Microsoft.Win32.Registry.LocalMachine.OpenSubKey(RutaKey, False)
             ' A missing key returns False without setting Mensaje or BD.
             If Not M Is Nothing Then
@@ -45,6 +45,7 @@
                 BD.Abrir(New System.Data.SqlClient.SqlConnection)
                 Return (BD.Estado = ConnectionState.Open)
             End If
+            End Using
             Return False
         Catch ex As Exception
             Mensaje = ex.Message
