@@ -953,7 +953,7 @@ Public Class cSysConfiguracionWeb
       pAddVal(CONFIG_PROCESO_AVISO_ASUMIR, False, cItemConfWeb.eTipo.BooleanoYValor, True, "", "", "Habilita/deshabilita el mensaje al usuario al asumir un proceso. en el valor se puede indicar el mensaje a mostrar al suaurio las cadenas [%nombreusuarioasume%] será sustituidas por el nombre del usuario ")
       pAddVal(CONFIG_PROCESO_AVISO_DELEGAR, False, cItemConfWeb.eTipo.BooleanoYValor, True, "", "", "Habilita/deshabilita el mensaje al usuario al delegar un proceso. en el valor se puede indicar el mensaje a mostrar al suaurio las cadenas [%nombreusuariodelega%][%nombreusuarioasume%] serán sustituidas por el nombre del usuario ")
       pAddVal(CONFIG_PROCESO_AVISO_ANIADIRDELEGADO, False, cItemConfWeb.eTipo.BooleanoYValor, True, "", "", "Habilita/deshabilita el mensaje al usuario al añadir delegado a un proceso. en el valor se puede indicar el mensaje a mostrar al suaurio las cadenas [%nombreusuariodelega%][%nombreusuarioasume%] serán sustituidas por el nombre del usuario ")
-      pAddVal(CONFIG_PROCESO_BIFURCACION_CAMBIOFORM, False, cItemConfWeb.eTipo.Booleano, False, "", "Cambia el formulario al seleccionar un abifuracion con un formulario distinto. Deshabilitado por defecto ", "")
+      pAddVal(CONFIG_PROCESO_BIFURCACION_CAMBIOFORM, False, cItemConfWeb.eTipo.Booleano, False, "", "", "Cambia el formulario al seleccionar un abifuracion con un formulario distinto. Deshabilitado por defecto ")
 
       pAddVal(CONFIG_AUTO_URL, False, cItemConfWeb.eTipo.BooleanoYValor, False, String.Empty, "", "URL Para las llamadas a servicios desde el Servidor")
       pAddVal(CONFIG_CSS, False, cItemConfWeb.eTipo.Css, True, "default.css", "", "Hoja se estilos de la web")
@@ -1009,7 +1009,7 @@ Public Class cSysConfiguracionWeb
       pAddVal(CONFIG_SIZECONVERSION_ESTIMARTEXTO, False, cItemConfWeb.eTipo.Valor, False, CONFIG_SIZECONVERSION_ESTIMARTEXTO_DefValue.ToString, "", "Constante que se utiliza para estimar el tamaño del texto en la web. Necesario para la construcción de algunos elementos, la necesidad de saltos de línea y otros. Por defecto es " & CONFIG_SIZECONVERSION_ESTIMARTEXTO_DefValue.ToString)
       pAddVal(CONFIG_SIZECONVERSION_ANCHOBOTON, False, cItemConfWeb.eTipo.Valor, False, CONFIG_SIZECONVERSION_ANCHOBOTON_DefValue.ToString, "", "Constante que se utiliza para estimar el tamaño de los iconos de los controles en el Plan texto en la web. Necesario Necesario para cuando por CSS se cambian el tamaño de estos controles. Por defecto es " & CONFIG_SIZECONVERSION_ANCHOBOTON_DefValue.ToString)
 
-      pAddVal(CONFIG_KEEPSESSIONALIVE, False, cItemConfWeb.eTipo.BooleanoYValor, False, CONFIG_KEEPSESSIONALIVE_defvalue, "Opción para mantener vivas las sesiones mientras esté el navegador abierto. El tiempo de refresco de sesión se estableece en segundos. Por defecto =" & CONFIG_KEEPSESSIONALIVE_defvalue, "")
+      pAddVal(CONFIG_KEEPSESSIONALIVE, False, cItemConfWeb.eTipo.BooleanoYValor, False, CONFIG_KEEPSESSIONALIVE_defvalue, "", "Opción para mantener vivas las sesiones mientras esté el navegador abierto. El tiempo de refresco de sesión se estableece en segundos. Por defecto =" & CONFIG_KEEPSESSIONALIVE_defvalue)
 
       pAddVal(CONFIG_AVISOS_SIN_LEER, False, cItemConfWeb.eTipo.BooleanoYValor, True, ModoAviso.Alert, "", "Mostrar avisos cuando hay actividades nuevas sin leer" & vbNewLine & " alert=mensaje alert del navegador, page=Página emergente, header=Aviso en la cabecera")
       pAddVal(CONFIG_LIMPIAR_SESSION_CONTIMEOUT, False, cItemConfWeb.eTipo.BooleanoYValor, True, CONFIG_SIZECONVERSION_ANCHOBOTON_DefValue, "", "Procedimiento para limpiar las variables de sesion en las ventanas popup emergentes")
@@ -1132,8 +1132,8 @@ Public Class cSysConfiguracionWeb
       pAddVal(CONFIG_IDIOMA, True, cItemConfWeb.eTipo.BooleanoYValor, True, "TextoEs", "", "Idioma")
       pAddVal(CONFIG_IDIOMA_ANIADIR_NUEVAS, True, cItemConfWeb.eTipo.Booleano, False, "", "", "Añadir Automáticamente losnuevos textos precedidos por '¬' a la base de datos")
 
-      pAddVal(CONFIG_CULTURA, False, cItemConfWeb.eTipo.BooleanoYValor, True, CONFIG_CULTURA_Pais_DefValue, "Para usar la cultura en los campos numéricos", "")
-      pAddVal(CONFIG_TIMEZONE, False, cItemConfWeb.eTipo.BooleanoYValor, False, "", "Usa la zona horaria del usuario para mostrar ciertas fechas. por defecto, si el usuario no tiene especificada una zona horaria, se usa la inidicada en este parámetro o en su defecto la del sistema", "")
+      pAddVal(CONFIG_CULTURA, False, cItemConfWeb.eTipo.BooleanoYValor, True, CONFIG_CULTURA_Pais_DefValue, "", "Para usar la cultura en los campos numéricos")
+      pAddVal(CONFIG_TIMEZONE, False, cItemConfWeb.eTipo.BooleanoYValor, False, "", "", "Usa la zona horaria del usuario para mostrar ciertas fechas. por defecto, si el usuario no tiene especificada una zona horaria, se usa la inidicada en este parámetro o en su defecto la del sistema")
 
       pAddVal(CONFIG_SESSIONSTATE_TIMEOUT, False, cItemConfWeb.eTipo.BooleanoYValor, False, CONFIG_SESSIONSTATE_TIMEOUT_defvalue.ToString, "", "Duración en minutos de las sesiones")
       pAddVal(CONFIG_SESSIONSTATE_TIMEOUTWS, False, cItemConfWeb.eTipo.BooleanoYValor, False, CONFIG_SESSIONSTATE_TIMEOUTWS_defvalue.ToString, "", "Duración en minutos de las sesiones para la capa de web services que lo requieran")
@@ -1152,10 +1152,10 @@ Public Class cSysConfiguracionWeb
       pAddVal(SEGURIDAD_CREDENCIALES, False, cItemConfWeb.eTipo.BooleanoYValor, True, SEGURIDAD_CREDENCIALES_Default_Value, "", "Habilitar el uso de Credenciales y el tiempo de duración de la misma en horas")
       pAddVal(SEGURIDAD_TIPOS_DE_FICHERO_PROHIBIDOS, False, cItemConfWeb.eTipo.BooleanoYValor, True, "", "", "Lista de extensiones separadas por comas. si está habilitado solo se permite subir a la aplicación los tipos de fichero permitidos, si y aún asi hay ficheros enla lista se entenderá a la inversa se considera estos tipos como los únicos permitidos")
 
-      pAddVal(SEGURIDAD_CUSTOMICSESSIONID, False, cItemConfWeb.eTipo.BooleanoYValor, False, "", "Utilizar Un SessionIDAdicional que solo válido despues de autenticarse correctamente en la aplicación", "")
-      pAddVal(SEGURIDAD_SOLO_MENSAJES_CODIFICADOS, False, cItemConfWeb.eTipo.Booleano, False, "", "WFinfo.aspx Solo permite mensajes codificados. Tambien permitiria los mensajes para los que exista credencial", "")
-      pAddVal(SEGURIDAD_CARACTERES_PROHIBIDOS, False, cItemConfWeb.eTipo.BooleanoYValor, False, String.Empty, "Permite definir listas de caracteres o cadenas prohibidos separados por comas. Si está habilitado funciona como una lista negra. si no está habilitado y aún así tiene datos se cosidera una lista blanca.", "")
-      pAddVal(SEGURIDAD_NOFRAME, False, cItemConfWeb.eTipo.BooleanoYValor, True, String.Empty, "Previene que la página pueda ser incluida en un frame.", "")
+      pAddVal(SEGURIDAD_CUSTOMICSESSIONID, False, cItemConfWeb.eTipo.BooleanoYValor, False, "", "", "Utilizar Un SessionIDAdicional que solo válido despues de autenticarse correctamente en la aplicación")
+      pAddVal(SEGURIDAD_SOLO_MENSAJES_CODIFICADOS, False, cItemConfWeb.eTipo.Booleano, False, "", "", "WFinfo.aspx Solo permite mensajes codificados. Tambien permitiria los mensajes para los que exista credencial")
+      pAddVal(SEGURIDAD_CARACTERES_PROHIBIDOS, False, cItemConfWeb.eTipo.BooleanoYValor, False, String.Empty, "", "Permite definir listas de caracteres o cadenas prohibidos separados por comas. Si está habilitado funciona como una lista negra. si no está habilitado y aún así tiene datos se cosidera una lista blanca.")
+      pAddVal(SEGURIDAD_NOFRAME, False, cItemConfWeb.eTipo.BooleanoYValor, True, String.Empty, "", "Previene que la página pueda ser incluida en un frame.")
 
       pAddVal(CONFIG_CACHE_TIMEOUT, False, cItemConfWeb.eTipo.BooleanoYValor, False, "POR DEFECTO", "", "Habilita el uso de la cache en el navegador")
       pAddVal(CONFIG_CACHE_NOSTORE, False, cItemConfWeb.eTipo.Booleano, False, "", "", "si está habilitado elimina cualquier forma de cache en el equipo que use la aplicación. Desarrollado para Dormelix")
@@ -1275,7 +1275,7 @@ Public Class cSysConfiguracionWeb
 
       pAddVal(PREF_DESPLEGAR_BIFURCACIONES, False, cItemConfWeb.eTipo.Booleano, True, "", "", "Muestra la barra de bifurcaciones desplegada por defecto. Se puede cambiar en la configuración de usuario")
 
-      pAddVal(_CONFIG_DEV, False, cItemConfWeb.eTipo.Booleano, False, "", "Opcion de desarrollo", "")
+      pAddVal(_CONFIG_DEV, False, cItemConfWeb.eTipo.Booleano, False, "", "", "Opcion de desarrollo")
       pAddVal(CONFIG_MENSAJE_ERROR_USUARIO, False, cItemConfWeb.eTipo.BooleanoYValor, True, " ¬Se ha producido un error interno. Por favor contacte con soporte y facilite el código aquí indicado", "", "¬Mensaje de error simplificado que se muestra al usuario.")
    End Sub
 
