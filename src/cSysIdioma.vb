@@ -57,9 +57,9 @@ Imports _UtilDll
     Public ReadOnly Property IdIdioma As String
         Get
 
-            ' StartsWith is case-sensitive. For example, "textoen" gives "en", but the default
-            ' "TEXTOES" is not stripped and gives "textoes".
-            If (ColumnaIdioma.StartsWith("texto")) Then
+            ' The prefix is matched ignoring case. For example, "textoen" gives "en" and the
+            ' default "TEXTOES" gives "es".
+            If (ColumnaIdioma.StartsWith("texto", StringComparison.OrdinalIgnoreCase)) Then
                 Return ColumnaIdioma.Substring(5, ColumnaIdioma.Length - 5).ToLower.Trim
             Else
                 Return ColumnaIdioma.ToLower.Trim
@@ -140,10 +140,12 @@ Imports _UtilDll
                 pItems.Cargado = True
                 pItems.Fecha = Date.Now
                 'Grabo en la hastable de idiomas.
-                If pIdiomas.Contains(pClaveIdioma) Then
-                    pIdiomas.Remove(pClaveIdioma)
-                End If
-                pIdiomas.Add(pClaveIdioma, pItems)
+                SyncLock pIdiomas.SyncRoot
+                    If pIdiomas.Contains(pClaveIdioma) Then
+                        pIdiomas.Remove(pClaveIdioma)
+                    End If
+                    pIdiomas.Add(pClaveIdioma, pItems)
+                End SyncLock
 
                 Return True
             Catch ex As Exception
@@ -272,7 +274,7 @@ Imports _UtilDll
         End If
 
         'Si el clave idioma no está cargada, lo cargo.
-        If pItems Is Nothing Then Me.CargarIdioma(ColumnaIdioma, False)
+        If pItems Is Nothing Then Me.CargarIdioma(ColumnaIdioma, Nothing)
         Dim SetValue As Boolean = False
         If pItems.Contains(Clave) Then
             'Si ya existe es una clave de idioma, miro que no esté cambiando el valor actual.
@@ -342,6 +344,7 @@ Imports _UtilDll
             cQr.DbgTipo = CDebugItem.eTipoCodigo.BaseDatos_SELECT
             cQr.DbgInfo = DbgInfo("AddTextoInDB", New Object() {Clave, TextoEs})
             cQr.Build_And_Execute_Insert()
+            Return True
 
         Catch ex As Exception
             Return False
@@ -411,7 +414,7 @@ Imports _UtilDll
                 aColumnaIdioma = IdiomaXDefecto
             End If
 
-            If pIdiomas.Contains(pClaveIdioma) Then
+            If pIdiomas IsNot Nothing AndAlso Not String.IsNullOrEmpty(pClaveIdioma) AndAlso pIdiomas.Contains(pClaveIdioma) Then
                 pIdiomas.Remove(pClaveIdioma)
             End If
 
