@@ -36,7 +36,10 @@ Imports _Comunes
     End Function
     Public Function SetOpcion(ByVal Opcion As String, ByVal valor As String) As Boolean
         ' The change is only made in memory. Save writes it to the database.
-        GetOpcion(Opcion).Valor = valor
+        Dim Tmp As cSysOpcion = GetOpcion(Opcion)
+        If Tmp Is Nothing Then Return False
+        Tmp.Valor = valor
+        Return True
     End Function
     Public Function GetOpcionValue(ByVal Opcion As String, Optional ByVal ForzarRefresco As Boolean = False) As String
         Dim Tmp As cSysOpcion = Me.GetOpcion(Opcion, ForzarRefresco)
@@ -65,6 +68,7 @@ Imports _Comunes
         For Each Opc As cSysOpcion In pOpcionesLeidas
             cSysOpcion.UpdateXClave(BaseDatos, Opc.Clave, Opc.Valor)
         Next
+        Return True
     End Function
     Public Function Aniadir_Opcion(ByVal NuevaClaveDeOpcion As String) As Boolean
         Try
