@@ -296,9 +296,10 @@ Imports _Comunes
             Dim sel As cSelect_ = q.Build_And_Execute_Select
             ' A missing row also returns Nothing, just like an error, so callers cannot tell
             ' the two cases apart.
-            If sel.EOF Then Return Nothing
+            If sel.EOF Then sel.Close() : Return Nothing
             Dim mydoc As New System.Xml.XmlDocument
             Dim dato As Object = sel.Campo("XML")
+            sel.Close()
             ' The XML column may come back already parsed or as text. Both forms are accepted.
             If TypeOf dato Is System.Xml.XmlDocument Then
                 mydoc = dato
@@ -531,7 +532,7 @@ Imports _Comunes
                     If Not mydoc Is Nothing Then
                         ' The save result is not checked, so a failed tree save does not stop
                         ' the loop or change the result.
-                        Guardar_EsquemaXML(aCom, "_arbol." & rep.Id, mydoc)
+                        Guardar_EsquemaXML(aCom, "_arbol." & rep.Id & ".xml", mydoc)
                     End If
                 End If
             Next
