@@ -92,9 +92,9 @@ Public Class cTokenFirma : Inherits cToken
         'si es un archivo
         Dim aTablasVisitadas As New Collection
         For Each Documento As cDatosFirmaXDocumento In DocumentosParaFirma.ColeccionDeDocumentos
-            ' The key is the table plus the file-name column, lower-cased and trimmed, so each
+            ' The key is the table plus the signature-data column, lower-cased and trimmed, so each
             ' such pair is checked against the database once, whatever its case or spacing.
-            Dim aClave As String = Documento.NBTabla.ToLower.Trim & "+" & Documento.NBColumnaNBFichero.ToLower.Trim
+            Dim aClave As String = Documento.NBTabla.ToLower.Trim & "+" & Documento.NBColumnaDatosFirma.ToLower.Trim
             ' Collection.Add throws on a duplicate key, so the key is tested before it is
             ' added.
             If (aTablasVisitadas.Contains(aClave)) = False Then
