@@ -77,8 +77,8 @@ Public Class cUFDocumentum
 
             ' File.Copy without overwrite throws when the destination exists, so any earlier
             ' staged copy is removed first.
-            If FichCopyDes.Exists Then File.Delete(FichCopyDes.FullName)
             If FichOrigen.FullName <> FichCopyDes.FullName Then
+                If FichCopyDes.Exists Then File.Delete(FichCopyDes.FullName)
                 File.Copy(FichOrigen.FullName, FichCopyDes.FullName)
             End If
 
@@ -189,6 +189,7 @@ Public Class cUFDocumentum
             Dim Resultado As Boolean = TrataResultadoDocumentum(WebServiceDocumentumRes, Mensaje, False)
             WebServiceDocumentumRes.Close()
 
+            FichOrigen2.Refresh()
             If FichOrigen2.Exists = False Then
                 MiCom.Log("Error no ha llegado el fichero:" & FichOrigen2.FullName, "ERROR", "", "")
                 Return False
@@ -229,7 +230,7 @@ Public Class cUFDocumentum
             Dim WebServiceDocumentumRes As HttpWebResponse = WebServiceDocumentumReq.GetResponse()
             Resultado = TrataResultadoDocumentum(WebServiceDocumentumRes, Mensaje, False)
             WebServiceDocumentumRes.Close()
-            Return True
+            Return Resultado
         Catch ex As Exception
             MiCom.Log(ex.Message & ":EliminarFicheroDeDocumentum:" & IDParaDocumentum, "TRAZA", "", "")
             TrataError(ex, "EliminarFicheroDeDocumentum:" & IDParaDocumentum)
