@@ -228,7 +228,7 @@ Public Class cUtilCaracteresEspeciales
                 Cadena = Replace(Cadena, Caracter, String.Empty, 1, -1, CompareMethod.Text)
             End If
         Next
-        Return Cadena
+        Return If(Cadena, String.Empty)
     End Function
 
     Public Shared Function ListaFinalDeCaracteresProhibidos(ByVal Prohibidos As String) As String
@@ -238,8 +238,8 @@ Public Class cUtilCaracteresEspeciales
         Dim Caracter As String = String.Empty
         For s As Integer = 0 To NOPROHIBIR.Length - 1
             Caracter = CStr(NOPROHIBIR(s))
-            ' The check uses the lower-case form, but the removal ignores case.
-            If Prohibidos.Contains(Caracter.ToLower()) Then
+            ' The check and the removal both ignore case.
+            If Prohibidos.ToLower().Contains(Caracter.ToLower()) Then
                 Prohibidos = Replace(Prohibidos, Caracter, String.Empty, 1, -1, CompareMethod.Text)
             End If
         Next
@@ -329,7 +329,7 @@ Public Class cUtilCaracteresEspeciales
                 Valor = oMatch.Value.Replace("[$%", String.Empty).Replace("%$]", String.Empty)
                 Dim Partes() As String
                 ' Exponent values use the culture's default decimal count.
-                If Valor.Contains("e+") Then
+                If Valor.IndexOf("e", StringComparison.OrdinalIgnoreCase) >= 0 Then
                     Valor = Double.Parse(Valor, CultureInfo.InvariantCulture).ToString("N" & CStr(aCom.Cultura.NumberFormat.NumberDecimalDigits), aCom.Cultura)
                 Else
                     Partes = Valor.Split("."c)
