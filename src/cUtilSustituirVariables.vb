@@ -148,7 +148,7 @@ Public Class cUtilSustituirVariables
             End If
 
         Catch ex As Exception
-            Return String.Empty
+            Throw
         End Try
 
     End Function
@@ -226,7 +226,7 @@ Public Class cUtilSustituirVariables
             Return TxtSql
 
         Catch ex As Exception
-            Return String.Empty
+            Throw
         End Try
 
     End Function
@@ -455,7 +455,7 @@ Public Class cUtilSustituirVariables
 
         Dim NuevoTxt As String = pSustituirVariables_Perfil(aEmp, TxtSql)
 
-        NuevoTxt = SustituirVariables(acom, NuevoTxt, aAgenda, idRespuesta, aCatProceso, aFormulario)
+        NuevoTxt = SustituirVariables(acom, NuevoTxt, aAgenda, idRespuesta, aCatProceso, aFormulario, ModoComillas, IgnorarRefreshForm)
 
         Return NuevoTxt
 
@@ -625,7 +625,7 @@ Public Class cUtilSustituirVariables
 
         ''reemplazamos el value que es realizado en código se debe facilitar en la condition de NO BBDD como valor para facilitar eñ trabajo al diseñador , algo del type SCRIPT_VALMELORCurrentDate 
         Dim NuevoTxt As String = Replace(SustituirVariables(acom, TxtSql, aAgenda, String.Empty, aCatProceso, aFormulario, cDatoProceso.eModoSqlValue.AniadirComillas), SCRIPT_Value, IIf(cUtilCadena.IsNull(query), String.Empty, cUtilCadena.SQL(query)), , , CompareMethod.Text)
-        Dim Pattern As String = "%" & query.Replace(" ", "%") & "%"
+        Dim Pattern As String = "%" & If(query, String.Empty).Replace(" ", "%") & "%"
         Return Replace(NuevoTxt, SCRIPT_Pattern, IIf(cUtilCadena.IsNull(Pattern), "''", cUtilCadena.SQL(Pattern)), , , CompareMethod.Text)
 
 
