@@ -80,6 +80,7 @@ Partial Public Class cSysTimerAvisos
         ' The same list instance is emptied and refilled, so references already taken from
         ' Lista also see the new contents.
         _listaAvisos.Clear()
+        rs.Close()
         rs = Me.BaseDatos.EjecutarPA("PLAN_PC_TIMER_AVISO_LST", args, CDebugItem.eTipoCodigo.ProcedimientoAlmacenado, "PLAN_PC_TIMER_AVISO_LST", 120)
         While Not rs.EOF
             Dim o As New cSysTimerAviso
