@@ -214,4 +214,31 @@ Public Class AgendaTests
             BD.Cerrar()
         End Try
     End Sub
+
+    ''' <summary>
+    ''' An entry during the last day the month's grid shows (Sunday 3 August for July 2031) is listed.
+    ''' </summary>
+    <Fact>
+    Public Sub ElCalendarioMuestraLaActividadDelUltimoDiaDeLaRejilla()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Dim Com As cComunArea = IniciarSesion(BD)
+        Dim A As New cAgenda(Com)
+        A.Tipo = eCatalogAgenda.Reunion : A.Asunto = "Cierre" : A.DNICreador = Com.MiDNI
+        A.Fecha = New cALVAVEXFecha(New Date(2031, 8, 3)) : A.Hora = New cALVAVEXFecha(New Date(2031, 8, 3, 9, 30, 0)) : A.DuracionEstimada = 30
+        Assert.True(A.Save())
+        BD.EjecutarComando("INSERT INTO calendariofiltro (calendario, nombre, color, tipo, deshabilitado) VALUES (9550, 'Reuniones', 'FF0000', 2, 0)")
+        Try
+            Dim Cal As cCalendario = cRepositorio.InstanciarObjetoRepositorioApropiado(Com, cRepositorio.eTipo.Calendario)
+            Dim X As New Xml.XmlDocument
+            X.LoadXml("<repositorio id=""9550"" tipo=""5""/>")
+            Cal.LoadXXML(X.DocumentElement)
+            Cal.CargarCalendarioXFecha(New Date(2031, 7, 1), True)
+            Assert.True(Cal.Eventos.ContainsKey(New Date(2031, 8, 3)))
+            Assert.Equal("Cierre", Assert.Single(Cal.Eventos(New Date(2031, 8, 3)).Cast(Of cCalendarioEvento)).Titulo)
+        Finally
+            BD.EjecutarComando("DELETE FROM calendariofiltro WHERE calendario = 9550")
+            A.Delete()
+            BD.Cerrar()
+        End Try
+    End Sub
 End Class

@@ -1,5 +1,6 @@
 Imports System.Xml
 Imports _Comunes
+Imports _Apunte
 
 ''' <summary>
 ''' Reglas de cadenas en las que descansa el acceso a datos: literales SQL, búsquedas LIKE, nulos
@@ -43,6 +44,23 @@ Public Class CadenaTests
         Assert.Equal(5, cUtilXML.IntAttribute(Nodo, "orden", 5))
         Assert.True(cUtilXML.BoolAttribute(Nodo, "visible", False))
         Assert.True(cUtilXML.BoolAttribute(Nodo, "falta", True))
+    End Sub
+
+    ''' <summary>
+    ''' Numbers in [$%...%$] blocks are shown in the user's culture, also when written with an
+    ''' exponent as Double.ToString writes it ("1E+15", "1E-05").
+    ''' </summary>
+    <Fact>
+    Public Sub NumerosEnBloque_ConExponenteTambienSeFormatean()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim Decimales As String = "N" & Com.Cultura.NumberFormat.NumberDecimalDigits
+            Assert.Equal("Total " & 1234L.ToString("N0", Com.Cultura) & " de " & 1.0E+15.ToString(Decimales, Com.Cultura) & " y " & 0.00001.ToString(Decimales, Com.Cultura),
+                         cUtilCaracteresEspeciales.SustituirNumerosDentroDeCadena("Total [$%1234%$] de [$%1E+15%$] y [$%1E-05%$]", Com))
+        Finally
+            BD.Cerrar()
+        End Try
     End Sub
 
 End Class

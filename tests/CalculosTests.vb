@@ -69,6 +69,33 @@ Public Class CalculosTests
     End Sub
 
     ''' <summary>
+    ''' A field script that hides or shows its field ($f) and makes it required hands the page the
+    ''' same state it set.
+    ''' </summary>
+    <Fact>
+    Public Sub UnScriptDeCampoOcultaYHaceObligatorioSuCampo()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        pFormulario(Com)
+        Com.BaseDatos.EjecutarComando("INSERT INTO CALCREGLA (ID, IMPORTE) VALUES (9300, 5)")
+        Try
+            Dim F As New cCatalogFormulario(Com)
+            Assert.True(F.LoadXNombre("calcregla.ficha", Nothing, True, True, "9300", String.Empty, True))
+            Dim Campo As cCatalogProcesoCampo = F.CamposFormulario("categoria")
+            Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf & "$f.visible = false; $f.required = true;"}
+            Dim R As cCalculoResultado = Campo.EjecutarCalculo()
+            Assert.Equal(0, R.Visible)
+            Assert.Equal(1, R.Obligatorio)
+            Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf & "$f.visible = true; $f.required = false;"}
+            R = Campo.EjecutarCalculo()
+            Assert.Equal(1, R.Visible)
+            Assert.Equal(0, R.Obligatorio)
+        Finally
+            Com.BaseDatos.EjecutarComando("DELETE FROM CALCREGLA WHERE ID = 9300")
+            Com.BaseDatos.Cerrar()
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' What a script reports, as the web-service procedures run it: a run-time error of the script
     ''' or of its SQL comes back with the script error's name and message, a syntax error with its
     ''' line in the user's script.
@@ -146,6 +173,62 @@ Public Class CalculosTests
         Assert.True(Ejecutor.EjecutarFuncionesResultado(New cCalculoAccionResultados(Com.BaseDatos, "[@VALMELORFunc!ExeMacro(" & IdMacro & ")]"), Mensaje), Mensaje)
         Assert.Equal(Antes + 1, CLng(New cSelect_(Com.BaseDatos, Creadas).Campo(0)))
         Com.BaseDatos.EjecutarComando("DELETE FROM macroagenda WHERE nombre = 'macro regla'")
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    ''' <summary>
+    ''' The data sources a rule of a process may read are that process's own: a form of another
+    ''' process (9450) with its data source is not offered for process 900.
+    ''' </summary>
+    <Fact>
+    Public Sub LosOrigenesDeDatosDeUnProcesoSonLosSuyos()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Try
+            Com.BaseDatos.EjecutarComando("INSERT INTO catalogformulariodesignertablaanexa (catalogformulariodesigner, tablaanexa, nbcampoid, nombreexterno) VALUES ('workflow9450.ficha', 'WF_PROCESO_9450', 'AGENDA', 'Ficha')")
+            Com.BaseDatos.EjecutarComando("INSERT INTO regla_origendedatos (nombre, titulo, tipo, proceso) VALUES ('workflow9450.ficha', 'Ficha 9450', 0, 9450)")
+            Assert.DoesNotContain(cReglaOrigenesDeDatosAutorizados.CargarLista_OrigenesDeDatos(Com, "900"), Function(O) O.Id = "workflow9450.ficha")
+            Assert.Contains(cReglaOrigenesDeDatosAutorizados.CargarLista_OrigenesDeDatos(Com, "9450"), Function(O) O.Id = "workflow9450.ficha")
+        Finally
+            Com.BaseDatos.EjecutarComando("DELETE FROM regla_origendedatos WHERE nombre = 'workflow9450.ficha'")
+            Com.BaseDatos.EjecutarComando("DELETE FROM catalogformulariodesignertablaanexa WHERE catalogformulariodesigner = 'workflow9450.ficha'")
+            Com.BaseDatos.Cerrar()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A process diagram's text in a SQL calculation: quoted when the calculation asks for quotes,
+    ''' bare where the text quotes the variable itself.
+    ''' </summary>
+    <Fact>
+    Public Sub UnCalculoSQLLeeElTextoDeUnDiagramaDeProceso()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Mensaje As String = String.Empty
+        Dim D As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        If D.LoadXNombre_ParaDiseno("calcdiag9500.ficha") Then D.Delete(False)
+        Com.BaseDatos.EjecutarComando("DROP TABLE IF EXISTS CALCDIAG9500")
+        Com.BaseDatos.CreateTableConPrimaryKey("CALCDIAG9500", "ID")
+        Assert.True(cCatalogFormulario.CreateForm(Com, "CALCDIAG9500", "ficha", "ID", "Ficha", Mensaje) IsNot Nothing, Mensaje)
+        Dim F As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        Assert.True(F.LoadXNombre_ParaDiseno("calcdiag9500.ficha"))
+        Dim Blq As cCatalogFormularioBloque = CType(CType(F.Tabs(1), cCatalogFormularioTab).BloquesHijos(1), cCatalogFormularioBloque)
+        Assert.True(Blq.AddNewCTRL("flujo", eTipoCampoformulario.DiagramaProceso, "", True, "CALCDIAG9500", "Flujo", False, False, True, Mensaje) IsNot Nothing, Mensaje)
+        Assert.True(Blq.AddNewCTRL("texto", eTipoCampoformulario.Texto, "50", True, "CALCDIAG9500", "Texto", False, False, True, Mensaje) IsNot Nothing, Mensaje)
+        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+        Com.BaseDatos.EjecutarComando("INSERT INTO CALCDIAG9500 (ID) VALUES (9500)")
+
+        Dim L As New cCatalogFormulario(Com)
+        Assert.True(L.LoadXNombre("calcdiag9500.ficha", Nothing, True, True, "9500", String.Empty, True))
+        ' The view reads no diagram, so the value is given as the page gives it.
+        Assert.True(CType(L.DatosFormulario("flujo"), cDatoProceso).ModificarDato("alta o'baja", Mensaje), Mensaje)
+        Dim Campo As cCatalogProcesoCampo = L.CamposFormulario("texto")
+        Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "select [@VALMELOR!flujo]"}
+        Assert.Equal("alta o'baja", Campo.EjecutarCalculo().Resultado)
+        Assert.Equal("select 'alta o''baja'", cUtilSustituirVariables.SustituirVariables(Com, "select '[@VALMELOR!flujo]'", Nothing, "", Nothing, L, cDatoProceso.eModoSqlValue.SinAniadirComillas))
+
+        Dim B As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        Assert.True(B.LoadXNombre_ParaDiseno("calcdiag9500.ficha"))
+        Assert.True(B.Delete(False))
+        Com.BaseDatos.EjecutarComando("DROP TABLE CALCDIAG9500")
         Com.BaseDatos.Cerrar()
     End Sub
 End Class

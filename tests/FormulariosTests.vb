@@ -9,10 +9,10 @@ Imports _Apunte
 ''' from its version 1 definition once the form is back in absolute proportions.
 ''' </summary>
 Public Class FormulariosTests
-    ''' <summary>Signs in and designs form "tabla.ficha" on a new table TABLA, loaded for design.</summary>
+    ''' <summary>Signs in (unless Com is given) and designs form "tabla.ficha" on a new table TABLA, loaded for design.</summary>
     Private Shared Function pNuevoFormulario(Tabla As String, ByRef Com As cComunArea) As cCatalogFormulario
         Dim Mensaje As String = String.Empty
-        Com = IniciarSesion(AbrirBaseDeDatos())
+        If Com Is Nothing Then Com = IniciarSesion(AbrirBaseDeDatos())
         ' What an interrupted run may have left.
         Dim Viejo As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
         If Viejo.LoadXNombre_ParaDiseno(Tabla.ToLower & ".ficha") Then Viejo.Delete(False)
@@ -193,5 +193,76 @@ Public Class FormulariosTests
         Assert.True(D.Delete(False))
         BD.EjecutarComando("DROP TABLE FRMCOMBO")
         BD.Cerrar()
+    End Sub
+
+    <Fact>
+    Public Sub CopiarFormularioSigueElOrdenDeLasPestanas()
+        Dim Com As cComunArea = Nothing
+        Dim Mensaje As String = String.Empty
+        Dim Destino As cCatalogFormulario = pNuevoFormulario("FRMCOPIADESTINO", Com)
+        Dim Origen As cCatalogFormulario = pNuevoFormulario("FRMCOPIAORIGEN", Com)
+        Assert.NotNull(Origen.AddNewTab())
+        ' The source's two tabs (orders 0 and 1) follow the destination's one (order 0).
+        Assert.True(Destino.CopiarFormularioDesde(Origen, False, False, False, False, Mensaje), Mensaje)
+        Dim L As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        Assert.True(L.LoadXNombre_ParaDiseno("frmcopiadestino.ficha"))
+        Dim Ordenes As New List(Of Integer)
+        For Each T As cCatalogFormularioTab In L.Tabs
+            Ordenes.Add(T.Orden)
+        Next
+        Ordenes.Sort()
+        Assert.Equal(New List(Of Integer) From {0, 1, 2}, Ordenes)
+        Assert.True(L.Delete(False))
+        Assert.True(Origen.Delete(False))
+        Com.BaseDatos.EjecutarComando("DROP TABLE FRMCOPIADESTINO")
+        Com.BaseDatos.EjecutarComando("DROP TABLE FRMCOPIAORIGEN")
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    <Fact>
+    Public Sub UnBloqueSinCalculoSeLimpiaYUnElementoGuardaSuAyuda()
+        Dim Com As cComunArea = Nothing
+        Dim Mensaje As String = String.Empty
+        Dim F As cCatalogFormulario = pNuevoFormulario("FRMPROP9400", Com)
+        Assert.NotNull(pBloque(F).AddNewED_Resp(Com, cCatalogFormularioElementoDiseno.eTipoElementoDiseno.Texto))
+        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+        Dim D As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        Assert.True(D.LoadXNombre_ParaDiseno("frmprop9400.ficha"))
+        Dim Blq As cCatalogFormularioBloque = pBloque(D)
+
+        ' Clearing the load calculation of a block that has none.
+        Dim Calc As cPropiedad = Blq.Todas_Las_Propiedades_Posibles.Item("CFDBQT_CALC_LOAD")
+        Calc.ValorReal = String.Empty
+        Assert.True(Blq.Modifica_propiedad(Mensaje, Calc), Mensaje)
+
+        ' The help message of an element survives the next save of the form.
+        Dim ED As cCatalogFormularioElementoDiseno = CType(Blq.ElementosDiseno(1), cCatalogFormularioElementoDiseno)
+        Assert.True(ED.Modifica_propiedad(Mensaje, New cPropiedad_CFD_TABLA("CFDED_MSJAYUDA") With {.ValorReal = "Pulse para seguir"}), Mensaje)
+        Assert.True(D.Save(Mensaje, True, True), Mensaje)
+        Dim Fila As cSelect_ = Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIODESIGNERELEMENTODISENO, , "ID", CInt(ED.Id), cQueryGen.eTipoDato.Entero)
+        Assert.Equal("Pulse para seguir", Fila.Campo("MSJAYUDA").ToString)
+
+        Assert.True(D.Delete(False))
+        Com.BaseDatos.EjecutarComando("DROP TABLE FRMPROP9400")
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    <Fact>
+    Public Sub UnaListaSinTipoSQLCreaUnaColumnaDeTexto()
+        Dim Com As cComunArea = Nothing
+        Dim Mensaje As String = String.Empty
+        Dim F As cCatalogFormulario = pNuevoFormulario("FRMLISTA9500", Com)
+        ' The list type of the seed has no TIPOSQL, so the column takes the fallback type.
+        Assert.True(pBloque(F).AddNewCTRL("opcion", eTipoCampoformulario.Lista, "", True, "FRMLISTA9500", "Opción", False, False, True, Mensaje) IsNot Nothing, Mensaje)
+        Assert.True(Com.BaseDatos.ExisteColumna("opcion", "FRMLISTA9500"))
+        ' A text choice fits the column.
+        Com.BaseDatos.EjecutarComando("INSERT INTO FRMLISTA9500 (ID, OPCION) VALUES (9500, 'A')")
+        Assert.Equal("A", Com.BaseDatos.Select_AllColumnsXId("FRMLISTA9500", , "ID", "9500", cQueryGen.eTipoDato.Entero).Campo("OPCION").ToString)
+
+        Dim D As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
+        Assert.True(D.LoadXNombre_ParaDiseno("frmlista9500.ficha"))
+        Assert.True(D.Delete(False))
+        Com.BaseDatos.EjecutarComando("DROP TABLE FRMLISTA9500")
+        Com.BaseDatos.Cerrar()
     End Sub
 End Class

@@ -59,6 +59,21 @@ Public Class InformesTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A report read back from its address whose parameters or attributes hold a name without a value
+    ''' (as the help text of the report element writes them) keeps the others and drops that one.
+    ''' </summary>
+    <Fact>
+    Public Sub ElInformeSeLeeConUnParametroSinValor()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            Dim Info As New cReportInfo(IniciarSesion(BD), "Ventas|mes=3&anio|format=PDF&vista", False)
+            Assert.Equal("\Ventas|mes=3|format=PDF", Info.ToString)
+        Finally
+            BD.Cerrar()
+        End Try
+    End Sub
+
     ''' <summary>Gives design element ED of a form being designed the load calculation Calculo.</summary>
     Private Shared Sub pCalculoAlCargar(ED As cCatalogFormularioElementoDiseno, Calculo As String)
         Dim Mensaje As String = String.Empty

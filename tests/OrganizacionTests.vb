@@ -183,19 +183,84 @@ Public Class OrganizacionTests
             BD.EjecutarComando("INSERT INTO menufacil (id) VALUES (9170)")
             BD.EjecutarComando("INSERT INTO menufacilventana (idmenufacil, colorexterno) VALUES (9170, 'FF00FF00')")
             BD.EjecutarComando("INSERT INTO menufacilboton (id, idmenufacil, alto, ancho) VALUES (9170, 9170, 10, 20)")
+            BD.EjecutarComando("INSERT INTO menufacilcheck (id, idmenufacil, texto) VALUES (9171, 9170, 'Ver')")
             BD.EjecutarComando("INSERT INTO primervistazoatributo (id, nombre, primervistazocarpeta, repositorio, idmenufacilboton) VALUES (9172, 'Menú', 9170, 9170, 9170)")
             Dim Menu As MenuFacil = IniciarSesion(BD).MiMenuFacil
             Assert.Equal("9172", Menu.Boton(9170).PrimerVistazoAtributo.Id)
             Assert.True(Menu.Cargado)
             Assert.Equal(&HFF00FF00, Menu.Ventana.ColorExterno.ToArgb)
+            ' Its checks are those that name the menu, whatever their own ids.
+            Assert.Equal({"Ver"}, Menu.ListaChecks.Select(Function(C) C.Texto).ToArray)
         Finally
             BD.EjecutarComando("DELETE FROM primervistazoatributoexcluido WHERE primervistazoatributo = 9171")
             BD.EjecutarComando("DELETE FROM primervistazoatributo WHERE id IN (9170, 9171, 9172)")
             BD.EjecutarComando("DELETE FROM primervistazocarpeta WHERE id = 9170")
+            BD.EjecutarComando("DELETE FROM menufacilcheck WHERE idmenufacil = 9170")
             BD.EjecutarComando("DELETE FROM menufacilboton WHERE idmenufacil = 9170")
             BD.EjecutarComando("DELETE FROM menufacilventana WHERE idmenufacil = 9170")
             BD.EjecutarComando("DELETE FROM menufacil WHERE id = 9170")
             BD.EjecutarComando("DELETE FROM repositorio WHERE id = 9170")
+            BD.Cerrar()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Each client search gives only the clients of its own text, not those of an earlier search.
+    ''' </summary>
+    <Fact>
+    Public Sub LaBusquedaDeClientesNoArrastraLaAnterior()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            BD.EjecutarComando("INSERT INTO cliente (id, razonsocial) VALUES (9550, 'Gamma 9550 SL'), (9551, 'Delta 9551 SA')")
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim Nombres = Function(C As Collection) C.Cast(Of cCliente).Select(Function(X) X.RazonSocial).ToArray
+            Assert.Equal({"Gamma 9550 SL"}, Nombres(cClientes.ListaClientesDisponibles(Com, Com.MiContratoId, False, True, 0, "Gamma 9550")))
+            Assert.Equal({"Delta 9551 SA"}, Nombres(cClientes.ListaClientesDisponibles(Com, Com.MiContratoId, False, True, 0, "Delta 9551")))
+        Finally
+            BD.EjecutarComando("DELETE FROM cliente WHERE id IN (9550, 9551)")
+            BD.Cerrar()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UnAtributoSinCondicionSeAgrupaYCuentaSusGrupos()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            ' No condition of its own: each group node counts with its column = value alone.
+            BD.EjecutarComando("INSERT INTO agenda (id, asunto) VALUES (9600, 'Grupo 9600')")
+            BD.EjecutarComando("INSERT INTO agendatrabajo (agenda, contrato) VALUES (9600, 1)")
+            BD.EjecutarComando("INSERT INTO primervistazoatributo (id, nombre, sql4count, sqlcond, sqlgroup) VALUES " &
+                               "(9600, 'Agrupado', 'SELECT COUNT(*) FROM vw_tarea_trabajo_corta', '', 'ASUNTO')")
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim Atributo As New cPrimerVistazoAtributo(Com, New cPrimerVistazo(Com))
+            Assert.True(Atributo.LoadXId("9600"))
+            Assert.True(Atributo.CargarAgrupacionesSegunNodo())
+            Dim Grupo As cPrimerVistazoAtributo = Atributo.Inferiores("G9600|Grupo 9600")
+            Assert.Equal(1, Grupo.NumeroElementosNodo())
+        Finally
+            BD.EjecutarComando("DELETE FROM primervistazoatributo WHERE id = 9600")
+            BD.EjecutarComando("DELETE FROM agendatrabajo WHERE agenda = 9600")
+            BD.EjecutarComando("DELETE FROM agenda WHERE id = 9600")
+            BD.Cerrar()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub UnProyectoConDosRecursosDelContratoSaleUnaVez()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            BD.EjecutarComando("INSERT INTO cliente (id, razonsocial) VALUES (9600, 'Cliente 9600')")
+            BD.EjecutarComando("INSERT INTO catalogproducto (id, nombre) VALUES (9600, 'Producto 9600')")
+            BD.EjecutarComando("INSERT INTO proyecto (id, nombre, cliente, producto) VALUES (9600, 'Proyecto 9600', 9600, 9600)")
+            BD.EjecutarComando("INSERT INTO recurso (proyecto, contrato) VALUES (9600, 1), (9600, 1)")
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Assert.Equal(1, cProducto.ListaProductosDisponibles(BD, "1", "9600", False).Count)
+            Assert.Equal(1, cProyecto.ListaProyectosDisponibles(Com, "1", "9600").Count)
+        Finally
+            BD.EjecutarComando("DELETE FROM recurso WHERE proyecto = 9600")
+            BD.EjecutarComando("DELETE FROM proyecto WHERE id = 9600")
+            BD.EjecutarComando("DELETE FROM catalogproducto WHERE id = 9600")
+            BD.EjecutarComando("DELETE FROM cliente WHERE id = 9600")
             BD.Cerrar()
         End Try
     End Sub

@@ -197,6 +197,30 @@ Public Class ProcesosTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A group role (9452) whose first member is a subprocess role (TIPO 99, which gives no role
+    ''' object) and whose second is a static role of the seed's contract: the group still names
+    ''' that contract, with its group weight. Role rows use ids 9450 to 9453.
+    ''' </summary>
+    <Fact>
+    Public Sub UnGrupoConUnMiembroSinRolDaLosContratosDeLosDemas()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim BD As cbasedatos = Com.BaseDatos
+        Try
+            BD.EjecutarComando("INSERT INTO wf_catalog_tiporol (id, tipo, id_tipo, descripcion) VALUES (9450, 99, 900, 'Subproceso'), (9451, 1, @C, 'Técnico'), (9452, 3, 9453, 'Revisores')",
+                               Parametros:=New Hashtable From {{"C", CInt(Com.MiContratoId)}})
+            BD.EjecutarComando("INSERT INTO wf_grupotiporol_tiporol (catalog_grupotiporol, catalog_tiporol, peso) VALUES (9453, 9450, 1), (9453, 9451, 2)")
+            Dim Contratos As Collection = cCatalogRol.GetApropiateRolObject(Com, "9452", Nothing).ContratosRol
+            Assert.Equal(1, Contratos.Count)
+            Assert.Equal(Com.MiContratoId.ToString, CType(Contratos(1), cContratoRolInfo).IdContrato)
+            Assert.Equal(2, CType(Contratos(1), cContratoRolInfo).Peso)
+        Finally
+            BD.EjecutarComando("DELETE FROM wf_grupotiporol_tiporol WHERE catalog_grupotiporol = 9453")
+            BD.EjecutarComando("DELETE FROM wf_catalog_tiporol WHERE id IN (9450, 9451, 9452)")
+            BD.Cerrar()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub DelegaLaFaseYQuienLaCedeYaNoPuedeAvanzarla()
         Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())

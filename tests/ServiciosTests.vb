@@ -88,6 +88,49 @@ Public Class ServiciosTests
         End Try
     End Sub
 
+    ''' <summary>
+    ''' A book whose file name has no extension is imported, both from disk and from a table.
+    ''' </summary>
+    <Fact>
+    Public Sub ImportaUnExcelCuyoNombreNoTieneExtension()
+        Dim Carpeta As String = IO.Path.Combine(IO.Path.GetTempPath(), "servicios_" & Guid.NewGuid.ToString("N"))
+        Dim Partes As String = IO.Path.Combine(Carpeta, "partes")
+        Dim M As String = "xmlns=""http://schemas.openxmlformats.org/spreadsheetml/2006/main"""
+        For Each Parte In {({"xl/workbook.xml", "<workbook " & M & " xmlns:r=""http://schemas.openxmlformats.org/officeDocument/2006/relationships""><sheets><sheet name=""Hoja1"" sheetId=""1"" r:id=""rId1""/></sheets></workbook>"}),
+                           ({"xl/_rels/workbook.xml.rels", "<Relationships xmlns=""http://schemas.openxmlformats.org/package/2006/relationships""><Relationship Id=""rId1"" Type=""http://schemas.openxmlformats.org/officeDocument/2006/relationships/worksheet"" Target=""worksheets/sheet1.xml""/></Relationships>"}),
+                           ({"xl/worksheets/sheet1.xml", "<worksheet " & M & "><sheetData><row r=""1""><c t=""inlineStr""><is><t>Nombre</t></is></c></row><row r=""2""><c t=""inlineStr""><is><t>Ana</t></is></c></row></sheetData></worksheet>"})}
+            IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.Combine(Partes, Parte(0))))
+            IO.File.WriteAllText(IO.Path.Combine(Partes, Parte(0)), Parte(1))
+        Next
+        Dim Excel As String = IO.Path.Combine(Carpeta, "plan")
+        IO.Compression.ZipFile.CreateFromDirectory(Partes, Excel)
+
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        BD.EjecutarComando("INSERT INTO opciones (clave, valor) VALUES ('EXCEL2PLAN_CARACTERESVALIDOS', @V), ('EXCEL2PLAN_CADENACONEXIONEXCEL', @C)",
+                           Parametros:=New Hashtable From {{"V", "A,B,C,D,E,F,G,H,I,J,K,L,M,N,O,P,Q,R,S,T,U,V,W,X,Y,Z,_"},
+                                                           {"C", "Provider=Microsoft.ACE.OLEDB.12.0;Data Source={FICHERO_CARGA};Extended Properties=""Excel 12.0 Xml;HDR=YES"""}})
+        Dim A As cAgenda = Nothing
+        Try
+            BD.EjecutarComando("CREATE TEMP TABLE plan_sin_extension (idplan integer, nombre text)")
+            BD.EjecutarComando("CREATE FUNCTION pg_temp.importar_fila_sin_extension(idplan text, nombre text) RETURNS void LANGUAGE sql AS $$INSERT INTO plan_sin_extension VALUES (idplan::integer, nombre)$$")
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim X2P As New cExcel2PlanInfo
+            X2P.SetParametros = "idplan=9650&rutafichero=" & Uri.EscapeDataString(Excel) & "&hojaexcel=Hoja1&columnasexcel=Nombre&spparaimportar=pg_temp.importar_fila_sin_extension"
+            Assert.True(New cInterfaceExcelPlan(Carpeta, Com, X2P).ProcesarExcel())
+            ' The same book kept as an agenda entry's file, under its name "plan".
+            A = New cAgenda(Com) With {.Tipo = eCatalogAgenda.Reunion, .Asunto = "Importación sin extensión", .DNICreador = Com.MiDNI}
+            Assert.True(A.AddArchivo(Excel) AndAlso A.Save())
+            X2P.SetParametros = "selectfichero=" & Uri.EscapeDataString("SELECT datos, nombre FROM archivo WHERE id = " & CInt(A.Archivos(True)(1).Id))
+            Assert.True(New cInterfaceExcelPlan(Carpeta, Com, X2P).ProcesarExcel())
+            Assert.Equal("9650 Ana|9650 Ana", String.Join("|", New cSelect_(BD, "SELECT idplan, nombre FROM plan_sin_extension").DataTables.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) String.Join(" ", r.ItemArray))))
+        Finally
+            If A IsNot Nothing Then A.Delete()
+            BD.EjecutarComando("DELETE FROM opciones WHERE clave LIKE 'EXCEL2PLAN%'")
+            BD.Cerrar()
+            IO.Directory.Delete(Carpeta, True)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub EjecutaElProcedimientoDeUnAliasYDevuelveSusFilas()
         Dim BD As cbasedatos = AbrirBaseDeDatos()
