@@ -333,8 +333,8 @@ Public Class cCalculoFormularioResultado
             Return String.Empty
         End If
         Dim sb As New StringBuilder
-        For Each cSsSRes As cCalculoFormularioResultado_Item In Me.ListaDeResultados
-            sb.AppendLine(cSsSRes.Tostring4Degug(aCom))
+        For Each resultfrmItem As cCalculoFormularioResultado_Item In Me.ListaDeResultados
+            sb.AppendLine(resultfrmItem.Tostring4Degug(aCom))
         Next
         Return sb.ToString
     End Function

@@ -25,7 +25,7 @@ Partial Public Class cCatalogFormulario
             ' example, orders 3, 1, 2 arrive. 3 goes in first, 1 is inserted before it at
             ' position 1, and 2 is inserted before 3 at position 2, giving 1, 2, 3.
             For Each Cal As cCalculo_Campo In pCalculosOld
-                Dim Calcailum As String = NombreCampoXNombrecolumna(Cal.NombreColumna)
+                Dim NbCampoCalculo As String = NombreCampoXNombrecolumna(Cal.NombreColumna)
                 Dim auxCont As Integer = 1
                 For Each calnew As cCalculo_Campo In pCalculos
                     ' Only a strictly greater Orden triggers an insert, so calculations with
@@ -34,12 +34,12 @@ Partial Public Class cCatalogFormulario
                         ' If the field name is already present, an earlier calculation for the
                         ' same field was kept and this one is dropped. Collection.Add raises
                         ' an error on a duplicate key.
-                        If pCalculos.Contains(Calcailum) Then
+                        If pCalculos.Contains(NbCampoCalculo) Then
                             Exit For
                         Else
                             ' Collection positions are 1-based, so auxCont counts from 1 and
                             ' the item goes before the first entry with a greater Orden.
-                            pCalculos.Add(Cal, Calcailum, auxCont)
+                            pCalculos.Add(Cal, NbCampoCalculo, auxCont)
                             ' The loop must be left right after the Add, because the
                             ' collection being enumerated has just changed.
                             GoTo yacalculado
@@ -51,8 +51,8 @@ yacalculado:
                 ' This point is reached after an insert or when no greater Orden was found.
                 ' Appending only when the key is absent puts the largest Orden last and never
                 ' adds a field twice.
-                If Not pCalculos.Contains(Calcailum) Then
-                    pCalculos.Add(Cal, Calcailum)
+                If Not pCalculos.Contains(NbCampoCalculo) Then
+                    pCalculos.Add(Cal, NbCampoCalculo)
                 End If
             Next
 

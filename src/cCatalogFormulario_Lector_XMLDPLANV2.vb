@@ -379,7 +379,7 @@ Public Class cCatalogFormulario_Lector_XMLDPLANV2
             Dim Tipo As cCatalogFormulario.eEstiloTabs = Me.MiFormulario.Estilo
             If Me.MiFormulario.CamposFormulario Is Nothing Or Me.MiFormulario.ElementosDiseno Is Nothing Then Return Nothing
             Dim bEtiquetas As Boolean = Me.MiCom.Habilitado("CONFIG_CAMPOFORMULARIO_MOSTRARETIQUETAS")
-            Dim bHmcstrElementosHtml As Boolean = Me.MiCom.Habilitado("CONFIG_CAMPOFORMULARIO_MOSTRARELEMENTOSHTML")
+            Dim bMostrarElementosHtml As Boolean = Me.MiCom.Habilitado("CONFIG_CAMPOFORMULARIO_MOSTRARELEMENTOSHTML")
             Dim ListOrden As New ArrayList()
             Dim AuxCol As New Collection()
             For Each OTab As cCatalogFormularioTab In Me.MiFormulario.Tabs

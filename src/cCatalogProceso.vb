@@ -757,8 +757,8 @@ Public Class cCatalogProceso
             While Not SqlSel.EOF
                 Dim anItem As cCatalogProcesoRespuesta = New cCatalogProcesoRespuesta(Me)
                 ' Rows that fail to load, and repeated ids, are skipped.
-                Dim ilSOUp = anItem.LoadBySel(SqlSel)
-                If ilSOUp Then
+                Dim Cargado = anItem.LoadBySel(SqlSel)
+                If Cargado Then
                     If Not pBifurcaciones.Contains(anItem.Id) Then
                         anItem.MiCatalogProceso = Me
                         pBifurcaciones.Add(anItem, anItem.Id)

@@ -106,16 +106,16 @@ Public Class cCatalogProcesoCampo_CCCCorto
                 Me.MiDatoProceso.ObjValor = Nothing
                 Return True
             End If
-            Dim sizeo = OjbValue.ToString
-            If cUtilCadena.IsNull(sizeo) Then
+            Dim sValor = OjbValue.ToString
+            If cUtilCadena.IsNull(sValor) Then
                 Me.MiDatoProceso.ObjValor = Nothing
                 Return True
             End If
-            If Me.ValidarParaCampo(sizeo, MensajeError) Then
+            If Me.ValidarParaCampo(sValor, MensajeError) Then
                 ' Pads on the left with zeros to 10 characters, so "12345" becomes "0000012345".
                 ' The length check in ValidarParaCampo keeps the Substring length from going
                 ' negative.
-                Me.MiDatoProceso.ObjValor = ("0000000000").Substring(0, 10 - sizeo.Length) & sizeo
+                Me.MiDatoProceso.ObjValor = ("0000000000").Substring(0, 10 - sValor.Length) & sValor
                 Return True
             End If
             Return False
@@ -130,13 +130,13 @@ Public Class cCatalogProcesoCampo_CCCCorto
         If OjbValue Is Nothing Then
             Return True
         Else
-            Dim sizzeo As String = OjbValue.ToString
+            Dim sValor As String = OjbValue.ToString
             If cUtilCadena.IsNull(OjbValue.ToString) Then
                 Return True
-            ElseIf Not IsNumeric(sizzeo) Then
+            ElseIf Not IsNumeric(sValor) Then
                 MensajeError = Me.MiCom.GetWord("¬No es un numero de cuenta válido", Nothing)
                 Return False
-            ElseIf sizzeo.Length > 10 Then
+            ElseIf sValor.Length > 10 Then
                 MensajeError = Me.MiCom.GetWord("¬Es demasiado largo (Máximo 10 caracteres)", Nothing)
                 Return False
             Else

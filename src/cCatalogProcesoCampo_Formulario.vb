@@ -2016,15 +2016,15 @@ Public Class cCatalogProcesoCampo_Formulario
     Public Function ComprobarSiFormulariosEditablesEstanCompletos_(ByRef MensajeGeneral As String) As Boolean
         Try
             Dim StrMsg As String = String.Empty
-            Dim Rota As String = Titulo
+            Dim IdIconoTitulo As String = Titulo
             For Each xF As cCatalogFormulario_ParaTabla In pFormulariosTabla
                 Dim StrMsgAux As String = String.Empty
                 If Not xF.ComprobarSiFormularioEstaCompleto(StrMsgAux) Then
                     If Not cUtilCadena.IsNull(StrMsgAux) Then
                         If StrMsg = String.Empty Then
-                            Dim rota2 As String = Titulo
-                            cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, Rota, rota2)
-                            StrMsg = cUtilCaracteresEspeciales.RAYAALERT & vbCrLf & rota2 & ":" & vbCrLf
+                            Dim TextoTitulo As String = Titulo
+                            cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, IdIconoTitulo, TextoTitulo)
+                            StrMsg = cUtilCaracteresEspeciales.RAYAALERT & vbCrLf & TextoTitulo & ":" & vbCrLf
                         End If
                         If Not StrMsg.Contains(StrMsgAux) Then StrMsg &= StrMsgAux & vbCrLf
                     End If
@@ -2047,8 +2047,8 @@ Public Class cCatalogProcesoCampo_Formulario
                 ' A form with an empty record id is validated as a new record.
                 If Not xF.ValidarFormulario_(Str, ValidarTodoSiempre, IIf(cUtilCadena.IsNull(xF.IdRegistroDatos), True, False)) Then
                     If Not Mensaje.Contains(Str) Then
-                        Dim rota2 As String = Titulo
-                        cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, String.Empty, rota2)
+                        Dim TextoTitulo As String = Titulo
+                        cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, String.Empty, TextoTitulo)
                         Mensaje &= "__________________________________________" & vbCrLf & Str
                     End If
                 End If
@@ -2081,8 +2081,8 @@ Public Class cCatalogProcesoCampo_Formulario
 
                 If Not xF.GuardarValoresDelFormulario_(xF.IdRegistroDatos, Str, ValidarAntesDeGrabar, ValidarDespuesDeGrabar, , True, EsNuevo,
                                                        IIf(Me.OmitirPadreIdParaColumnas, String.Empty, Me.NombreCampoPadreId), IIf(Me.OmitirPadreIdParaColumnas, String.Empty, xF.IdRegistroDatosPadre)) Then
-                    Dim rota2 As String = Titulo
-                    cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, String.Empty, rota2)
+                    Dim TextoTitulo As String = Titulo
+                    cUtilCaracteresEspeciales.Grupo_Icono_Idioma(MiCom, Titulo, String.Empty, TextoTitulo)
                     Mensaje &= "__________________________________________" & vbCrLf & Str
                     Return False
                 End If

@@ -178,12 +178,12 @@ Public Class cDiagrama
   Public Function LoadXId(ByVal aId As String) As Boolean
     Try
       ' ID is matched as a number, so aId must be numeric.
-      Dim ALVAVEXTicket_Sel As cSelect_ = Me.BaseDatos.Select_AllColumnsXId("DIAGRAMA", 1, "ID", aId, cQueryGen.eTipoDato.Num, -1, CDebugItem.eTipoCodigo.cDiagrama, DbgInfo("LoadXId", aId))
-      If ALVAVEXTicket_Sel.EOF Then
+      Dim Sel As cSelect_ = Me.BaseDatos.Select_AllColumnsXId("DIAGRAMA", 1, "ID", aId, cQueryGen.eTipoDato.Num, -1, CDebugItem.eTipoCodigo.cDiagrama, DbgInfo("LoadXId", aId))
+      If Sel.EOF Then
         LoadXId = False
       Else
-        LoadXId = LoadXRow(ALVAVEXTicket_Sel)
-        ALVAVEXTicket_Sel.Close()
+        LoadXId = LoadXRow(Sel)
+        Sel.Close()
       End If
     Catch ex As Exception
       TrataError(ex, "LoadXId(" & aId & ")", "", False)

@@ -300,11 +300,11 @@ Public Class cEsquemaXMLGenerador_Formulario_XML3
 
 
             'Creamos La solapa generica para los campos que no pertenezcan a ninguna solapa
-            Dim C3 As cBaseDatos = acom.BaseDatos
+            Dim BD As cBaseDatos = acom.BaseDatos
             ' Forms with no tab rows get one generic tab and block. This must happen before design
             ' elements are loaded and before blocks are assigned, because both check for the
             ' generic block first.
-            Sel = New cSelect_(C3, "SELECT CATALOGFORMULARIODESIGNER FROM " & acom.DataModel.CATALOGFORMULARIODESIGNERTABLAANEXA & " WHERE CATALOGFORMULARIODESIGNER NOT IN (SELECT CATALOGFORMULARIODESIGNER FROM " & acom.DataModel.CATALOGFORMULARIODESIGNERTABLAANEXATAB & ")")
+            Sel = New cSelect_(BD, "SELECT CATALOGFORMULARIODESIGNER FROM " & acom.DataModel.CATALOGFORMULARIODESIGNERTABLAANEXA & " WHERE CATALOGFORMULARIODESIGNER NOT IN (SELECT CATALOGFORMULARIODESIGNER FROM " & acom.DataModel.CATALOGFORMULARIODESIGNERTABLAANEXATAB & ")")
             While Not Sel.EOF
                 Dim NBFormulario2 As String = Sel.Campo("catalogformulariodesigner").ToString.ToLower.Trim.Replace(" ", String.Empty)
                 If Formularios.Contains(NBFormulario2) Then

@@ -666,18 +666,18 @@ Public Class cEsquemaXMLGenerador_Formulario_XML4
             nodo.SetAttribute("ancho", ancho)
             nodo.SetAttribute("alto", alto)
 
-            Dim ocppp As String = Sel.CampoSiExiste("cssclass", Nothing).ToString
+            Dim ocssclass As String = Sel.CampoSiExiste("cssclass", Nothing).ToString
             Dim omsjayuda As String = Sel.CampoSiExiste("msjayuda", Nothing).ToString
             Dim omsjconfirm As String = Sel.CampoSiExiste("msjconfirm", Nothing).ToString
 
             ' Each of cssclass, msjayuda and msjconfirm becomes a "pa" child only when it is
             ' not null.
-            If Not cUtilCadena.IsNull(ocppp) Then
+            If Not cUtilCadena.IsNull(ocssclass) Then
                 Dim nodoPA As XmlElement = pDoc.CreateElement("pa")
                 nodo.AppendChild(nodoPA)
                 nodoPA.SetAttribute("padreid", ED)
                 nodoPA.SetAttribute("nombre", "cssclass")
-                nodoPA.SetAttribute("valor", ocppp)
+                nodoPA.SetAttribute("valor", ocssclass)
             End If
             If Not cUtilCadena.IsNull(omsjayuda) Then
                 Dim nodoPA As XmlElement = pDoc.CreateElement("pa")

@@ -388,10 +388,10 @@ Public Class cPrimerVistazo
     Public Function CargarPrimervistazo(ByVal acom As cComunArea) As Collection
         pBaseItems = LoadCarpetasXDNI(acom, IdRepositorio, pEmpleadoAlt.DNI, pEmpleadoAlt.IdPuesto)
 
-        Dim KK As Collection = LoadAtributosXDNI(acom, Me, pEmpleadoAlt.DNI, pEmpleadoAlt.IdPuesto)
+        Dim Atributos As Collection = LoadAtributosXDNI(acom, Me, pEmpleadoAlt.DNI, pEmpleadoAlt.IdPuesto)
 
-        If Not KK Is Nothing Then
-            For Each ca As cPrimerVistazoAtributo In KK
+        If Not Atributos Is Nothing Then
+            For Each ca As cPrimerVistazoAtributo In Atributos
 
                 Dim Pp As cPrimerVistazoCarpeta = CType(FindItem(cPrimerVistazo.PREFIJO_CARPETA & ca.IdPrimerVistazoCarpeta), cPrimerVistazoCarpeta)
                 If Not Pp Is Nothing Then

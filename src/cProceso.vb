@@ -1800,14 +1800,14 @@ Partial Public Class cProceso
         Try
 
 
-            Dim encuentatareas As Boolean = MiCom.Habilitado("CONFIG_PROCESO_MOTOR_DE_REGLAS")
+            Dim MotorDeReglasHabilitado As Boolean = MiCom.Habilitado("CONFIG_PROCESO_MOTOR_DE_REGLAS")
 
             Dim Q As cQueryGen = NewQueryGen()
             Q.Table = MiCom.DataModel.WF_HISTORIALPROCESO
             Q.AliasAs = "H"
             Q.Distinct = True
             Q.Columnas = cQueryGen._Str2ListOfColumns("H.AGENDA,H.FECHAHORAINI,H.FECHA_HORA,H.CONTRATO,V.APELLIDOS,V.NOMBRE,H.CATALOG_FASE AS IDFASE,F.TEXTO AS NBFASE,F.ESFINAL,F.NIVEL,H.CATALOG_RESPUESTA AS IDRESPUESTA,B.TEXTO AS NBRESPUESTA,H.CATALOG_TIPOROL AS IDTIPOROL,T.DESCRIPCION AS NBTIPOROL")
-            If encuentatareas Then Q.Columnas.Add(cQueryGen._Str2ColExp("HRG.CONTREGLAS"))
+            If MotorDeReglasHabilitado Then Q.Columnas.Add(cQueryGen._Str2ColExp("HRG.CONTREGLAS"))
             Q.Columnas.Add(New cQueryGen.cExp("CASE WHEN FECHA_HORA='' THEN '209912310000' ELSE FECHA_HORA END", "FORDER")) 'OJO Cuando se crea una fase todos los elementos de historial solo tienen fecha de asignación
             Q.Columnas.Add(New cQueryGen.cExpFuncion("MAX", New cQueryGen.cExpCol("ID", , "H"), "ID"))
 
@@ -1818,7 +1818,7 @@ Partial Public Class cProceso
 
             ' The rule count per history row comes from a grouped subselect, joined only when the
             ' rules engine is enabled.
-            If encuentatareas Then
+            If MotorDeReglasHabilitado Then
                 Dim QHrg As cQueryGen = NewQueryGen()
                 QHrg.Table = MiCom.DataModel.WF_HISTORIALPROCESO_REGLA
                 QHrg.Columnas.Add(New cQueryGen.cExpCol("IDHISTORIAL"))
@@ -1835,7 +1835,7 @@ Partial Public Class cProceso
             Q.WhereCondition.Condiciones.Add(New cQueryGen.cCond("AGENDA", cQueryGen.eTipoCond.Igual, Q.AddParam(New cQueryGen.cParam("PAG", CInt(pAgendaId), cQueryGen.eTipoDato.Numerico_Entero))))
 
             Q.GroupBy = cQueryGen._Str2ListOfColumns("H.AGENDA,H.FECHAHORAINI,H.FECHA_HORA ,H.CONTRATO,V.APELLIDOS,V.NOMBRE,H.CATALOG_FASE,F.TEXTO,F.ESFINAL,F.NIVEL,H.CATALOG_RESPUESTA,B.TEXTO,H.CATALOG_TIPOROL,T.DESCRIPCION" _
-                & IIf(encuentatareas, ",HRG.CONTREGLAS", String.Empty))
+                & IIf(MotorDeReglasHabilitado, ",HRG.CONTREGLAS", String.Empty))
             ' The CASE expression is repeated because GROUP BY cannot refer to the FORDER alias.
             ' Only an empty FECHA_HORA is replaced; a NULL stays NULL.
             Q.GroupBy.Add(New cQueryGen.cExp("CASE WHEN FECHA_HORA='' THEN '209912310000' ELSE FECHA_HORA END"))

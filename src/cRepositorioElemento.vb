@@ -136,8 +136,8 @@ Public Class cRepositorioElemento
 
 
         If Not cUtilCadena.IsNull(NodoId) And Not cUtilCadena.IsNull(Me.NbCampoId) Then
-            Dim These As New cQueryGen.cExpFuncion("TO_MAXCHAR", "NBCAMPOID")
-            SQLLecturaXId = SQLLecturaXId & " WHERE " & B.Build_Expresion(These) & "=" & cUtilCadena.SQL(NodoId, True, -1)
+            Dim ExpCampoId As New cQueryGen.cExpFuncion("TO_MAXCHAR", "NBCAMPOID")
+            SQLLecturaXId = SQLLecturaXId & " WHERE " & B.Build_Expresion(ExpCampoId) & "=" & cUtilCadena.SQL(NodoId, True, -1)
         End If
 
     End Function

@@ -172,10 +172,10 @@ Public Class FormulariosTests
         BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value2) VALUES ('CONFIG_FORM_USAR_ESQUEMA_XML_RUTA', 'esquemas')")
         BD.EjecutarComando("UPDATE sys_esquemaxml SET tipoubicacion = 1 WHERE xdefecto = 1")
         Try
-            Dim Carpeta As cComunArea = IniciarSesion(AbrirBaseDeDatos())
-            Carpeta.SessionAppPath = Ruta
-            Assert.Equal(3, cCatalogFormulario.GetApropiateFormulario(Carpeta, "frmcombo.ficha", Carpeta.MiEsquemaXML, Nothing).CamposFormulario.Count)
-            Carpeta.BaseDatos.Cerrar()
+            Dim ComCarpeta As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+            ComCarpeta.SessionAppPath = Ruta
+            Assert.Equal(3, cCatalogFormulario.GetApropiateFormulario(ComCarpeta, "frmcombo.ficha", ComCarpeta.MiEsquemaXML, Nothing).CamposFormulario.Count)
+            ComCarpeta.BaseDatos.Cerrar()
         Finally
             BD.EjecutarComando("UPDATE sys_esquemaxml SET tipoubicacion = NULL WHERE xdefecto = 1")
             BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = 'CONFIG_FORM_USAR_ESQUEMA_XML_RUTA'")
