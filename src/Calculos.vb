@@ -522,8 +522,7 @@ Public Class cCalculo_Campo
 
             ' The script result is wrapped so callers get the same result type from both
             ' engines.
-            Dim Resultado2 As New cCalculoResultado(ResultadoScript)
-            Return Resultado2
+            Return New cCalculoResultado(ResultadoScript)
 
         Catch ex As Exception
             TrataError(ex, "ResultadoCalculo_JSCRIP [" & Me.MiCampo.MiFormulario.Nombre & "] - [" & Me.MiCampo.Nombre & "]")

@@ -63,7 +63,7 @@ Public Class cItemConfWeb
                 If Not Sel.EOF Then
                     ' Column 0 gives Value and column 1 gives Value2. A missing column falls back
                     ' to the current value, so a one-column query leaves Value2 as loaded.
-                    Me.Value = CBool(Sel.CampoBoolSiExiste(0, Value).ToString.Trim)
+                    Me.Value = Sel.CampoBoolSiExiste(0, Value)
                     Me.Value2 = Sel.CampoSiExiste(1, Value2).ToString.Trim
                 End If
             End If

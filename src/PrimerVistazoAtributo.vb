@@ -134,8 +134,8 @@ Public Class cPrimerVistazoAtributo
       Me.SqlOrden = sel.Campo("SqlOrden").ToString
       Me.SqlGroup = sel.Campo("SqlGroup").ToString
       Me.SqlFromGroup = sel.Campo("SqlFromGroup").ToString
-      Me.SqlVariables = CStr(sel.Campo("SqlVariables").ToString)
-      Me.SqlSum = CStr(sel.Campo("SqlSum").ToString)
+      Me.SqlVariables = sel.Campo("SqlVariables").ToString
+      Me.SqlSum = sel.Campo("SqlSum").ToString
       Me.ActualizarNumero = sel.CampoBool("ActualizarNumero")
       Me.Sistema = sel.CampoBool("Sistema")
       Me.IdPrimerVistazoCarpeta = sel.Campo("PrimerVistazoCarpeta").ToString

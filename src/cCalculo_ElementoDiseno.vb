@@ -15,13 +15,10 @@ Imports _Comunes
     ''' and Asincrono.
     ''' </summary>
     Public Overrides Function clonarF(ByRef aFormulario As cCatalogFormulario) As cCalculo
-        Dim Clon As New cCalculo_ElementoDiseno(aFormulario) With {.NombreFormulario = Me.NombreFormulario, _
+        Return New cCalculo_ElementoDiseno(aFormulario) With {.NombreFormulario = Me.NombreFormulario, _
                                  .NombreColumna = Me.NombreColumna, _
                                  .StrCalculo = Me.StrCalculo, _
                                   .Asincrono = Me.Asincrono}
-
-
-        Return Clon
     End Function
 
     ''' <summary>

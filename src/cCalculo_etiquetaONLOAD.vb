@@ -13,10 +13,9 @@ Imports System.Web
     ''' leaves there.
     ''' </summary>
     Public Overrides Function clonarF(ByRef aFormulario As cCatalogFormulario) As cCalculo
-        Dim Clon As New cCalculo_EtiquetaOnLoad(aFormulario) With {.NombreFormulario = Me.NombreFormulario, _
+        Return New cCalculo_EtiquetaOnLoad(aFormulario) With {.NombreFormulario = Me.NombreFormulario, _
                                      .NombreColumna = Me.NombreColumna, _
                                      .StrCalculo = Me.StrCalculo}
-        Return Clon
     End Function
 
     Public Overrides Function ResultadoCalculo(ByVal aAgenda As cAgenda, ByVal aCatProceso As cCatalogProceso, ByVal aFormulario As cCatalogFormulario, ByRef aMensaje As String, ByVal DgbTipo As CDebugItem.eTipoCodigo, ByVal DbgInfo As String) As Object
@@ -153,8 +152,7 @@ Imports System.Web
                 ' works on text that is already expanded. Ed must not be Nothing because it is
                 ' read for the debug trace. The trace is TrazaParaDebug, then "IdRow=" and the id,
                 ' a line break and "[ On Load ]".
-                Dim res As Object = Me.ResultadoCalculo_SQL(strSQL, aMensaje, CDebugItem.eTipoCodigo.EjecucionCalculoTablaOcultaConfigurada_SQL, Ed.TrazaParaDebug & "IdRow=" & IdElementoSeleccionado & vbCrLf & "[ On Load ]")
-                Return res
+                Return Me.ResultadoCalculo_SQL(strSQL, aMensaje, CDebugItem.eTipoCodigo.EjecucionCalculoTablaOcultaConfigurada_SQL, Ed.TrazaParaDebug & "IdRow=" & IdElementoSeleccionado & vbCrLf & "[ On Load ]")
 
 
             Catch ex As Exception

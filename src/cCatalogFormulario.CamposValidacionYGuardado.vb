@@ -223,7 +223,7 @@ yacalculado:
         Try
 
             Dim AuxCampo As cCatalogProcesoCampo = Nothing
-            Dim AuxCampoXName As String = CStr(_Comunes.cUtilXML.strAttribute(aXmlNode, "id", "")).ToUpper()
+            Dim AuxCampoXName As String = _Comunes.cUtilXML.strAttribute(aXmlNode, "id", "").ToUpper()
             ' Here the id is upper-cased and the subtype lower-cased before the key is built,
             ' unlike the overload that reads from a select.
             If AuxTipo = eTipoCampoformulario.Formulario Then AuxCampoXName = cCatalogProcesoCampo_Formulario.GetNombreXSubtipo(AuxCampoXName, _Comunes.cUtilXML.strAttribute(aXmlNode, "subtipo", "").ToLower())

@@ -29,8 +29,7 @@ Public Class cCatalogFormularioElementoDiseno_EmbedApp
     ''' </summary>
     Public Overrides Function Clonar(ByRef aFormulario As cCatalogFormulario) As cCatalogFormularioElementoDiseno
         Try
-            Dim elemento = DirectCast(MyBase.Clonar(aFormulario), cCatalogFormularioElementoDiseno_EmbedApp)
-            Return elemento
+            Return DirectCast(MyBase.Clonar(aFormulario), cCatalogFormularioElementoDiseno_EmbedApp)
 
         Catch ex As Exception
             TrataError(ex, "Clonar", "", False)

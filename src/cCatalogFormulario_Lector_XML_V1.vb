@@ -166,24 +166,24 @@ Public Class cCatalogFormulario_Lector_XML_V1
             ' Matching of the root name ignores case and surrounding spaces.
             If aXMLForm.Name.ToLower.Trim <> "form" Then Return False
 
-            MiFormulario.Nombre = CStr(cUtilXML.strAttribute(aXMLForm, "id", String.Empty).Trim)
-            MiFormulario.TablaDatos = CStr(cUtilXML.strAttribute(aXMLForm, "tablaanexa", String.Empty).Trim)
-            MiFormulario.NbTablaOriginal = CStr(cUtilXML.strAttribute(aXMLForm, "nbbtablaoriginal", String.Empty).Trim)
-            MiFormulario.Titulo = CStr(cUtilXML.strAttribute(aXMLForm, "nombreexterno", String.Empty).Trim)
-            MiFormulario.NbCampoID = CStr(cUtilXML.strAttribute(aXMLForm, "nbcampoid", String.Empty).Trim)
-            MiFormulario.Ayuda = CStr(cUtilXML.strAttribute(aXMLForm, "ayuda", String.Empty).Trim)
-            MiFormulario.SqlCamposVista_OLD = CStr(cUtilXML.strAttribute(aXMLForm, "sqlcamposvista", String.Empty).Trim)
+            MiFormulario.Nombre = cUtilXML.strAttribute(aXMLForm, "id", String.Empty).Trim
+            MiFormulario.TablaDatos = cUtilXML.strAttribute(aXMLForm, "tablaanexa", String.Empty).Trim
+            MiFormulario.NbTablaOriginal = cUtilXML.strAttribute(aXMLForm, "nbbtablaoriginal", String.Empty).Trim
+            MiFormulario.Titulo = cUtilXML.strAttribute(aXMLForm, "nombreexterno", String.Empty).Trim
+            MiFormulario.NbCampoID = cUtilXML.strAttribute(aXMLForm, "nbcampoid", String.Empty).Trim
+            MiFormulario.Ayuda = cUtilXML.strAttribute(aXMLForm, "ayuda", String.Empty).Trim
+            MiFormulario.SqlCamposVista_OLD = cUtilXML.strAttribute(aXMLForm, "sqlcamposvista", String.Empty).Trim
 
-            MiFormulario.DynaPlantilla = CStr(cUtilXML.strAttribute(aXMLForm, "dynaplantilla", String.Empty).Trim) 'DynaPlantilla
-            MiFormulario.TriggerAlter = CStr(cUtilXML.strAttribute(aXMLForm, "triggeralter", String.Empty).Trim)
+            MiFormulario.DynaPlantilla = cUtilXML.strAttribute(aXMLForm, "dynaplantilla", String.Empty).Trim 'DynaPlantilla
+            MiFormulario.TriggerAlter = cUtilXML.strAttribute(aXMLForm, "triggeralter", String.Empty).Trim
 
             MiFormulario.Estilo = cUtilXML.IntAttribute(aXMLForm, "estilo", 0)
             MiFormulario.ModoCalculo = cUtilXML.IntAttribute(aXMLForm, "modocalculo", 0)
 
-            MiFormulario.NombreColumnaPadreId = CStr(cUtilXML.strAttribute(aXMLForm, "nombrepadreid", String.Empty).Trim)
+            MiFormulario.NombreColumnaPadreId = cUtilXML.strAttribute(aXMLForm, "nombrepadreid", String.Empty).Trim
             MiFormulario.OmitirPadreId = cUtilXML.BoolAttribute(aXMLForm, "omitirpadreid", False)
             MiFormulario.ConDiferencias = cUtilXML.strAttribute(aXMLForm, "condiferencias", False)
-            MiFormulario.SQLCamposComparacion = CStr(cUtilXML.strAttribute(aXMLForm, "sqlcomparacion", String.Empty).Trim)
+            MiFormulario.SQLCamposComparacion = cUtilXML.strAttribute(aXMLForm, "sqlcomparacion", String.Empty).Trim
 
             ' A missing ancho or alto attribute keeps the form's current size. A missing ncol
             ' gives 10; estilo and modocalculo default to 0.
@@ -196,7 +196,7 @@ Public Class cCatalogFormulario_Lector_XML_V1
             ' This validator can be replaced later by a calculo node of validator type, because
             ' calculations load after basic data.
             MiFormulario.Validador = New cCalculo_ValidacionDelFormulario(MiCom, cUtilXML.strAttribute(aXMLForm, "dynavalidador", ""))
-            MiFormulario.PostModificar = CStr(cUtilXML.strAttribute(aXMLForm, "postmodificar", String.Empty))
+            MiFormulario.PostModificar = cUtilXML.strAttribute(aXMLForm, "postmodificar", String.Empty)
 
             MiFormulario.PropiedadesAvanzadas = New cPropiedadesAvanzadas_Para_Formulario(aXMLForm)
 
@@ -384,7 +384,7 @@ Public Class cCatalogFormulario_Lector_XML_V1
             Dim Auxiliar As cCatalogProcesoCampo = Nothing
             Dim Nombre As String
 
-            Nombre = CStr(cUtilXML.strAttribute(aXmlNode, "id", "")).ToUpper
+            Nombre = cUtilXML.strAttribute(aXmlNode, "id", "").ToUpper
             ' Form-type fields take a name derived from their subtipo, so one id can yield
             ' distinct fields per subtipo.
             If AuxTipo = eTipoCampoformulario.Formulario Then Nombre = cCatalogProcesoCampo_Formulario.GetNombreXSubtipo(Nombre, cUtilXML.strAttribute(aXmlNode, "subtipo", "").ToLower)
@@ -727,12 +727,12 @@ Public Class cCatalogFormulario_Lector_XML_V1
             If Not cUtilCadena.IsNull(aIdRegistroDatos) Then
                 MiFormulario.IdRegistroDatos = aIdRegistroDatos
             Else
-                MiFormulario.IdRegistroDatos = CStr(cUtilXML.strAttribute(aXMLForm, "idregistrodatos", ""))
+                MiFormulario.IdRegistroDatos = cUtilXML.strAttribute(aXMLForm, "idregistrodatos", "")
             End If
             If Not cUtilCadena.IsNull(aIdRegistroDatosPadre) Then
                 MiFormulario.IdRegistroDatosPadre = aIdRegistroDatosPadre
             Else
-                MiFormulario.IdRegistroDatosPadre = CStr(cUtilXML.strAttribute(aXMLForm, "idregistrodatospadre", ""))
+                MiFormulario.IdRegistroDatosPadre = cUtilXML.strAttribute(aXMLForm, "idregistrodatospadre", "")
             End If
 
             Me.CargarFormulario_DatosBasicos_XMLV1(aXMLForm)

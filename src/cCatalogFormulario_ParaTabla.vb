@@ -95,7 +95,7 @@ Public Class cCatalogFormulario_ParaTabla
                 Return True
             End If
 
-            Dim DatosAntes As Object = New String(CStr(String.Empty))
+            Dim DatosAntes As Object = New String(String.Empty)
             AntesDeCargarDatos(DatosAntes)
 
             For Each DP As cDatoProceso In DatosFormulario
@@ -138,7 +138,7 @@ Public Class cCatalogFormulario_ParaTabla
             ' fully loaded form.
             EstadoDecarga = eEstadoDeCargaDelFormulario.Fase4_CargaDeDatos
 
-            DatosAntes = New String(CStr(String.Empty))
+            DatosAntes = New String(String.Empty)
             DespuesDeCargarDatos(DatosAntes)
             ' The no-record flag is cleared only on this successful path. If an exception
             ' occurs, TrataError is called, False is returned, and the flag keeps its previous

@@ -891,7 +891,7 @@ Imports _Comunes.cUtilCadena
                 End If
                 ' The comparison row is stored under the negated agenda id. Example: AgendaId
                 ' 125 is looked up as -125.
-                Dim IDAGCP As String = String.Concat("-", CStr(Me.MiCatalogProceso.MiProceso.AgendaId))
+                Dim IDAGCP As String = String.Concat("-", Me.MiCatalogProceso.MiProceso.AgendaId)
                 pDatosComparacion = New Collection
                 Dim QColumns As String = Me.MiProceso.ListaColumnasParaSQL
                 ' An empty column list falls back to selecting every column.

@@ -133,9 +133,7 @@ Imports System.Collections.Specialized
             ' Case-insensitive search for "-" plus the name. Posicion is 1-based and 0 when the
             ' name is absent. A prefix matches too, so "-x" is found in "-xyz".
             Posicion = InStr(1, LCase(CadenaParametros), "-" & LCase(Paramento), CompareMethod.Binary)
-            Dim val As Boolean = Posicion <> 0
-
-            Return val
+            Return Posicion <> 0
         Catch ex As Exception
             Return False
         End Try

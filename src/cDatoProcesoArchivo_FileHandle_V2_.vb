@@ -139,9 +139,7 @@ Public Class cDatoProcesoArchivo_FileHandle_V2_
 
   Protected Overridable Function pGetNewId(ByRef Mensaje As String) As String
     Try
-      Dim Salida As String
-      Salida = Me.BaseDatos.NewGUID
-      Return Salida
+      Return Me.BaseDatos.NewGUID
     Catch ex As Exception
       Me.TrataError(ex.Message, "pGetNewId", "")
       Return String.Empty

@@ -177,8 +177,7 @@ Public Class cDatoProcesoCampoAvanzado
     Public Overrides ReadOnly Property EsValido() As Boolean
 
         Get
-            Dim b As Boolean = False
-            Return b
+            Return False
         End Get
 
     End Property

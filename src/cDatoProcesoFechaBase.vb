@@ -51,11 +51,11 @@ Public Class cDatoProcesoFechaBase
         If TypeOf MiObj Is Date Then
             Return MiObj
         ElseIf TypeOf MiObj Is cALVAVEXFecha Then
-            Return DirectCast(DirectCast(MiObj, cALVAVEXFecha), cALVAVEXFechaBase).Fecha
+            Return DirectCast(MiObj, cALVAVEXFecha).Fecha
         ElseIf TypeOf MiObj Is cALVAVEXFechaHora Then
-            Return DirectCast(DirectCast(MiObj, cALVAVEXFechaHora), cALVAVEXFechaBase).Fecha
+            Return DirectCast(MiObj, cALVAVEXFechaHora).Fecha
         ElseIf TypeOf MiObj Is cALVAVEXFechaHoraSegundos Then
-            Return DirectCast(DirectCast(MiObj, cALVAVEXFechaHoraSegundos), cALVAVEXFechaBase).Fecha
+            Return DirectCast(MiObj, cALVAVEXFechaHoraSegundos).Fecha
         ElseIf TypeOf MiObj Is cALVAVEXHora Then
             Return DirectCast(MiObj, cALVAVEXHora).Fecha
         Else

@@ -127,7 +127,7 @@ Public Class cDesarrollador
         ' HABILITADO is selected only by LoadXContrato. The other loaders do not return it, so
         ' this falls back to True, which holds because their queries already require
         ' HABILITADO=1.
-        Me.Habilitado = CBool(Sel.CampoBoolSiExiste("HABILITADO", True, False))
+        Me.Habilitado = Sel.CampoBoolSiExiste("HABILITADO", True, False)
         Me.Idioma = "es"
         ' Preferences are created after DNI and Idioma are set, since they are built from this
         ' object.
@@ -354,11 +354,11 @@ Public Class cPreferenciasDeUsuario
                     Case PREF_DESPLEGAR_BIFURCACIONES
                         ' A missing or empty value keeps the current field value as the
                         ' default.
-                        Me.Pref_DesplegarBifurcaciones = CBool(xSel.CampoBoolSiExiste(1, Me.Pref_DesplegarBifurcaciones))
+                        Me.Pref_DesplegarBifurcaciones = xSel.CampoBoolSiExiste(1, Me.Pref_DesplegarBifurcaciones)
                     Case PREF_USR_IDIOMA
                         Me.pref_Idioma = xSel.CampoSiExiste(1, Me.pref_Idioma)
                     Case PREF_MENUFACIL_INICIO
-                        Me.pref_MenuFacilMostrarAlInicio = CBool(xSel.CampoBoolSiExiste(1, Me.pref_MenuFacilMostrarAlInicio))
+                        Me.pref_MenuFacilMostrarAlInicio = xSel.CampoBoolSiExiste(1, Me.pref_MenuFacilMostrarAlInicio)
                 End Select
                 xSel.MoveNext()
             End While

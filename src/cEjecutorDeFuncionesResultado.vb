@@ -583,7 +583,7 @@ Public Class cEjecutorDeFuncionesResultado
                     ' CONFIG_SUBIRFICHEROABBDD is the read buffer size in bytes. A non-numeric
                     ' value throws and ends in the catch. With 0 the buffer is empty, every
                     ' read returns 0, and an empty file is stored.
-                    ReDim Bytes1(CInt(Integer.Parse(MiCom.Get_ConfigValue2("CONFIG_SUBIRFICHEROABBDD"))) - 1)
+                    ReDim Bytes1(Integer.Parse(MiCom.Get_ConfigValue2("CONFIG_SUBIRFICHEROABBDD")) - 1)
                     Dim leng As Integer = 0
                     Dim ByteInAcumulated As Byte() 'Array para acumular los bytes intermedios
                     leng = str_Stream.Read(Bytes1, 0, Bytes1.Length)

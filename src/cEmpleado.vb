@@ -696,8 +696,7 @@ Public Class cEmpleado
             oQGen.DbgTipo = CDebugItem.eTipoCodigo.SoloAdministradorConFlag
             oQGen.DbgInfo = "cEmpleado|EmpleadosXGrupoContrato"
             Dim Sel As cSelect_ = oQGen.Build_And_Execute_Select()
-            Dim Avolver As VB.Collection = pEmpleadosAux(aCom, Sel, TipoObjetoRespuesta)
-            Return Avolver
+            Return pEmpleadosAux(aCom, Sel, TipoObjetoRespuesta)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -718,8 +717,7 @@ Public Class cEmpleado
             oQGen.DbgTipo = CDebugItem.eTipoCodigo.SoloAdministradorConFlag
             oQGen.DbgInfo = "cEmpleado|EmpleadosXArea(" & IdArea & ")"
             Dim Sel As cSelect_ = oQGen.Build_And_Execute_Select
-            Dim Avolver As VB.Collection = pEmpleadosAux(aCom, Sel, TipoObjetoRespuesta)
-            Return Avolver
+            Return pEmpleadosAux(aCom, Sel, TipoObjetoRespuesta)
         Catch ex As Exception
             Return Nothing
         End Try
@@ -869,8 +867,7 @@ Public Class cEmpleado
             oQGen.DbgTipo = CDebugItem.eTipoCodigo.SoloAdministradorConFlag
             oQGen.DbgInfo = "cEmpleado|TodosLosEmpleados"
             Dim Sel As cSelect_ = oQGen.Build_And_Execute_Select()
-            Dim Avolver As VB.Collection = pEmpleadosAux(aCom, Sel, TipoObjetoRespuesta)
-            Return Avolver
+            Return pEmpleadosAux(aCom, Sel, TipoObjetoRespuesta)
         Catch ex As Exception
             Return Nothing
         End Try

@@ -257,7 +257,7 @@ Public Class cPrimerVistazo
 
             ' IIf evaluates both branches, so acom.MiDNI is read even when DNIAlt is given.
             Dim StrDNI As String = IIf(bDNIAlt, acom.MiDNI.ToString, DNIAlt)
-            Dim cont = cEmpleado.ContratoXDNI(acom.BaseDatos, CStr(StrDNI))
+            Dim cont = cEmpleado.ContratoXDNI(acom.BaseDatos, StrDNI)
             Dim ret As String = ""
 
             Dim q As String = "EXEC dbo.PC_PRIMERVISTAZO_FILTRO " & cont

@@ -1392,8 +1392,8 @@ Partial Public Class cProceso
             Dim Q2 As cQueryGen = NewQueryGen()
             Q2.TipoOperacion = cQueryGen.eTipoOperacion.Actualizar
             Q2.Table = "AGENDATRABAJO"
-            Q2.Values.Add(New cQueryGen.cParam2Insert("PMD", CInt(2), cQueryGen.eTipoDato.Numerico_Entero, "MODO"))
-            Q2.Values.Add(New cQueryGen.cParam2Insert("PVS", CInt(0), cQueryGen.eTipoDato.Numerico_Entero, "VISTO"))
+            Q2.Values.Add(New cQueryGen.cParam2Insert("PMD", 2, cQueryGen.eTipoDato.Numerico_Entero, "MODO"))
+            Q2.Values.Add(New cQueryGen.cParam2Insert("PVS", 0, cQueryGen.eTipoDato.Numerico_Entero, "VISTO"))
             Q2.WhereCondition.Booleancond = cQueryGen.eBooleanCond._And
             Q2.WhereCondition.Condiciones.Add(New cQueryGen.cCond("CONTRATO", cQueryGen.eTipoCond.Igual, Q2.AddParam(New cQueryGen.cParam("PC", CInt(IdcontratoAsume), cQueryGen.eTipoDato.Numerico_Entero))))
             Q2.WhereCondition.Condiciones.Add(New cQueryGen.cCond("AGENDA", cQueryGen.eTipoCond.Igual, Q2.AddParam(New cQueryGen.cParam("PAG", CInt(AgendaId), cQueryGen.eTipoDato.Numerico_Entero))))
@@ -1404,13 +1404,13 @@ Partial Public Class cProceso
             Q2.Table = "AGENDATRABAJO"
             Q2.Values.Add(New cQueryGen.cParam2Insert("PAG", CInt(AgendaId), cQueryGen.eTipoDato.Numerico_Entero, "AGENDA"))
             Q2.Values.Add(New cQueryGen.cParam2Insert("PC", CInt(IdcontratoAsume), cQueryGen.eTipoDato.Numerico_Entero, "CONTRATO"))
-            Q2.Values.Add(New cQueryGen.cParam2Insert("PMD", CInt(2), cQueryGen.eTipoDato.Numerico_Entero, "MODO"))
-            Q2.Values.Add(New cQueryGen.cParam2Insert("PVS", CInt(0), cQueryGen.eTipoDato.Numerico_Entero, "VISTO"))
-            Q2.Values.Add(New cQueryGen.cParam2Insert("PM", CInt(0), cQueryGen.eTipoDato.Numerico_Entero, "MARCA"))
-            Q2.Values.Add(New cQueryGen.cParam2Insert("PFUA", CStr("0"), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FULTACC"))
+            Q2.Values.Add(New cQueryGen.cParam2Insert("PMD", 2, cQueryGen.eTipoDato.Numerico_Entero, "MODO"))
+            Q2.Values.Add(New cQueryGen.cParam2Insert("PVS", 0, cQueryGen.eTipoDato.Numerico_Entero, "VISTO"))
+            Q2.Values.Add(New cQueryGen.cParam2Insert("PM", 0, cQueryGen.eTipoDato.Numerico_Entero, "MARCA"))
+            Q2.Values.Add(New cQueryGen.cParam2Insert("PFUA", "0", cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FULTACC"))
             ' CUANDOINCORPORA and FACT store the agenda's Fact, not the time of this change, as 12
             ' digits of year, month, day, hour and minute.
-            Q2.Values.Add(New cQueryGen.cParam2Insert("PCI", CStr(Agenda.Fact.ToString("yyyyMMddHHmm")), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "CUANDOINCORPORA"))
+            Q2.Values.Add(New cQueryGen.cParam2Insert("PCI", Agenda.Fact.ToString("yyyyMMddHHmm"), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "CUANDOINCORPORA"))
             Q2.Values.Add(New cQueryGen.cParam2Insert("PQI", CInt(IdContratoDelega), cQueryGen.eTipoDato.Numerico_Entero, "QUIENINCORPORA"))
             QsetSQL.Add(Q2)
         End If
@@ -1423,8 +1423,8 @@ Partial Public Class cProceso
             QRESP.Table = "RESPUESTA"
             QRESP.Values.Add(New cQueryGen.cParam2Insert("PA", CInt(AgendaId), cQueryGen.eTipoDato.Numerico_Entero, "AGENDA"))
             QRESP.Values.Add(New cQueryGen.cParam2Insert("PC", CInt(IdContratoDelega), cQueryGen.eTipoDato.Numerico_Entero, "CONTRATO"))
-            QRESP.Values.Add(New cQueryGen.cParam2Insert("PF", CStr(Agenda.Fact.ToString("yyyyMMddHHmm")), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FECHA"))
-            QRESP.Values.Add(New cQueryGen.cParam2Insert("PT", CStr(Mensaje), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "TXT"))
+            QRESP.Values.Add(New cQueryGen.cParam2Insert("PF", Agenda.Fact.ToString("yyyyMMddHHmm"), cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FECHA"))
+            QRESP.Values.Add(New cQueryGen.cParam2Insert("PT", Mensaje, cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "TXT"))
             QRESP.AutonumericIdentityColumn = "ID"
             QsetSQL.Add(QRESP)
         End If
@@ -1593,8 +1593,8 @@ Partial Public Class cProceso
                 Q2.Values.Add(New cQueryGen.cParam2Insert("PAG", CInt(pAgendaId), cQueryGen.eTipoDato.Numerico_Entero, "AGENDA"))
                 Q2.Values.Add(New cQueryGen.cParam2Insert("PCN", MiCom.MiContratoId, cQueryGen.eTipoDato.Numerico_Entero, "CONTRATO"))
                 Q2.Values.Add(New cQueryGen.cParam2Insert("PCF", pCatalogFaseActualId, cQueryGen.eTipoDato.Numerico_Entero, "CATALOG_FASE"))
-                Q2.Values.Add(New cQueryGen.cParam2Insert("PCTR", CInt(1), cQueryGen.eTipoDato.Numerico_Entero, "CATALOG_TIPOROL"))
-                Q2.Values.Add(New cQueryGen.cParam2Insert("PPS", CInt(1), cQueryGen.eTipoDato.Numerico_Entero, "PESOOTORGADO"))
+                Q2.Values.Add(New cQueryGen.cParam2Insert("PCTR", 1, cQueryGen.eTipoDato.Numerico_Entero, "CATALOG_TIPOROL"))
+                Q2.Values.Add(New cQueryGen.cParam2Insert("PPS", 1, cQueryGen.eTipoDato.Numerico_Entero, "PESOOTORGADO"))
                 Qset.Add(Q2)
 
                 ' An empty row keyed by AGENDA is created in the data table; CargarFormularios
@@ -1977,7 +1977,7 @@ Partial Public Class cProceso
             Uv.Table = "AGENDATRABAJO"
 
 
-            Uv.Values.Add(New cQueryGen.cParam2Insert("PV", CInt(0), cQueryGen.eTipoDato.Numerico_Entero, "VISTO"))
+            Uv.Values.Add(New cQueryGen.cParam2Insert("PV", 0, cQueryGen.eTipoDato.Numerico_Entero, "VISTO"))
             Uv.WhereCondition.Booleancond = cQueryGen.eBooleanCond._And
             Uv.WhereCondition.Condiciones.Add(New cQueryGen.cCond("AGENDA", cQueryGen.eTipoCond.Igual, AgendaId))
             Uv.WhereCondition.Condiciones.Add(New cQueryGen.cCond("VISTO", cQueryGen.eTipoCond.Distinto, CStr(0)))

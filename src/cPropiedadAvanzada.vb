@@ -82,13 +82,11 @@ Imports WC = System.Web.UI.WebControls
   ''' </summary>
   Public Overrides ReadOnly Property Valor() As String
     Get
-      Dim Salida As String
       If Me.pValor Is Nothing Then
         Return System.String.Empty
       End If
-      Salida = Me.pValor
 
-      Return Salida
+      Return Me.pValor
     End Get
   End Property
   ''' <summary>
@@ -142,7 +140,7 @@ Imports WC = System.Web.UI.WebControls
     aux.Tipo = Tipo
     aux.YaCalculado = YaCalculado
     aux.Estado = Me.Estado
-    Return CType(aux, cPropiedad)
+    Return aux
   End Function
   '    < Helper Fcts >
   'A. Fcts. de creacion rapida de una Propiedad Predefinida

@@ -699,7 +699,7 @@ Public Class cSQLDesigner
       QSubSel.WhereCondition.Booleancond = _Comunes.cQueryGen.eBooleanCond.OPAnd
       QSubSel.WhereCondition.Condiciones.Add(New _Comunes.cQueryGen.cCond(New _Comunes.cQueryGen.cExpColToLower("RFORMULARIO"), _Comunes.cQueryGen.eTipoCond.Igual, New _Comunes.cQueryGen.cExpParameter(pform)))
       ' TIPO 1 selects blocks, the same code GetListaCss uses for "BL".
-      QSubSel.WhereCondition.Condiciones.Add(New _Comunes.cQueryGen.cCond(New _Comunes.cQueryGen.cExpColToLower("TIPO"), _Comunes.cQueryGen.eTipoCond.Igual, CStr(CInt("1"))))
+      QSubSel.WhereCondition.Condiciones.Add(New _Comunes.cQueryGen.cCond(New _Comunes.cQueryGen.cExpColToLower("TIPO"), _Comunes.cQueryGen.eTipoCond.Igual, "1"))
       'delete pa
       Dim qDelete As _Comunes.cQueryGen = ccom.BaseDatos.NewQueryGenerator
       qDelete.TipoOperacion = _Comunes.cQueryGen.eTipoOperacion.Eliminacion

@@ -74,7 +74,7 @@ Public Class FormulariosTests
         Assert.Equal(1, P.Tabs.Count)
 
         Assert.True(L2.EliminarRegistroDelFormulario(Id, Mensaje, True), Mensaje)
-        Assert.Equal(0, CInt(Com.BaseDatos.Select_AllRows("FRMPRUEBA").Count))
+        Assert.Equal(0, Com.BaseDatos.Select_AllRows("FRMPRUEBA").Count)
 
         ' Deleting the form, as loaded for design, removes its whole definition.
         Dim D As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
@@ -82,9 +82,9 @@ Public Class FormulariosTests
         ' The field loaded for design keeps its property under its name in upper case.
         Assert.True(CType(D.CamposFormulario("nombre"), cCatalogProcesoCampo).Modifica_propiedad(Mensaje, New cPropiedadAvanzada("cssclass") With {.ValorReal = "rojo", .TipoGuardado = cPropiedad.eTipoGuardado.PA}), Mensaje)
         Assert.True(D.Delete(False))
-        Assert.Equal(0, CInt(Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIOTAB, , "RFORMULARIO", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count))
-        Assert.Equal(0, CInt(Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIODESIGNER, , "NOMBRE", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count))
-        Assert.Equal(0, CInt(Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIODESIGNER_PA, , "NOMBRE", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count))
+        Assert.Equal(0, Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIOTAB, , "RFORMULARIO", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count)
+        Assert.Equal(0, Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIODESIGNER, , "NOMBRE", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count)
+        Assert.Equal(0, Com.BaseDatos.Select_AllColumnsXId(Com.DataModel.CATALOGFORMULARIODESIGNER_PA, , "NOMBRE", "frmprueba.ficha", cQueryGen.eTipoDato.Texto).Count)
         Com.BaseDatos.EjecutarComando("DROP TABLE FRMPRUEBA")
         Com.BaseDatos.Cerrar()
     End Sub
@@ -106,7 +106,7 @@ Public Class FormulariosTests
         Mensaje = String.Empty
         Assert.False(R.GuardarValoresDelFormulario_(Mensaje:=Mensaje, InsertarNuevoRegistro:=True))
         Assert.StartsWith("Faltan datos obligatorios.", Mensaje)
-        Assert.Equal(0, CInt(Com.BaseDatos.Select_AllRows("FRMREGLAS").Count))
+        Assert.Equal(0, Com.BaseDatos.Select_AllRows("FRMREGLAS").Count)
 
         ' A join to a form's table takes that form's table and key. No designer method makes joins.
         Com.BaseDatos.EjecutarComando("INSERT INTO catalogformulariodesigneruniones (catalogformulariodesignertablaanexaprincipal, catalogformulariodesignertablaanexasecundario) VALUES (@F, @F)",

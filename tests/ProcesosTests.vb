@@ -168,7 +168,7 @@ Public Class ProcesosTests
         Dim BD As cbasedatos = Com.BaseDatos
         Try
             BD.EjecutarComando("INSERT INTO wf_catalog_tiporol (id, tipo, id_tipo, descripcion) VALUES (9180, 1, @C, 'Técnico'), (9181, 3, 9182, 'Revisores')",
-                               Parametros:=New Hashtable From {{"C", CInt(Com.MiContratoId)}})
+                               Parametros:=New Hashtable From {{"C", Com.MiContratoId}})
             BD.EjecutarComando("INSERT INTO wf_grupotiporol_tiporol (catalog_grupotiporol, catalog_tiporol, peso) VALUES (9182, 9180, 3)")
             Dim Fase1 As cCatalogProcesoFase = Nothing, Fase2 As cCatalogProcesoFase = Nothing, Respuesta As cCatalogProcesoRespuesta = Nothing
             Dim IdAgenda As String = pIniciarProceso(Com, Fase1, Respuesta, Fase2)
@@ -208,7 +208,7 @@ Public Class ProcesosTests
         Dim BD As cbasedatos = Com.BaseDatos
         Try
             BD.EjecutarComando("INSERT INTO wf_catalog_tiporol (id, tipo, id_tipo, descripcion) VALUES (9450, 99, 900, 'Subproceso'), (9451, 1, @C, 'Técnico'), (9452, 3, 9453, 'Revisores')",
-                               Parametros:=New Hashtable From {{"C", CInt(Com.MiContratoId)}})
+                               Parametros:=New Hashtable From {{"C", Com.MiContratoId}})
             BD.EjecutarComando("INSERT INTO wf_grupotiporol_tiporol (catalog_grupotiporol, catalog_tiporol, peso) VALUES (9453, 9450, 1), (9453, 9451, 2)")
             Dim Contratos As Collection = cCatalogRol.GetApropiateRolObject(Com, "9452", Nothing).ContratosRol
             Assert.Equal(1, Contratos.Count)

@@ -164,16 +164,16 @@ Public Class ServiciosTests
             Dim Com As cComunArea = IniciarSesion(BD)
             BD.EjecutarComando("INSERT INTO timer_definicion (id, titulo, idformulario, idboton, periodo, activo, contrato) VALUES " &
                                "(9190, 'Revisar', 'ficha9190', 7, 60000, 1, @C), (9191, 'Parado', 'ficha9191', 8, 500, 0, @C), (9192, 'Ajeno', 'ficha9192', 9, 30000, 1, 900)",
-                               Parametros:=New Hashtable From {{"C", CInt(Com.MiContratoId)}})
+                               Parametros:=New Hashtable From {{"C", Com.MiContratoId}})
             Dim Avisos As cSysTimerAvisos = Com.MisAvisos
-            Avisos.Actualizar(CInt(Com.MiContratoId), Nothing)
+            Avisos.Actualizar(Com.MiContratoId, Nothing)
             Dim Aviso As cSysTimerAviso = Avisos.Lista.Single()
             Assert.Equal("ficha9190", Aviso.IdFormulario)
             Assert.Equal(7, Aviso.IdBoton)
             Assert.False(Aviso.Visto)
-            Avisos.Actualizar(CInt(Com.MiContratoId), True)
+            Avisos.Actualizar(Com.MiContratoId, True)
             Assert.Empty(Avisos.Lista)
-            Avisos.Actualizar(CInt(Com.MiContratoId), False)
+            Avisos.Actualizar(Com.MiContratoId, False)
             Assert.Equal("Revisar", Avisos.Lista.Single().Titulo)
             Assert.Equal(30000, Avisos.PeriodoMinimo)
         Finally
