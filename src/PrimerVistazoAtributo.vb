@@ -197,7 +197,7 @@ Public Class cPrimerVistazoAtributo
       ' A timeout is passed only when the setting is enabled, with 120 used if no value is
       ' configured. Otherwise -1 is passed.
       If MiCom.Habilitado("PRIMERVISTAZO_CONSULTA_TIMEOUT") Then
-        Timeout = CInt(MiCom.Get_ConfigValue2LongValue("PRIMERVISTAZO_CONSULTA_TIMEOUT", 120))
+        Timeout = CInt(MiCom.Get_ConfigValue2LongValue("PRIMERVISTAZO_CONSULTA_TIMEOUT", cSysConfiguracionWeb.PRIMERVISTAZO_CONSULTA_TIMEOUT_defvalue))
       End If
       Dim sel As New cSelect_(BaseDatos, sql4NumElem, Timeout)
       If Not sel.EOF Then
@@ -285,7 +285,7 @@ Public Class cPrimerVistazoAtributo
     SqlVariables = cUtilSustituirVariables.SustituirVariablesEnPrimerVistazo(EmpleadoAlt, Me.MiCom, SqlVariables, Nothing, "", Nothing, Nothing, cDatoProceso.eModoSqlValue.SinAniadirComillas, True)
     SqlCondPadre = cUtilSustituirVariables.SustituirVariablesEnPrimerVistazo(EmpleadoAlt, Me.MiCom, SqlCondPadre, Nothing, "", Nothing, Nothing, cDatoProceso.eModoSqlValue.SinAniadirComillas, True)
     Dim Timeout As Long = -1
-    If MiCom.Habilitado("PRIMERVISTAZO_CONSULTA_TIMEOUT") Then Timeout = MiCom.Get_ConfigValue2LongValue("PRIMERVISTAZO_CONSULTA_TIMEOUT", 120)
+    If MiCom.Habilitado("PRIMERVISTAZO_CONSULTA_TIMEOUT") Then Timeout = MiCom.Get_ConfigValue2LongValue("PRIMERVISTAZO_CONSULTA_TIMEOUT", cSysConfiguracionWeb.PRIMERVISTAZO_CONSULTA_TIMEOUT_defvalue)
 
     If BaseDatos.AbrirSelect(TxtSql, Tb, CInt(Timeout), False) Then
       For Each Dr In Tb.Rows

@@ -350,7 +350,7 @@ Public Class cAgenda
         Return eEstadoActividad.Proceso
       ElseIf ParticipanteActual.Modo = eModoAgenda.Mensaje Then
         Return eEstadoActividad.Mensaje
-      ElseIf ParticipanteActual.Modo = 0 Then
+      ElseIf ParticipanteActual.Modo = eModoAgenda.Participante Then
         If ParticipanteActual.Minutos > 0 Then
           Return eEstadoActividad.Finalizado
         Else
@@ -1134,7 +1134,7 @@ Public Class cAgenda
       If cUtilCadena.IsNull(Me.IdAgenda) Then
         Return False
       End If
-      Dim Sel As _Comunes.cSelect_ = Me.BaseDatos.Select_ListOfColumnXId("AGENDA",, "FACT", "ID", CInt(Me.IdAgenda), _Comunes.cQueryGen.eTipoDato.Numerico,, CType(4, _Comunes.CDebugItem.eTipoCodigo), Me.DbgInfo("EsModificacionConcurrente"))
+      Dim Sel As _Comunes.cSelect_ = Me.BaseDatos.Select_ListOfColumnXId("AGENDA",, "FACT", "ID", CInt(Me.IdAgenda), _Comunes.cQueryGen.eTipoDato.Numerico,, _Comunes.CDebugItem.eTipoCodigo.SELECT_TABLA, Me.DbgInfo("EsModificacionConcurrente"))
       If Sel.EOF Then
         Return False
       End If
@@ -2104,7 +2104,7 @@ Public Class cAgenda
       Q.WhereCondition.Booleancond = _Comunes.cQueryGen.eBooleanCond.AND_
       Q.WhereCondition.Condiciones.Add(New _Comunes.cQueryGen.cCond("AGENDA", _Comunes.cQueryGen.eTipoCond.Igual, PA))
       Q.WhereCondition.Condiciones.Add(New _Comunes.cQueryGen.cCond("CONTRATO", _Comunes.cQueryGen.eTipoCond.Igual, PC))
-      Q.DbgTipo = CType(4, _Comunes.CDebugItem.eTipoCodigo)
+      Q.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.SELECT_TABLA
       Q.DbgInfo = "cAgenda|PuedeConsultarLaAgenda"
       Dim Sel As _Comunes.cSelect_ = Q.Build_And_Execute_Select()
       If Sel.EOF Then

@@ -68,8 +68,7 @@ Public Class cAuditoria
     End Enum
 
     ''' <summary>
-    ''' Stored in the ACTIVIDAD column. Several wrappers pass 3 and 4 as literals, so these values
-    ''' must stay fixed.
+    ''' Stored in the ACTIVIDAD column, so these values must stay fixed.
     ''' </summary>
     Public Enum eObjetoAuditar
         Aplicacion = 0
@@ -264,7 +263,7 @@ Public Class cAuditoria
         End If
 
         ' Activity 0 is Aplicacion. Only the login and the employee alias and name go into INFO.
-        Return LogAudit(aCom, 0, eAuditoriaAccion.Login, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Infoadicional, -1)
+        Return LogAudit(aCom, eObjetoAuditar.Aplicacion, eAuditoriaAccion.Login, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Infoadicional, -1)
     End Function
 
     Public Shared Function LogAudit_Repositorio_(ByVal aRep As cRepositorio,
@@ -288,8 +287,7 @@ Public Class cAuditoria
 
         ' Without edition info, -1 keeps EDIT out of the row.
         If aEDValue IsNot Nothing Then Ed = aEDValue.Edicion
-        ' The literal 3 equals eObjetoAuditar.Repositorio.
-        Return LogAudit(aRep.MiCom, 3, aTipoAccionAuditada, aRep.Id, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Infoadicional, ED)
+        Return LogAudit(aRep.MiCom, eObjetoAuditar.Repositorio, aTipoAccionAuditada, aRep.Id, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Infoadicional, ED)
 
     End Function
     Public Shared Function LogAudit_RepositorioArbolNodeClick_(ByVal aRep As cRepositorio,
@@ -319,7 +317,7 @@ Public Class cAuditoria
         If aInfoEd IsNot Nothing Then AD = aInfoEd.Edicion
         ' The container element ID goes to ID1 and is kept only if numeric. The node ID goes to
         ' ID4 as text.
-        Return LogAudit(aRep.MiCom, 3, aTipoAccionAuditada, aRep.Id, Nothing, aIdObjeto2, Nothing, Nothing, aIdObjeto3, Nothing, Nothing, Infoadicional, AD)
+        Return LogAudit(aRep.MiCom, eObjetoAuditar.Repositorio, aTipoAccionAuditada, aRep.Id, Nothing, aIdObjeto2, Nothing, Nothing, aIdObjeto3, Nothing, Nothing, Infoadicional, AD)
     End Function
     Public Shared Function LogAudit_Inicio_(ByVal aCom As cComunArea,
                                            ByVal aTipoAccionAuditada As cAuditoria.eAuditoriaAccion,
@@ -331,7 +329,7 @@ Public Class cAuditoria
         End If
         Dim Infoadicional As String = "[%¬inicio%]" & "." & Accion2StrAux(aTipoAccionAuditada)
         'En auditoria inicio guardamos la secuencia de tareas
-        Return LogAudit(aCom, 4, aTipoAccionAuditada, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Infoadicional, aSLValue)
+        Return LogAudit(aCom, eObjetoAuditar.Inicio, aTipoAccionAuditada, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Infoadicional, aSLValue)
     End Function ' T4
 
     Public Shared Function LogAudit_PrimerVistazo_(ByVal aCom As cComunArea, ByVal aRep As cRepositorio, ByVal aTipoAccionAuditada As cAuditoria.eAuditoriaAccion) As String

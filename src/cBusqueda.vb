@@ -87,7 +87,7 @@ Public Class cBusqueda
             End If
             ' CInt rejects non-numeric ids through the catch and normalizes the text, so "07"
             ' is queried as 7.
-            Dim SelId As _Comunes.cSelect_ = Me.BaseDatos.Select_AllColumnsXId("BUSQUEDA", -1, "ID", CStr(CInt(IdBusqueda)), _Comunes.cQueryGen.eTipoDato.CampoEntero, -1, 21, DbgInfo("LoadXId", IdBusqueda))
+            Dim SelId As _Comunes.cSelect_ = Me.BaseDatos.Select_AllColumnsXId("BUSQUEDA", -1, "ID", CStr(CInt(IdBusqueda)), _Comunes.cQueryGen.eTipoDato.CampoEntero, -1, _Comunes.CDebugItem.eTipoCodigo.Bd, DbgInfo("LoadXId", IdBusqueda))
             Dim Cargado As Boolean = Me.LoadXRow(SelId)
             SelId.Close()
             Return Cargado
@@ -150,7 +150,7 @@ Public Class cBusqueda
                 Q.TipoOperacion = _Comunes.cQueryGen.eTipoOperacion.Insert
                 ' A non-numeric contract id throws here, and the catch returns False.
                 Q.Values.Add(New _Comunes.cQueryGen.cParam2Insert("PCONT", CInt(aIDcontrato), _Comunes.cQueryGen.eTipoDato.CampoEntero, Me.FormularioBusqueda.NbCampoID))
-                Q.DbgTipo = 21
+                Q.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.Bd
                 Q.DbgInfo = DbgInfo("CargaDatosDelFormularioDeBusqueda", "CONTRATO=" & aIDcontrato)
                 Q.Build_And_Execute_Insert()
                 Return Me.FormularioBusqueda.CargarDatosDelformularioXId(aIDcontrato, False, False, False)
@@ -232,7 +232,7 @@ Public Class cBusqueda
                 End If
             End If
             Q.OrderBy.Add(New _Comunes.cQueryGen.cExpCol("TEXTO"))
-            Q.DbgTipo = 21
+            Q.DbgTipo = _Comunes.CDebugItem.eTipoCodigo.Bd
             Q.DbgInfo = "cBusqueda|BusquedasXTabla(" & aNBTabla & ")"
             Dim Sel As _Comunes.cSelect_ = Q.Build_And_Execute_Select()
             While Not Sel.EOF

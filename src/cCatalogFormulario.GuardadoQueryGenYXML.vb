@@ -336,7 +336,7 @@ No_Actualizamos_campos_normales:
                 ' Otherwise the failure is ignored. Validation is not repeated in the subform when
                 ' this form already validated, and checkTransaccion is passed down so the subform
                 ' does not open its own.
-                If Not FormInc Is Nothing AndAlso FormInc.EstadoDecarga >= 3 AndAlso Not Form.SLValue _
+                If Not FormInc Is Nothing AndAlso FormInc.EstadoDecarga >= eEstadoDeCargaDelFormulario.Fase4_CargaDeDatos AndAlso Not Form.SLValue _
                     AndAlso (Not FormInc.GuardarValoresDelFormulario_(FormInc.IdRegistroDatos, Mensaje, CBool(IIf(CBool(LoHaValidado), False, SeValidaFormularioAntesDeGuardar)), CBool(IIf(CBool(LoHaValidado), False, SeValidaFormularioDespuesDeGuardar)), GuardarCamposSoloLectura, GrabarSiempre, InsertarNuevoRegistro, String.Empty, FormInc.IdRegistroDatosPadre, ActualizarFormularioCondicionalDespuesDeGuardar, checkTransaccion Or FormaParteDeUnaTransaccion, DesMarcarCampos_HACambiado) And checkTransaccion) Then
                     Try : BaseDatos.rollbacktransaction() : Catch ex As Exception : TrataError(ex, "GuardarValoresDelFormulario_") : End Try
                     Return False

@@ -490,7 +490,7 @@ Partial Public Class cCatalogFormulario
             Next
             ' The removal acts on the cached list, so width_style stays gone on later calls
             ' even if Estilo changes back to 0 or TabsNET.
-            If Estilo <> 0 And Not (Estilo = cCatalogFormulario.eEstiloTabs.Estilo_TabsNET) Then
+            If Estilo <> cCatalogFormulario.eEstiloTabs.Estilo_TabsJS And Not (Estilo = cCatalogFormulario.eEstiloTabs.Estilo_TabsNET) Then
                 PropiedadesParaDisenio.Remove("width_style")
             End If
             Return PropiedadesParaDisenio

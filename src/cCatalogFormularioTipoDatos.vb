@@ -1193,7 +1193,7 @@ Imports _Comunes
         Case 1, 2, 3, 4, 5, 6, 7, 11, 14, 15, 16, 17, 18, 19, 20, 21, 22, 23, 25
           ' Enum ToString gives the member name, or only the digits when the number has no member.
           Me.Nombre = TipoPredefinido.ToString
-          Me.CatalogTipoControl = "1"
+          Me.CatalogTipoControl = TIPOCONTROL_PREDEFINIDOS
           Return True
           'Antes eran combos pero ahora van por su lado
         Case 101, 102, 103, 104, 105, 106

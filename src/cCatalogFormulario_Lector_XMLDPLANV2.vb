@@ -81,7 +81,7 @@ Public Class cCatalogFormulario_Lector_XMLDPLANV2
             If Not MyBase.CargarFormulario_DatosBasicos_XMLV1(aXMLForm) Then Exit Function
 
             'Cargar las Propiedades del formulario.
-            Me.MiFormulario.ncol = cUtilXML.IntAttribute(aXMLForm, "ncol", 10)
+            Me.MiFormulario.ncol = cUtilXML.IntAttribute(aXMLForm, "ncol", cCatalogFormulario.NCOL_Defvalue)
             'Cargar el Codigo de Calculos.
             Call MyBase.CargarCalculo_Formulario__(aXMLForm)
 

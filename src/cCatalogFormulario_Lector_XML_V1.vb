@@ -190,7 +190,7 @@ Public Class cCatalogFormulario_Lector_XML_V1
             MiFormulario.Ancho = cUtilXML.IntAttribute(aXMLForm, "ancho", MiFormulario.Ancho)
             MiFormulario.Alto = cUtilXML.IntAttribute(aXMLForm, "alto", MiFormulario.Alto)
 
-            MiFormulario.ncol = cUtilXML.IntAttribute(aXMLForm, "ncol", 10)
+            MiFormulario.ncol = cUtilXML.IntAttribute(aXMLForm, "ncol", cCatalogFormulario.NCOL_Defvalue)
             MiFormulario.FormularioCondicional_DynaForm = cUtilXML.strAttribute(aXMLForm, "dynaform", "")
 
             ' This validator can be replaced later by a calculo node of validator type, because

@@ -58,7 +58,7 @@ Public Class cCredencialControl
             qg.TipoOperacion = cQueryGen.eTipoOperacion.Insert
             qg.Table = "SYS_CREDENCIAL"
             qg.Values.Add(New cQueryGen.cParam2Insert("PCR", acredencial, cQueryGen.eTipoDato.Str, "CREDENCIAL"))
-            qg.Values.Add(New cQueryGen.cParam2Insert("PTP", 0, cQueryGen.eTipoDato.Int32, "TIPO"))
+            qg.Values.Add(New cQueryGen.cParam2Insert("PTP", CInt(eTipoCredencial.Web), cQueryGen.eTipoDato.Int32, "TIPO"))
             qg.Values.Add(New cQueryGen.cParam2Insert("PCT", CInt(Contrato), cQueryGen.eTipoDato.Int32, "CONTRATO"))
             qg.Values.Add(New cQueryGen.cParam2Insert_Expr(New cQueryGen.cExpFuncion("GETDATE"), "FECHA"))
             qg.Values.Add(New cQueryGen.cParam2Insert("PURL", aURL, cQueryGen.eTipoDato.Str, "URL"))

@@ -198,7 +198,7 @@ Public Class cDiagrama
     pTitulo = aSel.Campo("TITULO").ToString
     pDescripcion = aSel.Campo("DESCRIPCION").ToString
     ' A missing TIPO column gives 0, which is MindMap.
-    pTipo = aSel.CampoNumSiExiste("TIPO", 0)
+    pTipo = aSel.CampoNumSiExiste("TIPO", Default_TipoDiagrama)
     ' Estilo is kept lowercase and trimmed.
     pEstilo = aSel.Campo("ESTILO").ToString.ToLower.Trim
     pContratoCreador = aSel.Campo("CREADOR").ToString

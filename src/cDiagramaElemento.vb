@@ -231,7 +231,7 @@ Public Class cDiagramaElemento
 
 		pTitulo = aSel.Campo("TITULO").ToString
 
-		pTipoelemento = CType(CInt(aSel.CampoNumSiExiste("TIPOELEMENTO", 0)), eTipoDiagramaElemento)
+		pTipoelemento = CType(CInt(aSel.CampoNumSiExiste("TIPOELEMENTO", Default_TipoDiagramaElemento)), eTipoDiagramaElemento)
 
 		pIdSuperior = aSel.Campo("SUPERIOR").ToString
 		pSuperior = Nothing

@@ -205,9 +205,9 @@ Public Class cLogin
 
     Public ReadOnly Property MaxCharLogin As Integer
         Get
-            If Not cCom.Habilitado("LOGIN_MAXCHARLOGIN") Then Return 16
+            If Not cCom.Habilitado("LOGIN_MAXCHARLOGIN") Then Return cSysConfiguracionWeb.LOGIN_MAXCHARLOGIN_defValue
             Dim valor As Integer
-            valor = cUtilCadena.Str2Num(cCom.Get_ConfigValue2("LOGIN_MAXCHARLOGIN"), 16)
+            valor = cUtilCadena.Str2Num(cCom.Get_ConfigValue2("LOGIN_MAXCHARLOGIN"), cSysConfiguracionWeb.LOGIN_MAXCHARLOGIN_defValue)
             If valor < 1 Then valor = 1
             Return valor
         End Get
@@ -215,9 +215,9 @@ Public Class cLogin
 
     Public ReadOnly Property MaxCharPassWord As Integer
         Get
-            If Not cCom.Habilitado("LOGIN_MAXCHARPASSWORD") Then Return 16
+            If Not cCom.Habilitado("LOGIN_MAXCHARPASSWORD") Then Return cSysConfiguracionWeb.LOGIN_MAXCHARPASSWORD_defValue
             Dim valor As Integer
-            valor = cUtilCadena.Str2Num(cCom.Get_ConfigValue2("LOGIN_MAXCHARPASSWORD"), 16)
+            valor = cUtilCadena.Str2Num(cCom.Get_ConfigValue2("LOGIN_MAXCHARPASSWORD"), cSysConfiguracionWeb.LOGIN_MAXCHARPASSWORD_defValue)
             If valor < 1 Then valor = 1
             Return valor
         End Get

@@ -287,10 +287,10 @@ Public Class cOrganigramaAreas
         If pTimestamp < 0 Then 'Por defecto la primera vez cargamos obligatoriamente
             ' The timeout in minutes is read once per instance and clamped to 0..1440. A
             ' configured 2000 becomes 1440, and -5 becomes 0.
-            pTimestamp = MiCom.Get_ConfigValue2LongValue("CONFIG_TIMESTAMP_CATALOGOS", 30)
-            If pTimestamp > 1440 Then
+            pTimestamp = MiCom.Get_ConfigValue2LongValue("CONFIG_TIMESTAMP_CATALOGOS", cSysConfiguracionWeb.CONFIG_TIMESTAMP_CATALOGOS_DefValue)
+            If pTimestamp > cSysConfiguracionWeb.CONFIG_TIMESTAMP_CATALOGOS_MaxValue Then
                 'Mas de un día no tiene sentido
-                pTimestamp = 1440
+                pTimestamp = cSysConfiguracionWeb.CONFIG_TIMESTAMP_CATALOGOS_MaxValue
             ElseIf pTimestamp < 0 Then
                 pTimestamp = 0
             End If
@@ -498,10 +498,10 @@ Public Class cOrganigramaEmpleados
         Dim TimestampChanged As Boolean = False
         'Cargamos el valor del timestamp si es necesario
         If pTimestamp < 0 Then 'Por defecto la primera vez cargamos obligatoriamente
-            pTimestamp = MiCom.Get_ConfigValue2LongValue("CONFIG_TIMESTAMP_CATALOGOS", 30)
-            If pTimestamp > 1440 Then
+            pTimestamp = MiCom.Get_ConfigValue2LongValue("CONFIG_TIMESTAMP_CATALOGOS", cSysConfiguracionWeb.CONFIG_TIMESTAMP_CATALOGOS_DefValue)
+            If pTimestamp > cSysConfiguracionWeb.CONFIG_TIMESTAMP_CATALOGOS_MaxValue Then
                 'Mas de un día no tiene sentido
-                pTimestamp = 1440
+                pTimestamp = cSysConfiguracionWeb.CONFIG_TIMESTAMP_CATALOGOS_MaxValue
             ElseIf pTimestamp < 0 Then
                 pTimestamp = 0
             End If
