@@ -42,7 +42,7 @@ Imports System.Web
             setID = strAttribute(aXMLTab, "id", "")
             pTitulo = strAttribute(aXMLTab, "titulo", "")
             Orden = IntAttribute(aXMLTab, "orden", 0)
-            pCssClass = strAttribute(aXMLTab, "cssclass", String.Empty) ' (Ticket CAS-11957-H2Y5Q9)
+            pCssClass = strAttribute(aXMLTab, "cssclass", String.Empty)
 
             ' Calculos de inicializacion
             CargarCalculos(aXMLTab)
@@ -275,7 +275,6 @@ Imports System.Web
         ' The constructor requires to set the MiFormulario property BEFORE running the AddBloqueHijo(methode. 
         ' The ordering is important here!. Make sure this instruiction is always before starting creating and setting 
         ' bloques childs of the current object.
-        ' (see ticket CAS-19663-LKXCY)
         res.MiFormulario = FormularioDestino
         ' Aqui forzamos el salvado de la instancia en la base de datos para que se genere un Id
         ' (cosa que necesita la funcion AddBloqueHijo).

@@ -270,7 +270,7 @@ Public Class cAuditoria
                                                 ByVal aTipoAccionAuditada As cAuditoria.eAuditoriaAccion,
                                                  ByVal aEDValue As cRepositorioInfoEdicion) As String
 
-        '项#1088 - No guardamos los datos de la auditoria en el modo desarrollo
+        'No guardamos los datos de la auditoria en el modo desarrollo
         If aRep.Desarrollo Then
             Return String.Empty
         End If
@@ -295,7 +295,7 @@ Public Class cAuditoria
             ByVal aRepNode As cRespositorioNodo,
             ByVal aInfoEd As cRepositorioInfoEdicion) As String
 
-        '项#1088 - No guardamos los datos de la auditoria en el modo desarrollo
+        'No guardamos los datos de la auditoria en el modo desarrollo
         If aRep.Desarrollo Then
             Return Nothing
         End If
@@ -303,7 +303,7 @@ Public Class cAuditoria
         If Not aRep.MiCom.Habilitado("CONFIG_AUDITORIA") Then
             Return Nothing
         End If
-        '315 Audit -> PARA NO EDITAR
+        'PARA NO EDITAR
         Dim aIdObjeto2 As String = Nothing
         Dim aIdObjeto3 As String = Nothing
 
@@ -323,14 +323,13 @@ Public Class cAuditoria
                                            ByVal aTipoAccionAuditada As cAuditoria.eAuditoriaAccion,
                                            ByVal aSLValue As Integer) As String
 
-        '315 Audit
         If Not aCom.Habilitado("CONFIG_AUDITORIA") Then
             Return Nothing
         End If
         Dim Infoadicional As String = "[%¬inicio%]" & "." & Accion2StrAux(aTipoAccionAuditada)
         'En auditoria inicio guardamos la secuencia de tareas
         Return LogAudit(aCom, eObjetoAuditar.Inicio, aTipoAccionAuditada, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Infoadicional, aSLValue)
-    End Function ' T4
+    End Function
 
     Public Shared Function LogAudit_PrimerVistazo_(ByVal aCom As cComunArea, ByVal aRep As cRepositorio, ByVal aTipoAccionAuditada As cAuditoria.eAuditoriaAccion) As String
 
@@ -393,7 +392,7 @@ Public Class cAuditoria
         Titulo = Objeto2StrAux(eObjetoAuditar.Organigrama) & "." & Accion2StrAux(aTipoAccionAuditada) & "->" & SubcadenaParaTraducir(Titulo)
         ' The area ID goes to ID1 and is dropped unless numeric.
         Return LogAudit(aCom, eObjetoAuditar.Organigrama, aTipoAccionAuditada, Nothing, Nothing, aIdArea, Nothing, Nothing, Nothing, Nothing, Nothing, Titulo, Nothing)
-    End Function ' T6
+    End Function
 
     Public Shared Function LogAudit_Calendario_(ByVal aCom As cComunArea, ByVal aRep As cRepositorio, ByVal aTipoAccionAuditada As cAuditoria.eAuditoriaAccion) As String
         If Not aCom.Habilitado("CONFIG_AUDITORIA") Then
@@ -429,7 +428,6 @@ Public Class cAuditoria
                                            ByVal aBifurcacion As cCatalogProcesoRespuesta, ByVal aFormulario As cCatalogFormulario,
                                            ByVal IdAdicional As String, ByVal InfoAdicional As String) As String
 
-        '315 Audit
         If Not aCom.Habilitado("CONFIG_AUDITORIA") Then
             Return Nothing
         End If
@@ -499,7 +497,7 @@ Public Class cAuditoria
 
         ' TengoControlDelFormulario goes into EDIT. A negative value omits it.
         Return LogAudit(aCom, eObjetoAuditar.Formulario, aTipoAccionAuditada, Nothing, Nothing, Nothing, Nothing, Nothing, aFormulario.IdRegistroDatos, Nothing, aFormulario.Nombre, Infoadicional,TengoControlDelFormulario)
-    End Function 'T2_2
+    End Function
     Public Shared Function LogAudit_Boton_(ByVal aCom As cComunArea, ByVal aTipoAccionAuditada As cAuditoria.eAuditoriaAccion, ByVal aEd As cCatalogFormularioElementoDiseno) As String
         If Not aCom.Habilitado("CONFIG_AUDITORIA") Then
             Return Nothing
@@ -520,7 +518,7 @@ Public Class cAuditoria
         Dim aIdObjeto1 As String = aEd.Id
         ' The element ID goes to ID1 and is kept only if numeric. The form record ID goes to ID4.
         Return LogAudit(aCom, eObjetoAuditar.Formulario, aTipoAccionAuditada, Nothing, Nothing, aIdObjeto1, Nothing, Nothing, aEd.MiFormularioContenedor.IdRegistroDatos, Nothing, aEd.MiFormularioContenedor.Nombre, Infoadicional, Nothing)
-    End Function ' T2_X
+    End Function
     Public Shared Function LogAudit_Campoformulario_(ByVal aCom As cComunArea, ByVal aTipoAccionAuditada As cAuditoria.eAuditoriaAccion, ByVal aCampoFormulario As cCatalogProcesoCampo) As String
         If Not aCom.Habilitado("CONFIG_AUDITORIA") Then
             Return Nothing
@@ -541,7 +539,7 @@ Public Class cAuditoria
 
         ' The field name goes to ID5 as text, beside the form record ID in ID4.
         Return LogAudit(aCom, eObjetoAuditar.Formulario, aTipoAccionAuditada, Nothing, Nothing, Nothing, Nothing, Nothing, aCampoFormulario.MiFormulario.IdRegistroDatos, aCampoFormulario.Nombre, aCampoFormulario.MiFormulario.Nombre, Infoadicional, Nothing)
-    End Function 'T2_3
+    End Function
 
     ''' <summary>
     ''' Always returns an empty string and writes nothing, whatever colDatos holds.
@@ -581,7 +579,6 @@ Public Class cAuditoria
         ' through SQL with a 500 limit, so long payloads may not be stored in full.
         aJSon = oSerial.Serialize(aProcExecutor.Parametros)
 
-        '2573 0.2
         Dim sInfoAdicional As String = Objeto2StrAux(cAuditoria.eObjetoAuditar.WebService) & "." &
                                         Accion2StrAux(cAuditoria.eAuditoriaAccion.EjecutaWebService) & "->" &
                                         aProcExecutor.Procedimiento.AliasPro & "->" & aJSon
