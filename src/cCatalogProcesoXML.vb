@@ -249,10 +249,7 @@ End Class
             ' The text "null" (any case) and blank text both leave the field empty and return
             ' early. Change is still checked against the previous key.
             If TypeOf (value) Is String Then
-               If DirectCast(value, String).ToLower.Trim = "null" Then
-                  If String.Empty <> SQLprevio Then Marcar_HaCambiado()
-                  Exit Property
-               ElseIf DirectCast(value, String).Trim = String.Empty Then
+               If DirectCast(value, String).ToLower.Trim = "null" OrElse DirectCast(value, String).Trim = String.Empty Then
                   If String.Empty <> SQLprevio Then Marcar_HaCambiado()
                   Exit Property
                End If
@@ -418,10 +415,7 @@ End Class
             pIDContratoValue = 0
             pObjValor = Nothing
             If TypeOf (value) Is String Then
-               If DirectCast(value, String).ToLower.Trim = "null" Then
-                  If String.Empty <> SQLprevio Then Marcar_HaCambiado()
-                  Exit Property
-               ElseIf DirectCast(value, String).Trim = String.Empty Then
+               If DirectCast(value, String).ToLower.Trim = "null" OrElse DirectCast(value, String).Trim = String.Empty Then
                   If String.Empty <> SQLprevio Then Marcar_HaCambiado()
                   Exit Property
                End If

@@ -40,10 +40,7 @@ Public Class cDatoProcesoDiagrama
                 If value Is Nothing Then Exit Property
                 If value Is DBNull.Value Then Exit Property
                 If TypeOf value Is String Then
-                    If CType(value, String).ToLower.Trim = "null" Then
-                        If String.Empty <> OrgCompare Then Marcar_HaCambiado()
-                        Exit Property
-                    ElseIf CType(value, String).Trim = String.Empty Then
+                    If CType(value, String).ToLower.Trim = "null" OrElse CType(value, String).Trim = String.Empty Then
                         If String.Empty <> OrgCompare Then Marcar_HaCambiado()
                         Exit Property
                     End If

@@ -430,10 +430,7 @@ Public Class cDatoProcesoProyecto
                 pObjValor = Nothing
                 If TypeOf (Value) Is String Then
                     ' The text "null" (any case) and blank text both clear the project.
-                    If CStr(Value).ToLower.Trim = "null" Then
-                        If String.Empty <> vOldValorAComparar Then Marcar_HaCambiado()
-                        Exit Property
-                    ElseIf CStr(Value).Trim = String.Empty Then
+                    If CStr(Value).ToLower.Trim = "null" OrElse CStr(Value).Trim = String.Empty Then
                         If String.Empty <> vOldValorAComparar Then Marcar_HaCambiado()
                         Exit Property
                     End If
