@@ -201,16 +201,10 @@ Public Class CalculosTests
     ''' </summary>
     <Fact>
     Public Sub UnCalculoSQLLeeElTextoDeUnDiagramaDeProceso()
-        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Com As cComunArea = Nothing
         Dim Mensaje As String = String.Empty
-        Dim D As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
-        If D.LoadXNombre_ParaDiseno("calcdiag9500.ficha") Then D.Delete(False)
-        Com.BaseDatos.EjecutarComando("DROP TABLE IF EXISTS CALCDIAG9500")
-        Com.BaseDatos.CreateTableConPrimaryKey("CALCDIAG9500", "ID")
-        Assert.True(cCatalogFormulario.CreateForm(Com, "CALCDIAG9500", "ficha", "ID", "Ficha", Mensaje) IsNot Nothing, Mensaje)
-        Dim F As New cCatalogFormulario(Com) With {.DisenoDesdeWeb = True}
-        Assert.True(F.LoadXNombre_ParaDiseno("calcdiag9500.ficha"))
-        Dim Blq As cCatalogFormularioBloque = CType(CType(F.Tabs(1), cCatalogFormularioTab).BloquesHijos(1), cCatalogFormularioBloque)
+        Dim F As cCatalogFormulario = FormulariosTests.pNuevoFormulario("CALCDIAG9500", Com)
+        Dim Blq As cCatalogFormularioBloque = FormulariosTests.pBloque(F)
         Assert.True(Blq.AddNewCTRL("flujo", eTipoCampoformulario.DiagramaProceso, "", True, "CALCDIAG9500", "Flujo", False, False, True, Mensaje) IsNot Nothing, Mensaje)
         Assert.True(Blq.AddNewCTRL("texto", eTipoCampoformulario.Texto, "50", True, "CALCDIAG9500", "Texto", False, False, True, Mensaje) IsNot Nothing, Mensaje)
         Assert.True(F.Save(Mensaje, True, True), Mensaje)

@@ -10,7 +10,7 @@ Imports _Apunte
 ''' </summary>
 Public Class FormulariosTests
     ''' <summary>Signs in (unless Com is given) and designs form "tabla.ficha" on a new table TABLA, loaded for design.</summary>
-    Private Shared Function pNuevoFormulario(Tabla As String, ByRef Com As cComunArea) As cCatalogFormulario
+    Friend Shared Function pNuevoFormulario(Tabla As String, ByRef Com As cComunArea) As cCatalogFormulario
         Dim Mensaje As String = String.Empty
         If Com Is Nothing Then Com = IniciarSesion(AbrirBaseDeDatos())
         ' What an interrupted run may have left.
@@ -24,7 +24,7 @@ Public Class FormulariosTests
         Return F
     End Function
 
-    Private Shared Function pBloque(F As cCatalogFormulario) As cCatalogFormularioBloque
+    Friend Shared Function pBloque(F As cCatalogFormulario) As cCatalogFormularioBloque
         Return CType(CType(F.Tabs(1), cCatalogFormularioTab).BloquesHijos(1), cCatalogFormularioBloque)
     End Function
 
