@@ -2188,7 +2188,7 @@ Public Class cCatalogProcesoCampo_Formulario
                 Me.GenerarSubTipo(eSubtipo.subtipo, P.Valor, 4)
             Case "SUBTIPO_CFNOMBREFORMULARIOCOLUMNAS"
                 Me.NombreFormularioColumnas = P.Valor
-                Me.GenerarSubTipo(eSubtipo.subtipo, P.Valor, 5)
+                Me.GenerarSubTipo(eSubtipo.subtipo, P.Valor, 6)
             Case "SUBTIPO_CFCONBAJAS"
                 Me.ConBajas = IIf(cUtilCadena.IsNull(P.Valor), False, P.Valor)
                 Dim OkC As Boolean = True

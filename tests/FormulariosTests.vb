@@ -265,4 +265,15 @@ Public Class FormulariosTests
         Com.BaseDatos.EjecutarComando("DROP TABLE FRMLISTA9500")
         Com.BaseDatos.Cerrar()
     End Sub
+
+    <Fact>
+    Public Sub ElFormularioDeColumnasVaTrasElLimiteDeRegistros()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Mensaje As String = String.Empty
+        ' The subtype holds table|form|height|width|row limit|columns form|...
+        Dim C As New cCatalogProcesoCampo_Formulario(Com) With {.SubTipo = "T|F|400|600|50|F"}
+        Assert.True(C.Modifica_propiedad(Mensaje, New cPropiedad_Subtipo("SUBTIPO_CFNOMBREFORMULARIOCOLUMNAS") With {.ValorReal = "G"}), Mensaje)
+        Assert.Equal("T|F|400|600|50|G", C.SubTipo)
+        Com.BaseDatos.Cerrar()
+    End Sub
 End Class
