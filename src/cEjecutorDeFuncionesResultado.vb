@@ -39,7 +39,8 @@ Public Class cEjecutorDeFuncionesResultado
     ''' </summary>
     Protected Const ThrowJSException As String = " throw 'fin'; "
     ''' <summary>
-    ''' Holds keys "agenda|proceso|id" of buttons already pressed through this instance.
+    ''' Holds keys "agenda|proceso|id" of buttons already pressed through this instance and the
+    ''' executors that run it nested.
     ''' </summary>
     Protected pControlRecursividadParaExecButton As New List(Of String)
 #End Region
@@ -815,9 +816,12 @@ Public Class cEjecutorDeFuncionesResultado
     End Function
 
     Protected Overridable Function pAccionExecButton_EjecutarCalculo(ByVal Calc As cCalculo_ConFuncionesComoResultados, ByRef MensajeError As String) As Boolean
-        ' The nested executor gets its own Continuar and its own button-key list. It shares
+        ' The nested executor gets its own Continuar, and a button-key list that starts with a
+        ' copy of this one's, so a button that reaches itself again is refused. It shares
         ' MiCom, RutaTmpFiles and MiEsquemaXML with this one.
-        Return New cEjecutorDeFuncionesResultado(MiCom, Me.RutaTmpFiles, MiEsquemaXML).EjecutarFuncionesResultado(Calc.FuncionesResultadoCalculo, MensajeError)
+        Dim Ejecutor As New cEjecutorDeFuncionesResultado(MiCom, Me.RutaTmpFiles, MiEsquemaXML)
+        Ejecutor.pControlRecursividadParaExecButton.AddRange(pControlRecursividadParaExecButton)
+        Return Ejecutor.EjecutarFuncionesResultado(Calc.FuncionesResultadoCalculo, MensajeError)
     End Function
 
 End Class

@@ -177,6 +177,29 @@ Public Class CalculosTests
     End Sub
 
     ''' <summary>
+    ''' A label whose click runs the same label again as a button is refused as a recursive call,
+    ''' not run again and again.
+    ''' </summary>
+    <Fact>
+    Public Sub UnBotonQueSeEjecutaASiMismoSeRechaza()
+        Dim Com As cComunArea = Nothing
+        Dim Mensaje As String = String.Empty
+        Dim F As cCatalogFormulario = FormulariosTests.pNuevoFormulario("CALCBOTON9510", Com)
+        Dim Etiqueta As cCatalogFormularioElementoDiseno = FormulariosTests.pBloque(F).AddNewED_Resp(Com, cCatalogFormularioElementoDiseno.eTipoElementoDiseno.Texto)
+        Dim Boton As String = "[@VALMELORFunc!ExeButton(" & Etiqueta.Id & ",,)]"
+        Dim P As cPropiedad = Etiqueta.Todas_Las_Propiedades_Posibles.Item("CFDED_CALC_CLICK")
+        P.ValorReal = "SELECT '" & Boton & "'"
+        Assert.True(Etiqueta.Modifica_propiedad(Mensaje, P), Mensaje)
+        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+
+        Assert.False(New cEjecutorDeFuncionesResultado(Com, IO.Path.GetTempPath).EjecutarFuncionesResultado(New cCalculoAccionResultados(Com.BaseDatos, Boton), Mensaje))
+        Assert.Contains("Llamada recursiva", Mensaje)
+        Assert.True(F.Delete(False))
+        Com.BaseDatos.EjecutarComando("DROP TABLE CALCBOTON9510")
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    ''' <summary>
     ''' The data sources a rule of a process may read are that process's own: a form of another
     ''' process (9450) with its data source is not offered for process 900.
     ''' </summary>
