@@ -180,10 +180,10 @@ Public Class cCalcSys
                         Dim oCalcJsDate As cCalcJSDate = aDate
                         formatStrDate = oCalcJsDate.ToString(formato)
                 ElseIf TypeOf aDate Is cALVAVEXFecha Then
-                        formatStrDate = aDate.ToString()(CInt(formato))
+                        formatStrDate = CType(aDate, cALVAVEXFecha).ToString(formato)
                 Else
                         Dim oFecha = New cALVAVEXFecha(aDate)
-                        formatStrDate = aDate.ToString()(CInt(formato))
+                        formatStrDate = oFecha.ToString(formato)
                 End If
 
 

@@ -65,6 +65,11 @@ Public Class CalculosTests
         Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf &
             "$result.value = $F.name + '/' + $F.id + '/' + $F.enabled;" & vbCrLf & "return true;"}
         Assert.Equal("calcregla.ficha/1/true", Campo.EjecutarCalculo().Resultado)
+
+        ' A script formats a date stamp, and a date, with a format of its own.
+        Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf & "$result.value = $sys.formatStrDate(20310716, 'dd/MM/yyyy');"}
+        Assert.Equal("16/07/2031", Campo.EjecutarCalculo().Resultado)
+        Assert.Equal("2031-07-16", New cCalcSys(Com, Nothing, Nothing).formatStrDate(New cALVAVEXFecha(20310716), "yyyy-MM-dd"))
         Com.BaseDatos.Cerrar()
     End Sub
 
