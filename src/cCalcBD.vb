@@ -312,20 +312,20 @@ Public Class cCalcBd
         Return pConsulta2Int("SELECT COUNT(" & cUtilCadena.SQL(ColumnExpression, False, -1) & ") FROM " & cUtilCadena.SQL(Table, False, -1) & " ", WhereCond)
     End Function
 
-    Public Function avg(ByVal Table As String, ByVal ColumnExpression As String, ByVal WhereCond As String) As Integer
+    Public Function avg(ByVal Table As String, ByVal ColumnExpression As String, ByVal WhereCond As String) As Double
         Return pConsulta2Int("SELECT AVG(" & cUtilCadena.SQL(ColumnExpression, False, -1) & ") FROM " & cUtilCadena.SQL(Table, False, -1) & " ", WhereCond)
     End Function
 
-    Public Function sum(ByVal Table As String, ByVal ColumnExpression As String, ByVal WhereCond As String) As Integer
+    Public Function sum(ByVal Table As String, ByVal ColumnExpression As String, ByVal WhereCond As String) As Double
         Return pConsulta2Int("SELECT SUM(" & cUtilCadena.SQL(ColumnExpression, False, -1) & ") FROM " & cUtilCadena.SQL(Table, False, -1) & " ", WhereCond)
     End Function
 
     ''' <summary>
     ''' WhereCond is appended after the trailing space of Consulta, with WHERE added unless it is
     ''' already there. A NULL or non-numeric first cell, as from SUM or AVG over no rows, reads as
-    ''' 0, and so does an empty result.
+    ''' 0, and so does an empty result. The number keeps its fraction, for AVG and SUM.
     ''' </summary>
-    Public Function pConsulta2Int(ByVal Consulta As String, ByVal WhereCond As String) As Integer
+    Public Function pConsulta2Int(ByVal Consulta As String, ByVal WhereCond As String) As Double
         Dim _rs As cCalcBdResult
 
         Try
@@ -334,7 +334,7 @@ Public Class cCalcBd
 
             If (_rs.size > 0) Then
                 '' Puede haber varios
-                Return CInt(_rs.getNum(0, 0, 0))
+                Return _rs.getNum(0, 0, 0)
             Else
                 Return 0
             End If

@@ -70,6 +70,10 @@ Public Class CalculosTests
         Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf & "$result.value = $sys.formatStrDate(20310716, 'dd/MM/yyyy');"}
         Assert.Equal("16/07/2031", Campo.EjecutarCalculo().Resultado)
         Assert.Equal("2031-07-16", New cCalcSys(Com, Nothing, Nothing).formatStrDate(New cALVAVEXFecha(20310716), "yyyy-MM-dd"))
+
+        ' The average and the sum of a column keep their fraction.
+        Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf & "$result.value = $db.avg('calcregla', 'id', '') + '/' + $db.sum('calcregla', 'importe / 1000.0', '');"}
+        Assert.Equal("1.5/2.3", Campo.EjecutarCalculo().Resultado)
         Com.BaseDatos.Cerrar()
     End Sub
 
