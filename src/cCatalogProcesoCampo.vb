@@ -2101,6 +2101,7 @@ Public Class cCatalogProcesoCampo
                     If Not item.DisparaCalculo_Asincrono(ControlAntibucles) Then Return False
                 Next
             End If
+            Return True
         End Get
     End Property
 

@@ -209,6 +209,31 @@ Public Class CalculosTests
     End Sub
 
     ''' <summary>
+    ''' A label whose load calculation reads a field is refreshed from the page when the field
+    ''' changes, as both allow it.
+    ''' </summary>
+    <Fact>
+    Public Sub UnaEtiquetaQueLeeUnCampoSeRefrescaDesdeLaPagina()
+        Dim Com As cComunArea = Nothing
+        Dim Mensaje As String = String.Empty
+        Dim F As cCatalogFormulario = FormulariosTests.pNuevoFormulario("CALCASINC9520", Com)
+        Dim Blq As cCatalogFormularioBloque = FormulariosTests.pBloque(F)
+        Assert.True(Blq.AddNewCTRL("cuota", eTipoCampoformulario.NumericoEntero, "", True, "CALCASINC9520", "Cuota", False, False, True, Mensaje) IsNot Nothing, Mensaje)
+        Dim Etiqueta As cCatalogFormularioElementoDiseno = Blq.AddNewED_Resp(Com, cCatalogFormularioElementoDiseno.eTipoElementoDiseno.Texto)
+        Dim P As cPropiedad = Etiqueta.Todas_Las_Propiedades_Posibles.Item("CFDED_CALC_LOAD")
+        P.ValorReal = "SELECT 1, 'Cuota: [@VALMELOR!cuota]'"
+        Assert.True(Etiqueta.Modifica_propiedad(Mensaje, P), Mensaje)
+        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+
+        Dim L As cCatalogFormulario = cCatalogFormulario.GetApropiateFormulario(Com, "calcasinc9520.ficha", Nothing, Nothing)
+        Assert.True(CType(L.CamposFormulario("cuota"), cCatalogProcesoCampo).DisparaCalculo_Asincrono(String.Empty))
+        Assert.NotEqual(String.Empty, CType(L.ElementosDiseno(Etiqueta.Id), cCatalogFormularioElementoDiseno).EjecutarCalculoOnlLoadParaAjax())
+        Assert.True(F.Delete(False))
+        Com.BaseDatos.EjecutarComando("DROP TABLE CALCASINC9520")
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    ''' <summary>
     ''' The data sources a rule of a process may read are that process's own: a form of another
     ''' process (9450) with its data source is not offered for process 900.
     ''' </summary>
