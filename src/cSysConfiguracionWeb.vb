@@ -200,7 +200,7 @@ Public Class cSysConfiguracionWeb
    Public Const PRIMERVISTAZO_AVISO_NUEVO_SINLEER As String = "PRIMERVISTAZO_AVISO_NUEVO_SINLEER"
    Public Const PRIMERVISTAZO_MOSTRAR_CARPETAS_VACIAS As String = "PRIMERVISTAZO_MOSTRAR_CARPETAS_VACIAS"
    Public Const PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE As String = "PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE"
-   Public Const PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS As String = "PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE"
+   Public Const PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS As String = "PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS"
    Public Const PRIMERVISTAZO_POPULATEONDEMAND_TREEVIEW As String = "PRIMERVISTAZO_POPULATEONDEMAND_TREEVIEW"
    Public Const PRIMERVISTAZO_CONSULTA_TIMEOUT As String = "PRIMERVISTAZO_CONSULTA_TIMEOUT"
    ''' <summary>
@@ -922,7 +922,7 @@ Public Class cSysConfiguracionWeb
       pAddVal(PRIMERVISTAZO_AVISO_NUEVO_SINLEER, True, cItemConfWeb.eTipo.Booleano, True, "", "", "¬Mostrar aviso de mensajes sin leer. Este valor en la opcion KeepSessionAlive. se establece el intervalo de timpo en el que se comprueban los avisos")
       pAddVal(PRIMERVISTAZO_MOSTRAR_CARPETAS_VACIAS, False, cItemConfWeb.eTipo.Booleano, False, "", "", "Mostrar carpetas vacias")
       pAddVal(PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE, False, cItemConfWeb.eTipo.Booleano, False, "", "", "Mostrar el filtro por usuario dependiente en elprimer vistazo. ")
-      pAddVal(PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE, False, cItemConfWeb.eTipo.Booleano, False, "", "", "Si Mostrar el filtro por usuario Oculta los usuarios de baja. ")
+      pAddVal(PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS, False, cItemConfWeb.eTipo.Booleano, False, "", "", "Si Mostrar el filtro por usuario Oculta los usuarios de baja. ")
 
       pAddVal(PRIMERVISTAZO_POPULATEONDEMAND_TREEVIEW, False, cItemConfWeb.eTipo.Booleano, False, "", "", "Utilizar Populateondemand en los árboles. Ojo!!! no funciona en Aldezo ni en DORNETEC Por defecto deshabilitado")
       pAddVal(PRIMERVISTAZO_CONSULTA_TIMEOUT, False, cItemConfWeb.eTipo.BooleanoYValor, False, PRIMERVISTAZO_CONSULTA_TIMEOUT_defvalue.ToString, "", "Timeout de espera en las consultas del primer vistazo en Segundos")

@@ -87,6 +87,20 @@ Public Class OrganizacionTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub OcultarLasBajasDelFiltroEsUnaOpcionAparteDelFiltro()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value) VALUES (@O, 1)", Parametros:=New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS}})
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Assert.True(Com.Habilitado(cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS))
+            Assert.False(Com.Habilitado(cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE))
+        Finally
+            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O", Parametros:=New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS}})
+            BD.Cerrar()
+        End Try
+    End Sub
+
     ''' <summary>
     ''' A further database named in SYS_CONN, here this same test database, is opened by its
     ''' name; a name that is not there gives none, and removing it is harmless.
