@@ -713,15 +713,15 @@ Public Class cDataModel_CFD
 
     Public Overrides ReadOnly Property CATALOGFORMULARIODESIGNERUNIONES_COL_CATALOGFORMULARIODESIGNERTABLAANEXAPRINCIPAL() As String
         Get
-            ' Tries the T1 column, then the 1 column, and otherwise returns the T2 name. Each
-            ' probe is cached, so it reaches the database at most once per cache lifetime.
+            ' Tries the T1 column, then the 1 column, and otherwise returns the base principal column
+            ' name. Each probe is cached, so it reaches the database at most once per cache lifetime.
             If Existe(Me.CATALOGFORMULARIODESIGNERUNIONES, "CATALOGFORMULARIODESIGNERT1") Then
                 Return "CATALOGFORMULARIODESIGNERT1"
             ElseIf Existe(Me.CATALOGFORMULARIODESIGNERUNIONES, "CATALOGFORMULARIODESIGNER1") Then
                 Return "CATALOGFORMULARIODESIGNER1"
             Else
 
-                Return "CATALOGFORMULARIODESIGNERT2"
+                Return MyBase.CATALOGFORMULARIODESIGNERUNIONES_COL_CATALOGFORMULARIODESIGNERTABLAANEXAPRINCIPAL
             End If
 
         End Get
@@ -729,14 +729,14 @@ Public Class cDataModel_CFD
 
     Public Overrides ReadOnly Property CATALOGFORMULARIODESIGNERUNIONES_COL_CATALOGFORMULARIODESIGNERTABLAANEXASECUNDARIO() As String
         Get
-            ' Tries T2, then 2, and otherwise returns the base principal column name. The base
+            ' Tries T2, then 2, and otherwise returns the base secondary column name. The base
             ' property is called, not the override, so no further existence checks run.
             If Existe(Me.CATALOGFORMULARIODESIGNERUNIONES, "CATALOGFORMULARIODESIGNERT2") Then
                 Return "CATALOGFORMULARIODESIGNERT2"
             ElseIf (Existe(Me.CATALOGFORMULARIODESIGNERUNIONES, "CATALOGFORMULARIODESIGNER2")) Then
                 Return "CATALOGFORMULARIODESIGNER2"
             Else
-                Return MyBase.CATALOGFORMULARIODESIGNERUNIONES_COL_CATALOGFORMULARIODESIGNERTABLAANEXAPRINCIPAL
+                Return MyBase.CATALOGFORMULARIODESIGNERUNIONES_COL_CATALOGFORMULARIODESIGNERTABLAANEXASECUNDARIO
             End If
 
         End Get

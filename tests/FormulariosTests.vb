@@ -276,4 +276,19 @@ Public Class FormulariosTests
         Assert.Equal("T|F|400|600|50|G", C.SubTipo)
         Com.BaseDatos.Cerrar()
     End Sub
+
+    <Fact>
+    Public Sub LasUnionesCFDConSusNombresEnterosDanCadaColumnaASuLado()
+        Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Try
+            ' A unions table of the CFD model with neither the T1/T2 nor the 1/2 columns.
+            BD.EjecutarComando("CREATE TABLE cfd_uniones (LIKE catalogformulariodesigneruniones)")
+            Dim Modelo As New cDataModel_CFD(BD)
+            Assert.Equal("CATALOGFORMULARIODESIGNERTABLAANEXAPRINCIPAL", Modelo.CATALOGFORMULARIODESIGNERUNIONES_COL_CATALOGFORMULARIODESIGNERTABLAANEXAPRINCIPAL)
+            Assert.Equal("CATALOGFORMULARIODESIGNERTABLAANEXASECUNDARIO", Modelo.CATALOGFORMULARIODESIGNERUNIONES_COL_CATALOGFORMULARIODESIGNERTABLAANEXASECUNDARIO)
+        Finally
+            BD.EjecutarComando("DROP TABLE IF EXISTS cfd_uniones")
+            BD.Cerrar()
+        End Try
+    End Sub
 End Class
