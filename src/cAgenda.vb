@@ -1553,7 +1553,7 @@ Public Class cAgenda
     If Me.EsProceso Then
       Return Me.Proceso.ControlDelProceso
     Else
-      Return (Me.Creador.DNI <> MiCom.MiDNI)
+      Return (Me.Creador.DNI = MiCom.MiDNI)
     End If
   End Function
 

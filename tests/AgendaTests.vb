@@ -43,6 +43,7 @@ Public Class AgendaTests
             Assert.Equal(1, pCuenta(BD, "SELECT count(*) FROM agenda WHERE id = @A AND fecha = 20260305 AND hora = 930 AND duracionestimada = 60", A.IdAgenda))
             Assert.Equal(2, B.Participantes.Count)
             Assert.Equal(eModoAgenda.Participante, B.ParticipanteActual.Modo)
+            Assert.True(B.PuedeEditarElFormulario(Com.MiEmpleadoObject))
             Assert.Equal(Com.MiContratoId.ToString, DirectCast(B.Participantes()(Otro), cAgendaTrabajo).IdContratoQuienIncorpora)
             Dim F As cAgendaArchivo = B.Archivos(True)(1)
             Dim Salida As String = IO.Path.GetTempFileName()
