@@ -1347,6 +1347,7 @@ Imports System.Collections.Specialized
             QGen = BaseDatos.NewQueryGenerator()
             QGen.TipoOperacion = cQueryGen.eTipoOperacion.SOLVETRABase_Update
             QGen.Table = "AGENDATRABAJO"
+            QGen.Values.Add(New cQueryGen.cParam2Insert("PMARCA", nMarca, cQueryGen.eTipoDato.SOLVETRABase_Integer, "MARCA"))
             QGen.WhereCondition.Booleancond = cQueryGen.eBooleanCond.SOLVETRABase_And
 
             QGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("AGENDA=" & IdAgenda))

@@ -44,6 +44,8 @@ Public Class AgendaTests
             Assert.Equal(2, B.Participantes.Count)
             Assert.Equal(eModoAgenda.Participante, B.ParticipanteActual.Modo)
             Assert.True(B.PuedeEditarElFormulario(Com.MiEmpleadoObject))
+            Com.CambiarMarcaEnVALMELOR(CLng(B.IdAgenda), 1)
+            Assert.Equal(1, pCuenta(BD, "SELECT count(*) FROM agendatrabajo WHERE agenda = @A AND marca = 1 AND contrato = " & Com.MiContratoId, A.IdAgenda))
             Assert.Equal(Com.MiContratoId.ToString, DirectCast(B.Participantes()(Otro), cAgendaTrabajo).IdContratoQuienIncorpora)
             Dim F As cAgendaArchivo = B.Archivos(True)(1)
             Dim Salida As String = IO.Path.GetTempFileName()
