@@ -521,9 +521,8 @@ Public Class cRegla
       Else
         Save = pUpdate()
       End If
-      If Save Then
-        ' Applications must have been loaded, for example through GetAplicaciones. A For Each over
-        ' Nothing throws and the Catch returns False.
+      ' Applications not loaded through GetAplicaciones were not changed, so none is written.
+      If Save AndAlso pAplicaciones IsNot Nothing Then
         For Each mApl As cReglaAplicacion In pAplicaciones
           mApl.Save()
         Next

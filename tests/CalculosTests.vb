@@ -157,6 +157,7 @@ Public Class CalculosTests
         ' The condition is added on the rule read back, as the designer's next page does.
         Dim R2 As New cRegla(Com)
         Assert.True(R2.LoadXId(R.ID))
+        Assert.True(R2.Save(False, Mensaje, Nothing), Mensaje)
         Dim Cond As cReglaCondicion = R2.VersionActual.AniadirCondicionSiguiente(Nothing, Mensaje)
         Cond.TipoOperadorCondicion = cReglaCondicion.eTipoReglaOperadorCondicion.Expresion
         Cond.Expresion = "[@VALMELOR!importe] > 1000"
