@@ -593,7 +593,7 @@ Public Class cEmpleado
             oQGen.WhereCondition.Booleancond = cQueryGen.eBooleanCond.andd
             ' Rows with DNI -1 are left out here and in every other staff listing in this class.
             oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("DNI<>-1"))
-            If IncluirBajas Then
+            If Not IncluirBajas Then
                 oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("FBAJA=0"))
             End If
             oQGen.OrderBy = cQueryGen._Str2ListOfColumns(AuxSqlOrden(MiCom))
@@ -691,7 +691,7 @@ Public Class cEmpleado
             oQGen.WhereCondition.Booleancond = cQueryGen.eBooleanCond.andd
             oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("GRUPOCONTRATOCONTRATO.GRUPOCONTRATO=" & CInt(IdGrupoContrato)))
             oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("VIEW_MASTER.DNI<>-1"))
-            If IncluirBajas Then oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("VIEW_MASTER.FBAJA=0"))
+            If Not IncluirBajas Then oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("VIEW_MASTER.FBAJA=0"))
             oQGen.OrderBy = cQueryGen._Str2ListOfColumns(AuxSqlOrden(aCom))
             oQGen.DbgTipo = CDebugItem.eTipoCodigo.SoloAdministradorConFlag
             oQGen.DbgInfo = "cEmpleado|EmpleadosXGrupoContrato"
@@ -712,7 +712,7 @@ Public Class cEmpleado
             oQGen.WhereCondition.Booleancond = cQueryGen.eBooleanCond.andd
             oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("IDAREA=" & CInt(IdArea)))
             oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("DNI<>-1"))
-            If IncluirBajas Then oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("FBAJA=0"))
+            If Not IncluirBajas Then oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("FBAJA=0"))
             oQGen.OrderBy = cQueryGen._Str2ListOfColumns(AuxSqlOrden(aCom))
             oQGen.DbgTipo = CDebugItem.eTipoCodigo.SoloAdministradorConFlag
             oQGen.DbgInfo = "cEmpleado|EmpleadosXArea(" & IdArea & ")"
@@ -862,7 +862,7 @@ Public Class cEmpleado
             oQGen.Table = "VIEW_MASTER"
             oQGen.WhereCondition.Booleancond = cQueryGen.eBooleanCond.andd
             oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("DNI<>-1"))
-            If IncluirBajas Then oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("FBAJA=0"))
+            If Not IncluirBajas Then oQGen.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("FBAJA=0"))
             oQGen.OrderBy = cQueryGen._Str2ListOfColumns(AuxSqlOrden(aCom))
             oQGen.DbgTipo = CDebugItem.eTipoCodigo.SoloAdministradorConFlag
             oQGen.DbgInfo = "cEmpleado|TodosLosEmpleados"

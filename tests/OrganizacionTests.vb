@@ -44,6 +44,12 @@ Public Class OrganizacionTests
             Assert.True(Com.MiEmpleadoObject.AgregarAFavoritos("9170"))
             Assert.True(Com.MiEmpleadoObject.AgregarAFavoritos("9170"))
             Assert.Equal(1, Com.MiEmpleadoObject.Leer_Favoritos().Count)
+            ' A contract that has ended is still listed, unless ended contracts are left out.
+            BD.EjecutarComando("UPDATE contrato SET fbaja = 20240601 WHERE id = 9170")
+            Assert.Equal(1, Com.MiEmpleadoObject.Leer_Favoritos().Count)
+            Assert.Equal(0, Com.MiEmpleadoObject.Leer_Favoritos(False).Count)
+            Assert.Equal(1, cEmpleado.EmpleadosXArea(Com, "9171").Count)
+            Assert.True(cEmpleado.TodosLosEmpleados(Com).Contains("9170"))
             Assert.True(Com.MiEmpleadoObject.SacarDeFavoritos("9170"))
             Assert.Equal(0, Com.MiEmpleadoObject.Leer_Favoritos().Count)
         Finally
