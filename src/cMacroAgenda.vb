@@ -33,7 +33,7 @@ Public Class cMacroAgenda
         End Get
     End Property
     Public Function LoadXId(ByVal aIdMacro As String) As Boolean
-        Dim Sel As cSelect_
+        Dim Sel As cSelect_ = Nothing
         Try
             ' The id must be numeric. A non-numeric id throws, is reported, and returns False.
             ' "007" is queried as 7.
@@ -43,6 +43,8 @@ Public Class cMacroAgenda
         Catch ex As Exception
             TrataError(ex, "LoadXId:" & aIdMacro, "")
             Return False
+        Finally
+            If Sel IsNot Nothing Then Sel.Close()
         End Try
     End Function
     Public Function LoadXRow(ByRef Sel As cSelect_) As Boolean
