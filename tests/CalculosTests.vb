@@ -187,6 +187,18 @@ Public Class CalculosTests
     End Sub
 
     ''' <summary>
+    ''' Gives the element the calculation under the given property, as the designer does, and
+    ''' saves the form.
+    ''' </summary>
+    Private Shared Sub pGuardaConCalculo(F As cCatalogFormulario, Elemento As cCatalogFormularioElementoDiseno, Propiedad As String, Calculo As String)
+        Dim Mensaje As String = String.Empty
+        Dim P As cPropiedad = Elemento.Todas_Las_Propiedades_Posibles.Item(Propiedad)
+        P.ValorReal = Calculo
+        Assert.True(Elemento.Modifica_propiedad(Mensaje, P), Mensaje)
+        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+    End Sub
+
+    ''' <summary>
     ''' A label whose click runs the same label again as a button is refused as a recursive call,
     ''' not run again and again.
     ''' </summary>
@@ -197,10 +209,7 @@ Public Class CalculosTests
         Dim F As cCatalogFormulario = FormulariosTests.pNuevoFormulario("CALCBOTON9510", Com)
         Dim Etiqueta As cCatalogFormularioElementoDiseno = FormulariosTests.pBloque(F).AddNewED_Resp(Com, cCatalogFormularioElementoDiseno.eTipoElementoDiseno.Texto)
         Dim Boton As String = "[@VALMELORFunc!ExeButton(" & Etiqueta.Id & ",,)]"
-        Dim P As cPropiedad = Etiqueta.Todas_Las_Propiedades_Posibles.Item("CFDED_CALC_CLICK")
-        P.ValorReal = "SELECT '" & Boton & "'"
-        Assert.True(Etiqueta.Modifica_propiedad(Mensaje, P), Mensaje)
-        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+        pGuardaConCalculo(F, Etiqueta, "CFDED_CALC_CLICK", "SELECT '" & Boton & "'")
 
         Assert.False(New cEjecutorDeFuncionesResultado(Com, IO.Path.GetTempPath).EjecutarFuncionesResultado(New cCalculoAccionResultados(Com.BaseDatos, Boton), Mensaje))
         Assert.Contains("Llamada recursiva", Mensaje)
@@ -221,10 +230,7 @@ Public Class CalculosTests
         Dim Blq As cCatalogFormularioBloque = FormulariosTests.pBloque(F)
         Assert.True(Blq.AddNewCTRL("cuota", eTipoCampoformulario.NumericoEntero, "", True, "CALCASINC9520", "Cuota", False, False, True, Mensaje) IsNot Nothing, Mensaje)
         Dim Etiqueta As cCatalogFormularioElementoDiseno = Blq.AddNewED_Resp(Com, cCatalogFormularioElementoDiseno.eTipoElementoDiseno.Texto)
-        Dim P As cPropiedad = Etiqueta.Todas_Las_Propiedades_Posibles.Item("CFDED_CALC_LOAD")
-        P.ValorReal = "SELECT 1, 'Cuota: [@VALMELOR!cuota]'"
-        Assert.True(Etiqueta.Modifica_propiedad(Mensaje, P), Mensaje)
-        Assert.True(F.Save(Mensaje, True, True), Mensaje)
+        pGuardaConCalculo(F, Etiqueta, "CFDED_CALC_LOAD", "SELECT 1, 'Cuota: [@VALMELOR!cuota]'")
 
         Dim L As cCatalogFormulario = cCatalogFormulario.GetApropiateFormulario(Com, "calcasinc9520.ficha", Nothing, Nothing)
         Assert.True(CType(L.CamposFormulario("cuota"), cCatalogProcesoCampo).DisparaCalculo_Asincrono(String.Empty))
