@@ -96,13 +96,14 @@ Public Class OrganizacionTests
     <Fact>
     Public Sub OcultarLasBajasDelFiltroEsUnaOpcionAparteDelFiltro()
         Dim BD As cbasedatos = AbrirBaseDeDatos()
+        Dim Opcion As New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS}}
         Try
-            BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value) VALUES (@O, 1)", Parametros:=New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS}})
+            BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value) VALUES (@O, 1)", Parametros:=Opcion)
             Dim Com As cComunArea = IniciarSesion(BD)
             Assert.True(Com.Habilitado(cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS))
             Assert.False(Com.Habilitado(cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE))
         Finally
-            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O", Parametros:=New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_FILTRO_POR_USUARIO_DEPENDIENTE_OCULTARBAJAS}})
+            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O", Parametros:=Opcion)
             BD.Cerrar()
         End Try
     End Sub
