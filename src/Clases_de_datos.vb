@@ -273,7 +273,9 @@ Public Class cSysBaseConfWeb
                     qr.DbgInfo = DbgInfo("Save")
                     qr.DbgTipo = CDebugItem.eTipoCodigo.SelectSql
 
-                    If vD.Id <> String.Empty Then
+                    ' With a DNI given, a shared row (no DNI) is not updated: the user's own row is
+                    ' inserted instead.
+                    If vD.Id <> String.Empty AndAlso (Dni = String.Empty OrElse vD.XDNI <> String.Empty) Then
                         qr.TipoOperacion = cQueryGen.eTipoOperacion.SqlUpdate
                         ' The Id is put into the condition as text, not as a parameter.
                         qr.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("ID=" & vD.Id))
@@ -287,6 +289,7 @@ Public Class cSysBaseConfWeb
                             ' CInt throws on a non-numeric DNI; the Catch then returns False, and
                             ' the items before this one have already been processed.
                             qr.Values.Add(New cQueryGen.cParam2Insert("PDNI", CInt(Dni), cQueryGen.eTipoDato.Numeric, "DNI"))
+                            vD.XDNI = Dni
                         End If
 
                         ' The new ID is read back so that a second Save updates this row instead

@@ -86,8 +86,18 @@ Public Class OrganizacionTests
             Dim Sel As New cSelect_(BD, "SELECT COUNT(*), MAX(valor) FROM usuario_pref WHERE dni = 12345678 AND clave = 'pref_desplegar_bifurcaciones'")
             Assert.Equal(1, CInt(Sel.Campo(0)))
             Assert.Equal("0", Sel.Campo(1).ToString)
+
+            ' A setting the user may change, read from the row for everyone, is saved twice for
+            ' the user: one row of the user's own, and the row for everyone stays as it was.
+            BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value) VALUES (@O, 1)", Parametros:=New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_AVISO_NUEVO_SINLEER}})
+            Dim Configuracion As cSysConfiguracionWeb = Com.Configuracion(True)
+            CType(Configuracion.Items(cSysConfiguracionWeb.PRIMERVISTAZO_AVISO_NUEVO_SINLEER), cItemConfWeb).Value = False
+            Assert.True(Configuracion.Save("12345678") AndAlso Configuracion.Save("12345678"))
+            Sel = New cSelect_(BD, "SELECT string_agg(coalesce(dni, 0) || '=' || value, ',' ORDER BY dni NULLS FIRST) FROM sys_visibilidadesweb WHERE objeto = 'PRIMERVISTAZO_AVISO_NUEVO_SINLEER'")
+            Assert.Equal("0=1,12345678=0", Sel.Campo(0).ToString)
         Finally
             BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O AND dni IN (12345678, 91700002)", Parametros:=New Hashtable From {{"O", Clave}})
+            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O OR dni = 12345678", Parametros:=New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_AVISO_NUEVO_SINLEER}})
             BD.EjecutarComando("DELETE FROM usuario_pref WHERE dni = 12345678 AND clave = 'pref_desplegar_bifurcaciones'")
             BD.Cerrar()
         End Try
