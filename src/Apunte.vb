@@ -521,7 +521,7 @@ Public Class cCalcForm
 
     Public ReadOnly Property SoloLectura() As Boolean
         Get
-            Return enabled
+            Return Not enabled
         End Get
     End Property
 

@@ -63,8 +63,8 @@ Public Class CalculosTests
 
         ' A script reads the form's own properties and may end with a value of its own.
         Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf &
-            "$result.value = $F.name + '/' + $F.id + '/' + $F.enabled;" & vbCrLf & "return true;"}
-        Assert.Equal("calcregla.ficha/1/true", Campo.EjecutarCalculo().Resultado)
+            "$result.value = $F.name + '/' + $F.id + '/' + $F.enabled + '/' + $F.SoloLectura;" & vbCrLf & "return true;"}
+        Assert.Equal("calcregla.ficha/1/true/false", Campo.EjecutarCalculo().Resultado)
 
         ' A script formats a date stamp, and a date, with a format of its own.
         Campo.Calculo = New cCalculo_Campo(Com) With {.MiCampo = Campo, .StrCalculo = "/*[type=jscript]*/" & vbCrLf & "$result.value = $sys.formatStrDate(20310716, 'dd/MM/yyyy');"}
