@@ -239,8 +239,7 @@ Public Class cEjecutorDeFuncionesResultado
                         MiCom.ActualizarEsquemaXML(aResultadoAccion(0, Nothing))
                         Return True
                     Case cAccionResultadoCalculo.eTipoFuncion.ExeRule
-                        Me.pAccionExeRule(aResultadoAccion, Mensaje)
-                        Return True
+                        Return Me.pAccionExeRule(aResultadoAccion, Mensaje)
                     Case cAccionResultadoCalculo.eTipoFuncion.ExeMacro
                         Return cMacroAgenda.CreaAgenda(MiCom, aResultadoAccion(0, Nothing)) IsNot Nothing
                 End Select

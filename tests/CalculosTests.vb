@@ -168,6 +168,8 @@ Public Class CalculosTests
         Dim Ejecutor As New cEjecutorDeFuncionesResultado(Com, IO.Path.GetTempPath)
         Assert.True(Ejecutor.EjecutarFuncionesResultado(New cCalculoAccionResultados(Com.BaseDatos, "[@VALMELORFunc!ExeRule(" & R.ID & "," & IdAgenda & ")]"), Mensaje), Mensaje)
         Assert.Equal("ALTA", Com.BaseDatos.Select_AllRows("CALCREGLA").Campo("categoria").ToString)
+        ' A rule that does not exist is a failure of the function.
+        Assert.False(Ejecutor.EjecutarFuncionesResultado(New cCalculoAccionResultados(Com.BaseDatos, "[@VALMELORFunc!ExeRule(0," & IdAgenda & ")]"), Mensaje))
 
         Com.BaseDatos.EjecutarComando("UPDATE CALCREGLA SET IMPORTE = 900, CATEGORIA = NULL")
         Dim Traza As String = String.Empty
