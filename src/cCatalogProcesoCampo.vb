@@ -2207,7 +2207,7 @@ Public Class cCatalogProcesoCampo
                                 If Cmb.Tipo.Autocomplete = False Then
                                     Dim valores As Microsoft.VisualBasic.Collection = Cmb.GetItems(True)
 
-                                    If JS_Nombre_Variable.MiDatoProceso.ObjValor IsNot Nothing AndAlso valores.Contains(Me.ToString) = False Then
+                                    If JS_Nombre_Variable.MiDatoProceso.ObjValor IsNot Nothing AndAlso valores.Contains(JS_Nombre_Variable.MiDatoProceso.ObjValor) = False Then
                                         JS_Nombre_Variable.MiDatoProceso.ObjValor = Nothing
                                     End If
 

@@ -158,6 +158,13 @@ Public Class FormulariosTests
         Assert.Equal("2", Xml.SelectSingleNode("//campo[@campo='PROVINCIA']/@valor").Value)
         Assert.Equal("ES7620770024003102575766", Xml.SelectSingleNode("//campo[@campo='CUENTA']/@valor").Value)
         Assert.Equal("Soria", CType(L.CamposFormulario("provincia"), cCatalogProcesoCampo).Tipo.ObtenerTextoItemXValor("2"))
+        ' A country of the list set by a calculation that the account sets off, as the page asks,
+        ' is kept.
+        Dim LPais As cCatalogProcesoCampo = L.CamposFormulario("pais"), LCuenta As cCatalogProcesoCampo = L.CamposFormulario("cuenta")
+        LPais.Calculo = New cCalculo_Campo(Com) With {.MiCampo = LPais, .StrCalculo = "SELECT 1"}
+        LCuenta.Calculo_ModificoA.Add(LPais, "pais")
+        Assert.True(LCuenta.Ejecuta_Calculo_Asincrono(Nothing, Nothing, New ArrayList))
+        Assert.Equal("1", LPais.MiDatoProceso.ObjValor?.ToString)
 
         ' The child type read without a form: its parent, and its items for the parent's value.
         Dim Hijo As New cCatalogFormularioTipoDatos(Com)
