@@ -1869,6 +1869,7 @@ Public Class cCatalogProcesoCampo
             If Titulo.StartsWith(cUtilCaracteresEspeciales.INDICADOR_IDIOMA) Then cSQLDesigner.InsertSysCadena(Me.BaseDatos, Titulo, Me.Nombre)
 
             If Not intransaction Then BaseDatos.CommitTransaction()
+            Return True
         Catch ex As Exception
             BaseDatos.rollbacktransaction()
             TrataError(ex, MiCom, "INSERT_CTRL")
