@@ -666,8 +666,8 @@ Partial Public Class cProceso
             ' Save(False) is an UPDATE of WF_PROCESO. When the FECHAHORAINIFASEACTUAL column
             ' exists it also recalculates and stores the warning and expiry times from the new
             ' start and the destination phase's settings, because CatalogFaseId already points to
-            ' the destination.
-            Save(False)
+            ' the destination. A failed update ends the advance here.
+            If Not Save(False) Then Return False
             Log(MsgLog & "Se ha cambiado la fase del proceso", "TRAZA")
             IndicativoCambioFase = True
             IdUltimaRespuesta = Respuesta.Id
@@ -1693,7 +1693,7 @@ Partial Public Class cProceso
 
             Qset.DbgTipo = CDebugItem.eTipoCodigo.rectificar_registros
             Qset.DbgInfo = DbgInfo("Save")
-            Qset.Build_And_Execute(BaseDatos)
+            If Not Qset.Build_And_Execute(BaseDatos) Then Return False
 
             Return True
 
