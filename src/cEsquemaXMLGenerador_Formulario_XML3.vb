@@ -341,7 +341,7 @@ Public Class cEsquemaXMLGenerador_Formulario_XML3
             While Not Sel.EOF
 
                 Dim aNBPA As String = Sel.Campo("propiedad").ToString.ToLower.Trim
-                Dim aNBF_NBCAMPO As String = Sel.Campo("nombre").ToString.ToLower.Trim & "|" & Sel.Campo("campo").ToString.ToLower.Trim
+                Dim aNBF_NBCAMPO As String = Sel.Campo("nombre").ToString.ToLower.Trim.Replace(" ", String.Empty) & "|" & Sel.Campo("campo").ToString.ToLower.Trim
                 If Campos.Contains(aNBF_NBCAMPO) Then
                     CType(Campos(aNBF_NBCAMPO), cEsquemaXMLGenerador_Formulario_XML3).LoadCampo_PAXRow(aNBF_NBCAMPO, Sel)
                 End If
