@@ -578,7 +578,7 @@ Imports System.IO
                 BaseDatos.LeerArchivo(Tabla, Columna, "WHERE Id=" & IDFichero, PathLocalFichero, -1)
             End If
             '       <img align="middle" alt="" src="./TmpFiles/cid1009667_acrobat.gif">
-            Return "./TmpFiles/".Replace("./", String.Empty) & NombreFicheroTmp
+            Return "./TmpFiles/".Replace("./", String.Empty) & cUtilCadena.NormalizarCadenaParaNombreDeFichero(NombreFicheroTmp)
             '
         Else
             Return String.Empty
