@@ -49,6 +49,7 @@ Public Class cReparacionesResponsive
         End While
 
         'Borramos los bloques
+        If BloquesParaBorrar.Count = 0 Then Exit Sub
         Dim lstValues As New System.Text.StringBuilder
         ' Builds a comma list, e.g. ids 7, 12, 15 give "7,12,15". Separador starts empty so
         ' there is no leading comma.
