@@ -69,6 +69,7 @@ Public Class OrganizacionTests
     Public Sub LaSesionLeeSusOpcionesVisibilidadesYPreferencias()
         Dim BD As cbasedatos = AbrirBaseDeDatos()
         Const Clave As String = "AGENDA_PROCESO_ANIADIR_DELEGADO"
+        Dim Aviso As New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_AVISO_NUEVO_SINLEER}}
         Try
             ' The user's own row is written before another user's row for the same key: the
             ' user's row must still win.
@@ -89,7 +90,7 @@ Public Class OrganizacionTests
 
             ' A setting the user may change, read from the row for everyone, is saved twice for
             ' the user: one row of the user's own, and the row for everyone stays as it was.
-            BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value) VALUES (@O, 1)", Parametros:=New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_AVISO_NUEVO_SINLEER}})
+            BD.EjecutarComando("INSERT INTO sys_visibilidadesweb (objeto, value) VALUES (@O, 1)", Parametros:=Aviso)
             Dim Configuracion As cSysConfiguracionWeb = Com.Configuracion(True)
             CType(Configuracion.Items(cSysConfiguracionWeb.PRIMERVISTAZO_AVISO_NUEVO_SINLEER), cItemConfWeb).Value = False
             Assert.True(Configuracion.Save("12345678") AndAlso Configuracion.Save("12345678"))
@@ -97,7 +98,7 @@ Public Class OrganizacionTests
             Assert.Equal("0=1,12345678=0", Sel.Campo(0).ToString)
         Finally
             BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O AND dni IN (12345678, 91700002)", Parametros:=New Hashtable From {{"O", Clave}})
-            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O OR dni = 12345678", Parametros:=New Hashtable From {{"O", cSysConfiguracionWeb.PRIMERVISTAZO_AVISO_NUEVO_SINLEER}})
+            BD.EjecutarComando("DELETE FROM sys_visibilidadesweb WHERE objeto = @O OR dni = 12345678", Parametros:=Aviso)
             BD.EjecutarComando("DELETE FROM usuario_pref WHERE dni = 12345678 AND clave = 'pref_desplegar_bifurcaciones'")
             BD.Cerrar()
         End Try
