@@ -70,6 +70,10 @@ Public Class EsquemaTests
             Dim Arbol As XmlDocument = Esquema.Cargar_EsquemaXML_ArbolDeRepositorio(Com.RepositorioXId("930"))
             Assert.Equal("9301", Arbol.SelectSingleNode("/arbol/repositorioelemento/@id").Value)
             Assert.Contains(cRepositorio.TodosLosRepositoriosXEsquemaXML(Com).Cast(Of cRepositorio).Select(Function(R) R.Id), Function(Id) Id = "930")
+            ' The repositories and trees regenerated on their own go to the same default schema.
+            BD.EjecutarComando("DELETE FROM sys_esquemaxml_archivo WHERE nombre = '_arbol.930.xml'")
+            Assert.True(cSys_EsquemaXML.Generar_EsquemaXML_Repositorios(Com))
+            Assert.Equal("9301", Esquema.Cargar_EsquemaXML_ArbolDeRepositorio(Com.RepositorioXId("930")).SelectSingleNode("/arbol/repositorioelemento/@id").Value)
             Dim Proceso As New XmlDocument
             Proceso.Load(IO.Path.Combine(Ruta, "_proceso.900.xml"))
             Dim NodoFase As XmlElement = Proceso.SelectSingleNode("/proceso/fase[@id='" & Fase.ID & "']")
