@@ -619,10 +619,10 @@ Public Class cCatalogFormulario_Lector_XML_V1
                                         Dim auCp As cCatalogProcesoCampo = CType(MiFormulario.CamposFormulario(auNbCampo), cCatalogProcesoCampo)
                                         If auCp.Calculo IsNot Nothing Then
                                             cCatalogProcesoCampo.ResolverConflictoConCalculosDeCampo(auCp, AuxCalculo)
-                                            ' Drops the entry already stored under this field's
-                                            ' name, so the Add below can register the calculation
-                                            ' just read.
-                                            If MiFormulario._Calculos.Contains(auNbCampo) And auCp.Calculo IsNot AuxCalculo Then
+                                            ' When the calculation just read won, drops the entry
+                                            ' already stored under this field's name, so the Add
+                                            ' below can register it.
+                                            If MiFormulario._Calculos.Contains(auNbCampo) And auCp.Calculo Is AuxCalculo Then
                                                 MiFormulario._Calculos.Remove(auNbCampo)
                                             End If
                                         Else

@@ -1305,10 +1305,10 @@ Public Class cCatalogProcesoCampo
                             Dim miCampoProceso As cCatalogProcesoCampo = MiFormulario.CamposFormulario.Item(Nombrecampodelcalculo)
                             ' When the target already has a calculation, the conflict rules pick
                             ' which one stays active. The stale entry in _Calculos is dropped only
-                            ' when the loaded calculation did not win.
+                            ' when the loaded calculation won, so the Add below registers it.
                             If miCampoProceso.Calculo IsNot Nothing Then
                                 ResolverConflictoConCalculosDeCampo(miCampoProceso, miCalculo)
-                                If MiFormulario._Calculos.Contains(Nombrecampodelcalculo) AndAlso Not miCampoProceso.Calculo Is miCalculo Then
+                                If MiFormulario._Calculos.Contains(Nombrecampodelcalculo) AndAlso miCampoProceso.Calculo Is miCalculo Then
                                     MiFormulario._Calculos.Remove(Nombrecampodelcalculo)
                                 End If
                             Else
