@@ -1034,14 +1034,14 @@ Partial Public Class cProceso
 
     ''' <summary>
     ''' Runs the action, then the rules for moment 5, then saves the rules log, so those rules see
-    ''' the state the action left.
+    ''' the state the action left. Returns False when the action failed, with Mensaje set.
     ''' </summary>
     Public Function EjecutarAccion(ByRef Respuesta As cCatalogProcesoRespuesta, ByRef ResultadosAccion As cCalculoAccionResultados, Optional ByRef Mensaje As String = "") As Boolean
         Try
-            pEjecutarAccion(Respuesta, ResultadosAccion, Mensaje)
+            Dim AccionEjecutada As Boolean = pEjecutarAccion(Respuesta, ResultadosAccion, Mensaje)
             EjecutarReglasXMomento(cRegla.eMomentoDeEjecucion._5_Despues_De_Ejecutar_Accion)
             GuardarLogDeEjecucionDeReglas()
-            Return True
+            Return AccionEjecutada
         Catch ex As Exception
             TrataError(ex, "EjecutarAccion")
             Return False
@@ -1111,6 +1111,7 @@ Partial Public Class cProceso
             CargarFormularios()
 
             Log("Se ha ejecutado la accion (JSCRIP) OK", "TRAZA")
+            Return True
         Catch ex As Exception
             TrataError(ex, "pEjecutarAccion_JSCRIP")
             Return False
@@ -1123,7 +1124,7 @@ Partial Public Class cProceso
             If cUtilCadena.IsNull(Respuesta.ExeStoreProcedure) Then Return True
             If cCalculo.StrScript2TipoCalculo(Respuesta.ExeStoreProcedure) = cCalculo.eTipoMotorCalculo.Script_JScript Then
 
-                pEjecutarAccion_JSCRIP(Respuesta, ResultadosAccion, Mensaje)
+                pEjecutarAccion = pEjecutarAccion_JSCRIP(Respuesta, ResultadosAccion, Mensaje)
             Else
                 pEjecutarAccion = pEjecutarAccion_SQL(Respuesta, ResultadosAccion, Mensaje)
             End If

@@ -87,6 +87,27 @@ Public Class ProcesosTests
     End Sub
 
     ''' <summary>
+    ''' The action of the answer runs once the process has advanced: a script action leaves no
+    ''' message, and an SQL action that fails is reported while the process stays in its new phase.
+    ''' </summary>
+    <Fact>
+    Public Sub EjecutaLaAccionDeLaRespuestaYAvisaSiFalla()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        Dim Mensajes As New List(Of String)
+        For Each Accion As String In {"/*[type=jscript]*/ var x = 1;", "select * from no_existe"}
+            Dim Fase1 As cCatalogProcesoFase = Nothing, Fase2 As cCatalogProcesoFase = Nothing, Respuesta As cCatalogProcesoRespuesta = Nothing
+            Dim IdAgenda As String = pIniciarProceso(Com, Fase1, Respuesta, Fase2)
+            Com.BaseDatos.EjecutarComando("UPDATE wf_catalogrespuesta SET exestoreprocedure = @A WHERE id = @R", Parametros:=New Hashtable From {{"A", Accion}, {"R", CInt(Respuesta.Id)}})
+            Dim Mensaje As String = String.Empty
+            Assert.Equal(Fase2.ID, cProceso.sAvanzarProceso_(Com, IdAgenda, Respuesta.Id, "De acuerdo", True, False, True, True, True, Mensaje, String.Empty).ID)
+            Mensajes.Add(Mensaje)
+        Next
+        Assert.Equal(String.Empty, Mensajes(0))
+        Assert.StartsWith("Error al ejecutar la acción:", Mensajes(1))
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    ''' <summary>
     ''' With the rules engine on, as a page advances a process: the fields of the process form are
     ''' its data, and one assignment rule on the answer for each moment of the advance (1 to 5)
     ''' runs and is logged on the answered step. The first compares two fields of the form
