@@ -3046,13 +3046,14 @@ Public Class cCatalogProcesoCampo
             End If
 
             ' Dependent rows go first: PA layout, tab relation and calculations. The main designer
-            ' row is deleted last, all inside one transaction.
+            ' row is deleted last, all inside one transaction. CAMPO is compared lower-cased, as
+            ' C is, since rows may store the column name with upper-case letters.
             Dim Q As cQueryGen = BaseDatos.NewQueryGenerator
             Q.TipoOperacion = cQueryGen.eTipoOperacion.tDelete
             Q.Table = MiCom.DataModel.CATALOGFORMULARIODESIGNER_PA
             Q.WhereCondition.Booleancond = cQueryGen.eBooleanCond.AND_
             Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("NOMBRE=" & cUtilCadena.SQL(MiFormulario.Nombre, True, -1).ToLower))
-            Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("CAMPO=" & cUtilCadena.SQL(C, True, -1).ToLower))
+            Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("LOWER(CAMPO)=" & cUtilCadena.SQL(C, True, -1).ToLower))
             Q.DbgTipo = CDebugItem.eTipoCodigo.CatalogoProcesoGuardar
             Q.DbgInfo = DbgInfo("Delete_PA", New String() {"NOMBRE=" & cUtilCadena.SQL(MiFormulario.Nombre, True, -1), "CAMPO=" & Me.Nombre})
 
@@ -3063,7 +3064,7 @@ Public Class cCatalogProcesoCampo
             Q.Table = MiCom.DataModel.CATALOGFORMULARIODESIGNERCAMPOTAB
             Q.WhereCondition.Booleancond = cQueryGen.eBooleanCond.AND_
             Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("NOMBRE=" & cUtilCadena.SQL(MiFormulario.Nombre, True, -1).ToLower))
-            Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("CAMPO=" & cUtilCadena.SQL(C, True, -1).ToLower))
+            Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("LOWER(CAMPO)=" & cUtilCadena.SQL(C, True, -1).ToLower))
             Q.DbgTipo = CDebugItem.eTipoCodigo.CatalogoProcesoGuardar
             Q.DbgInfo = DbgInfo("Delete_CAMPOTAB", New String() {"NOMBRE=" & cUtilCadena.SQL(MiFormulario.Nombre, True, -1), "CAMPO=" & Me.Nombre})
 
@@ -3080,7 +3081,7 @@ Public Class cCatalogProcesoCampo
             Q.Table = MiCom.DataModel.CATALOGFORMULARIODESIGNER
             Q.WhereCondition.Booleancond = cQueryGen.eBooleanCond.AND_
             Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("NOMBRE=" & cUtilCadena.SQL(MiFormulario.Nombre, True, -1).ToLower))
-            Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("CAMPO=" & cUtilCadena.SQL(C, True, -1).ToLower))
+            Q.WhereCondition.Condiciones.Add(cQueryGen._Str2SimpleCond("LOWER(CAMPO)=" & cUtilCadena.SQL(C, True, -1).ToLower))
             Q.DbgTipo = CDebugItem.eTipoCodigo.CatalogoProcesoGuardar
             Q.DbgInfo = DbgInfo("Delete_CFD", New String() {"NOMBRE=" & cUtilCadena.SQL(MiFormulario.Nombre, True, -1), "CAMPO=" & Me.Nombre})
 
