@@ -271,8 +271,14 @@ Public Class cDiagramaElemento
 			Q.Values.Add(New cQueryGen.cParam2Insert_Expr(New cQueryGen.cExpFuncion("FORMATOFECHAHORA_ACTUAL"), "FNEW"))
 			Q.DbgInfo = DbgInfo("Insert")
 			Q.DbgTipo = CDebugItem.eTipoCodigo.SQLAdmin
-			' The generated ID replaces the "0" key used before saving.
+			' The generated ID replaces the "0" key used before saving, in the parent's
+			' ElementosHijos too.
+			Dim IdAnterior As String = Me.Id
 			Me.pId = CInt(Q.Build_And_Execute_Insert_And_GetId("ID"))
+			If pSuperior IsNot Nothing AndAlso pSuperior.ElementosHijos.ContainsKey(IdAnterior) AndAlso pSuperior.ElementosHijos(IdAnterior) Is Me Then
+				pSuperior.ElementosHijos.Remove(IdAnterior)
+				pSuperior.ElementosHijos(Me.Id) = Me
+			End If
 
 			Return True
 		Catch ex As Exception

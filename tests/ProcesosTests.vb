@@ -273,6 +273,7 @@ Public Class ProcesosTests
         Dim Hijo As New cDiagramaElemento(Com) With {.Diagrama = Diagrama, .Titulo = "Hijo", .ContratoCreador = Com.MiContratoId}
         Hijo.Superior = Raiz
         Assert.True(Hijo.Insert())
+        Assert.Same(Hijo, Raiz.ElementosHijos(Hijo.Id))
         Raiz.Titulo = "Raíz"
         Assert.True(Raiz.Update())
 
