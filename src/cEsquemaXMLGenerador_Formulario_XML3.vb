@@ -1452,10 +1452,11 @@ Public Class cEsquemaXMLGenerador_Formulario_XML3
             Dim NCampo As XmlElement = CType(Me.pCampos(aIdCampo), XmlElement)
 
             ' Calculation types 0 to 3 are merged into a single numeric calculation per field. A
-            ' new row competes with any existing calculo child by bdtipo, and the priority is 1,
-            ' then 3, then 0, then 2. The winner stays or replaces the loser. On a tie the
-            ' existing one stays and the new row is dropped. Rows arrive sorted by form and field,
-            ' not by type, so this priority alone decides the winner.
+            ' new row competes with any existing numeric (bdtipo 0 to 3) calculo child, while the
+            ' field's other calculations stay. The priority is 1, then 3, then 0, then 2. The
+            ' winner stays or replaces the loser. On a tie the existing one stays and the new row
+            ' is dropped. Rows arrive sorted by form and field, not by type, so this priority
+            ' alone decides the winner.
             If "0_1_2_3".Contains(Tipo.ToString) Then
                 '******************************************************************
                 '******* LOS CAMPOS NUMERICOS NO DEBEN DE TENER MAS DE UN CALCULO**
@@ -1463,6 +1464,7 @@ Public Class cEsquemaXMLGenerador_Formulario_XML3
                 For Each i As XmlElement In NCampo.ChildNodes
                     If i.Name = "calculo" Then
                         Dim TipoChild As Integer = _Comunes.cUtilXML.IntAttribute(i, "bdtipo", 0)
+                        If Not "0_1_2_3".Contains(TipoChild.ToString) Then Continue For
                         If TipoChild = 1 And Tipo <> 1 Then
                             Exit Sub
                         ElseIf Tipo = 1 And TipoChild <> 1 Then

@@ -78,6 +78,27 @@ Public Class CalculosTests
     End Sub
 
     ''' <summary>
+    ''' A field with a validation and then a value calculation keeps both in the schema of its form,
+    ''' as the designer regenerates it.
+    ''' </summary>
+    <Fact>
+    Public Sub UnCampoGuardaSuValidacionYSuCalculoEnElEsquema()
+        Dim Com As cComunArea = IniciarSesion(AbrirBaseDeDatos())
+        pFormulario(Com)
+        Com.BaseDatos.EjecutarComando("INSERT INTO catalogformulariodesignercalculo (catalogformulariodesigner, campo, tipo, calculo) " &
+                                      "VALUES ('calcregla.ficha', 'categoria', 5, 'select 1'), ('calcregla.ficha', 'categoria', 0, 'select 2')")
+        Com.GenerarEsquemaXMLV3("calcregla.ficha")
+        Dim Tipos As New List(Of String)
+        For Each A As Xml.XmlAttribute In Com.MiEsquemaXML.Cargar_EsquemaXML_Formulario("calcregla.ficha").SelectNodes("//calculo/@bdtipo")
+            Tipos.Add(A.Value)
+        Next
+        Tipos.Sort()
+        Assert.Equal({"0", "5"}, Tipos.ToArray())
+        Com.BaseDatos.EjecutarComando("DELETE FROM catalogformulariodesignercalculo WHERE catalogformulariodesigner = 'calcregla.ficha'")
+        Com.BaseDatos.Cerrar()
+    End Sub
+
+    ''' <summary>
     ''' A field script that hides or shows its field ($f) and makes it required hands the page the
     ''' same state it set.
     ''' </summary>
