@@ -235,14 +235,14 @@ Public Class cDatosFirmaXDocumento
   '--------------------------------------------------------------------------
   Public Function Datosfirma2strXML() As String
     Dim Retorno_ As New System.Text.StringBuilder("<doc ")
-    Retorno_.Append("nbtab='" & NBTabla.Replace("'", "''") & "' ")
-    Retorno_.Append("nbcolf='" & NBColumnaFichero.Replace("'", "''") & "' ")
-    Retorno_.Append("nbcolnf='" & NBColumnaNBFichero.Replace("'", "''") & "' ")
-    Retorno_.Append("nbcoldf='" & NBColumnaDatosfirma.Replace("'", "''") & "' ")
-    Retorno_.Append("nbcolid='" & NBColumnaID.Replace("'", "''") & "' ")
-    Retorno_.Append("nbcolpid='" & NBColumnaPadreId.Replace("'", "''") & "' ")
-    Retorno_.Append("id='" & IDValue.Replace("'", "''") & "' ")
-    Retorno_.Append("pid='" & PadreIDValue.Replace("'", "''") & "' ")
+    Retorno_.Append("nbtab='" & System.Security.SecurityElement.Escape(NBTabla) & "' ")
+    Retorno_.Append("nbcolf='" & System.Security.SecurityElement.Escape(NBColumnaFichero) & "' ")
+    Retorno_.Append("nbcolnf='" & System.Security.SecurityElement.Escape(NBColumnaNBFichero) & "' ")
+    Retorno_.Append("nbcoldf='" & System.Security.SecurityElement.Escape(NBColumnaDatosfirma) & "' ")
+    Retorno_.Append("nbcolid='" & System.Security.SecurityElement.Escape(NBColumnaID) & "' ")
+    Retorno_.Append("nbcolpid='" & System.Security.SecurityElement.Escape(NBColumnaPadreId) & "' ")
+    Retorno_.Append("id='" & System.Security.SecurityElement.Escape(IDValue) & "' ")
+    Retorno_.Append("pid='" & System.Security.SecurityElement.Escape(PadreIDValue) & "' ")
     Retorno_.Append("/>")
     Return Retorno_.ToString
   End Function

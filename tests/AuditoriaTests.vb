@@ -92,6 +92,11 @@ Public Class AuditoriaTests
             Assert.True(Leido.Load())
             Assert.True(Leido.Firmado(Contrato))
 
+            ' A document whose id has an apostrophe and an ampersand is read back from its token.
+            T = New cTokenFirma(Com, cTokenFirma.CrearTokenFirmaArchivo(Com, "I+D & O'Neil", "0", "firma_documento", "id", "padreid", "fichero", "nbfichero", "datosfirma"))
+            Assert.True(T.Load(ErrCode), ErrCode)
+            Assert.Equal("I+D & O'Neil", T.DocumentosParaFirma.GetDatosFirmaXIndice(1).IDValue)
+
             ' A column that does not hold signatures refuses the token.
             T = New cTokenFirma(Com, cTokenFirma.CrearTokenFirmaArchivo(Com, "1", "0", "firma_documento", "id", "padreid", "fichero", "nbfichero", "sinfirma"))
             T.Load(ErrCode)
