@@ -132,7 +132,7 @@ Public Class cReportInfo
             For i As Integer = 0 To Lista.Length - 1
                 Dim elem() As String = Lista(i).Split("=")
                 If elem.Length < 2 Then Continue For
-                strParameters(elem(0).Trim) = elem(1).Trim
+                strParameters(elem(0).Trim) = Uri.UnescapeDataString(elem(1).Trim)
             Next
         End Set
     End Property
@@ -164,7 +164,7 @@ Public Class cReportInfo
             For i As Integer = 0 To Lista.Length - 1
                 Dim elem() As String = Lista(i).Split("=")
                 If elem.Length < 2 Then Continue For
-                strAtributos(elem(0).Trim.ToLower) = elem(1).Trim
+                strAtributos(elem(0).Trim.ToLower) = Uri.UnescapeDataString(elem(1).Trim)
             Next
         End Set
     End Property
@@ -179,6 +179,8 @@ Public Class cReportInfo
         Public Valor As String = string.empty
     End Class
     Public Overrides Function toString() As String
+        ' Values are escaped as URI data, so an "&", "=" or "|" in them reads back through
+        ' SetParametros and SetAtributos.
         Dim Retorno As String = RutaInforme & "|"
         If Not strParameters Is Nothing Then
             Dim ini As Boolean = True
@@ -186,7 +188,7 @@ Public Class cReportInfo
                 If strParameters(clave) Is Nothing Then
                     Retorno &= IIf(ini, String.Empty, "&") & clave & "=NULL"
                 Else
-                    Retorno &= IIf(ini, String.Empty, "&") & clave & "=" & strParameters(clave).ToString
+                    Retorno &= IIf(ini, String.Empty, "&") & clave & "=" & Uri.EscapeDataString(strParameters(clave).ToString)
                 End If
                 ini = False
             Next
@@ -195,7 +197,7 @@ Public Class cReportInfo
         If Not strAtributos Is Nothing Then
             Dim ini As Boolean = True
             For Each clave As String In strAtributos.Keys
-                Retorno &= IIf(ini, String.Empty, "&") & clave & "=" & strAtributos(clave).ToString
+                Retorno &= IIf(ini, String.Empty, "&") & clave & "=" & Uri.EscapeDataString(strAtributos(clave).ToString)
                 ini = False
             Next
         End If

@@ -61,14 +61,19 @@ Public Class InformesTests
 
     ''' <summary>
     ''' A report read back from its address whose parameters or attributes hold a name without a value
-    ''' (as the help text of the report element writes them) keeps the others and drops that one.
+    ''' (as the help text of the report element writes them) keeps the others and drops that one;
+    ''' a value holding the separators comes back whole.
     ''' </summary>
     <Fact>
     Public Sub ElInformeSeLeeConUnParametroSinValor()
         Dim BD As cbasedatos = AbrirBaseDeDatos()
         Try
-            Dim Info As New cReportInfo(IniciarSesion(BD), "Ventas|mes=3&anio|format=PDF&vista", False)
+            Dim Com As cComunArea = IniciarSesion(BD)
+            Dim Info As New cReportInfo(Com, "Ventas|mes=3&anio|format=PDF&vista", False)
             Assert.Equal("\Ventas|mes=3|format=PDF", Info.ToString)
+            Info.strParameters("cliente") = "Smith & Co=A|B"
+            Dim Leido As New cReportInfo(Com, Info.ToString, False)
+            Assert.Equal("Smith & Co=A|B", CType(Leido.ListaParametros2Collection("cliente"), cReportInfo.ListItem).Valor)
         Finally
             BD.Cerrar()
         End Try
