@@ -214,7 +214,7 @@ Public Class cEmpleado
                 ' culture is built.
                 If _Comunes.cUtilCadena.IsNull(pCulturaPais) Then pEstablecerCulturaXDefecto()
                 Try
-                    pCultureInfo = New Globalization.CultureInfo(MiCom.MiEmpleadoObject.Idioma.ToLower.Trim & "-" & MiCom.MiEmpleadoObject.CulturaPais.ToUpper.Trim)
+                    pCultureInfo = New Globalization.CultureInfo(Idioma.ToLower.Trim & "-" & pCulturaPais.ToUpper.Trim)
                 Catch ex As Exception
                     pEstablecerCulturaXDefecto()
                 End Try
@@ -335,7 +335,7 @@ Public Class cEmpleado
         ' is empty, "ES" applies.
         If _Comunes.cUtilCadena.IsNull(pCulturaPais) Then pCulturaPais = "ES"
         Try
-            pCultureInfo = New Globalization.CultureInfo(MiCom.MiEmpleadoObject.Idioma.ToLower.Trim & "-" & MiCom.MiEmpleadoObject.CulturaPais.ToUpper.Trim)
+            pCultureInfo = New Globalization.CultureInfo(Idioma.ToLower.Trim & "-" & pCulturaPais.ToUpper.Trim)
         Catch ex As Exception
             pCultureInfo = New Globalization.CultureInfo("es-ES")
         End Try

@@ -30,6 +30,11 @@ Public Class OrganizacionTests
             Assert.True(Com.OrganigramaAreas.AreasRaiz.Contains("9170"))
             Assert.True(Com.MiEmpleadoObject.EmpleadosDependientes(False, True).Contains("9170"))
             Assert.Equal("Martín Sanz", Com.OrganigramaEmpleados.GetEmpleado("9170").Apellidos)
+            ' An employee's culture takes that employee's language, not the session user's.
+            Dim Luis As New cEmpleado(Com)
+            Assert.True(Luis.LoadXContrato("9170"))
+            Luis.Idioma = "ca"
+            Assert.Equal("ca-ES", Luis.CultureInfo.Name)
 
             ' The alias is compared without case; an empty criterion adds no filter.
             Dim Hallados As Collection = cEmpleado.EmpleadosXVariosCriteriosDeBusqueda(Com, "", "", "9171", "", "lmartin", "")
