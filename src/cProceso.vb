@@ -944,7 +944,7 @@ Partial Public Class cProceso
                 Ql.Values.Add(New cQueryGen.cParam2Insert("PAG2", CInt(pAgendaId), cQueryGen.eTipoDato.Numerico_Entero, "AGENDA"))
                 Ql.Values.Add(New cQueryGen.cParam2Insert("PCR2", MiCom.MiContratoId, cQueryGen.eTipoDato.Numerico_Entero, "CONTRATO"))
                 Ql.Values.Add(New cQueryGen.cParam2Insert("PFS2", CInt(IdFase), cQueryGen.eTipoDato.Numerico_Entero, "CATALOG_FASE"))
-                Ql.Values.Add(New cQueryGen.cParam2Insert("PCR2", CInt(IdRespuesta), cQueryGen.eTipoDato.Numerico_Entero, "CATALOG_RESPUESTA"))
+                Ql.Values.Add(New cQueryGen.cParam2Insert("PRS2", CInt(IdRespuesta), cQueryGen.eTipoDato.Numerico_Entero, "CATALOG_RESPUESTA"))
                 Ql.Values.Add(New cQueryGen.cParam2Insert_Expr(New cQueryGen.cExpFuncion("FORMATOFECHAHORA_ACTUAL"), "FECHA_HORA"))
                 ' SEMAFORO is optional in the schema; when it exists, the traffic light at the
                 ' moment of answering is stored as eSemaforo's numeric value.
@@ -1581,7 +1581,7 @@ Partial Public Class cProceso
                 If ExisteFechaHoraIniFaseActual Then
                     If cUtilCadena.IsNotNull(FechaHoraIniFaseActual) Then Q2.Values.Add(New cQueryGen.cParam2Insert("PFHI", FechaHoraIniFaseActual, cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FECHAHORAINIFASEACTUAL"))
                     If cUtilCadena.IsNotNull(FechaHoraAvisoFaseActual) Then Q2.Values.Add(New cQueryGen.cParam2Insert("PFHA", FechaHoraAvisoFaseActual, cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FECHAHORAAVISOFASEACTUAL"))
-                    If cUtilCadena.IsNotNull(FechaHoraCaducidadFaseActual) Then Q2.Values.Add(New cQueryGen.cParam2Insert("PFHC", FechaHoraCaducidadFaseActual, cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FECHAHORACADUCIDADFASEACTUAL"))
+                    If cUtilCadena.IsNotNull(FechaHoraCaducidadFaseActual) Then Q2.Values.Add(New cQueryGen.cParam2Insert("PFHCF", FechaHoraCaducidadFaseActual, cQueryGen.eTipoDato.Cadena_de_longitud_variable_Unicode, "FECHAHORACADUCIDADFASEACTUAL"))
                 End If
                 Qset.Add(Q2)
 
