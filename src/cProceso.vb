@@ -427,11 +427,11 @@ Partial Public Class cProceso
             pFechaFinal = New cALVAVEXFecha(SelP.Campo("Fecha_Final"), "dd/MM/yyyy")
             pFechaHoraCaducidadlProceso = New cALVAVEXFecha(SelP.Campo("FechaHoraCaducidadlProceso"), "dd/MM/yyyy")
 
-            ' This column is optional in the schema, hence CampoSiExiste; Save checks the data
-            ' model before writing it.
+            ' These phase time columns are optional in the schema, hence CampoSiExiste; Save
+            ' checks the data model before writing them.
             pFechaHoraIniFaseActual = New cALVAVEXFecha(SelP.CampoSiExiste("FechaHoraIniFaseActual"))
-            pFechaHoraAvisoFaseActual = New cALVAVEXFecha(SelP.Campo("FechaHoraAvisoFaseActual"))
-            pFechaHoraCaducidadFaseActual = New cALVAVEXFecha(SelP.Campo("FechaHoraCaducidadFaseActual"))
+            pFechaHoraAvisoFaseActual = New cALVAVEXFecha(SelP.CampoSiExiste("FechaHoraAvisoFaseActual"))
+            pFechaHoraCaducidadFaseActual = New cALVAVEXFecha(SelP.CampoSiExiste("FechaHoraCaducidadFaseActual"))
 
             pCatalogTipoFinal = SelP.Campo("CatalogTipoFinal").ToString
             pCatalogStatus = SelP.Campo("CatalogStatus").ToString

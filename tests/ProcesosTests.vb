@@ -62,6 +62,17 @@ Public Class ProcesosTests
         Assert.True(Pendiente.EstaPendiente)
         Assert.Equal(Fase1.ID, Respondida.CatalogFaseId)
         Assert.Equal(Respuesta.Id, Respondida.CatalogRespuestaId)
+
+        ' A schema without the optional phase time columns still loads the process.
+        Com.BaseDatos.BeginTransaction()
+        Try
+            Com.BaseDatos.EjecutarComando("ALTER TABLE wf_proceso DROP COLUMN fechahorainifaseactual, DROP COLUMN fechahoraavisofaseactual, DROP COLUMN fechahoracaducidadfaseactual")
+            Dim SinTiempos As New cAgenda(Com)
+            Assert.True(SinTiempos.LoadXId(IdAgenda), SinTiempos.UltimoError)
+            Assert.Equal(Fase2.ID, SinTiempos.Proceso.CatalogFaseId)
+        Finally
+            Com.BaseDatos.RollbackTransaction()
+        End Try
         Com.BaseDatos.Cerrar()
     End Sub
 
