@@ -224,12 +224,13 @@ Public Class cDatoProcesoCampoAvanzado
     End Function
 
     ''' <summary>
-    ''' The id is sent as Numero. Errors go to TrataError and return False.
+    ''' The id is sent as Numero, and the record read becomes Row. Errors go to TrataError and
+    ''' return False.
     ''' </summary>
     Public Function CargarDatosDelCampoAvanzado() As Boolean
         Try
             'Consultamos los valores
-            BaseDatos.Select_AllColumnsXId(NombreTabla, 1, "ID", DatoFormulario.IdRegistroDatos, cQueryGen.eTipoDato.Numero, , CDebugItem.eTipoCodigo.QueryAlEditarUnRegistroDeUnFormulario, DbgInfo("CargarDatosDelCampoAvanzado"))
+            pRow = BaseDatos.Select_AllColumnsXId(NombreTabla, 1, "ID", DatoFormulario.IdRegistroDatos, cQueryGen.eTipoDato.Numero, , CDebugItem.eTipoCodigo.QueryAlEditarUnRegistroDeUnFormulario, DbgInfo("CargarDatosDelCampoAvanzado"))
             Return True
         Catch ex As Exception
             TrataError(ex, "CargarDatosDelCampoFormulario")

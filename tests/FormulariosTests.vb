@@ -73,6 +73,11 @@ Public Class FormulariosTests
         Assert.Equal(42, CInt(pDato(P, "edad").ObjValor))
         Assert.Equal(1, P.Tabs.Count)
 
+        ' The record read through an advanced field of the form.
+        Dim Avanzado As New cDatoProcesoCampoAvanzado(Com, eTipoCampoformulario.CampoAvanzado, "frmprueba.ficha") With {.DatoFormulario_IdRegistroDatos = Id}
+        Assert.True(Avanzado.CargarDatosDelCampoAvanzado())
+        Assert.Equal(42, CInt(Avanzado.Row.Campo("edad")))
+
         Assert.True(L2.EliminarRegistroDelFormulario(Id, Mensaje, True), Mensaje)
         Assert.Equal(0, Com.BaseDatos.Select_AllRows("FRMPRUEBA").Count)
 
