@@ -430,6 +430,8 @@ Public Class cCatalogFormulario_Lector_XMLDPLANV2
             Call Me.BaseDatos.CommitTransaction()
             Return True
         Catch ex As Exception
+            ' Nothing of a failed conversion is kept.
+            Call Me.BaseDatos.RollbackTransaction()
             Call TrataError(ex, "ConvertirAResponsive:" & Me.MiFormulario.Nombre)
         End Try
     End Function
