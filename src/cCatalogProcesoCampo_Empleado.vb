@@ -50,6 +50,7 @@ Imports _Comunes
                     End If
                     sqlSelect.MoveNext()
                 Loop
+                sqlSelect.Close()
             Catch ex As Exception
                 Me.TrataError(ex, "BuscarEmpleados", "", False)
             End Try
