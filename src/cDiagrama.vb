@@ -164,6 +164,7 @@ Public Class cDiagrama
       End If
       s.MoveNext()
     End While
+    s.Close()
     '/<<< Cargamos los hijos
     For Each d In pElementos.Keys
       Dim el As cDiagramaElemento = pElementos(d)
