@@ -189,6 +189,7 @@ Imports _Comunes
                 End If
                 Sel.MoveNext()
             End While
+            Sel.Close()
             Return Col
 
         Catch ex As Exception
