@@ -326,35 +326,18 @@ Imports _Comunes
     ''' <remarks></remarks>
     Protected Shared Function Guardar_EsquemaXML(ByVal aCom As cComunArea, ByVal Nombre As String, ByVal aXML As System.Xml.XmlDocument) As Boolean
 
-        ' The file goes to the default schema, where the loader reads it, lower-cased as AddXML
-        ' stores it. Deleting by name before inserting keeps at most one row per name. If the
-        ' insert fails after the delete, the old row is already gone.
+        ' The file goes to the default schema, where the loader reads it, through the schema's own
+        ' RemoveXMLXNombre and AddXML. Removing by name before adding keeps at most one row per
+        ' name. If the add fails after the removal, the old row is already gone.
         Try
             Dim lEsq As New cSys_EsquemaXML(aCom)
             If Not lEsq.LoadDefault Then lEsq.CrearDefault()
 
             'Primero borrar el existente
-            Dim q As cQueryGen = aCom.BaseDatos.NewQueryGenerator
-            q.TipoOperacion = cQueryGen.eTipoOperacion.DeleteFrom
-            q.Table = "SYS_ESQUEMAXML_ARCHIVO"
-            q.WhereCondition.Condiciones.Add(New cQueryGen.cCond("NOMBRE", cQueryGen.eTipoCond.EqualTo, New cQueryGen.cExpParameter(q.AddParam(New cQueryGen.cParam("PNB", Nombre.ToLower.Trim, cQueryGen.eTipoDato.Txt)))))
-            q.WhereCondition.Condiciones.Add(New cQueryGen.cCond("IDESQUEMA", cQueryGen.eTipoCond.EqualTo, New cQueryGen.cExpParameter(q.AddParam(New cQueryGen.cParam("PID", CInt(lEsq.Id), cQueryGen.eTipoDato.Int)))))
-            q.DbgTipo = CDebugItem.eTipoCodigo.NoDefinido
-            q.DbgInfo = "cSys_EsquemaXML|Guardar_EsquemaXML(" & Nombre & ")"
-            q.Build_And_Execute_Delete()
+            lEsq.RemoveXMLXNombre(Nombre)
 
             'Insertar el registro elegido
-            q = aCom.BaseDatos.NewQueryGenerator
-            q.Table = "SYS_ESQUEMAXML_ARCHIVO"
-            q.Values.Add(New cQueryGen.cParam2Insert("PID", CInt(lEsq.Id), cQueryGen.eTipoDato.Int, "IDESQUEMA"))
-            q.Values.Add(New cQueryGen.cParam2Insert("PNB", Nombre.ToLower.Trim, cQueryGen.eTipoDato.Txt, "NOMBRE"))
-            ' Only InnerXml is stored, so anything outside the document element is lost.
-            q.Values.Add(New cQueryGen.cParam2Insert("PXML", aXML.InnerXml, cQueryGen.eTipoDato.Txt, "XML"))
-            q.DbgTipo = CDebugItem.eTipoCodigo.NoDefinido
-            q.DbgInfo = "cSys_EsquemaXML|Guardar_EsquemaXML(" & Nombre & ")"
-            q.Build_And_Execute_Insert()
-
-            Return True
+            Return lEsq.AddXML(Nombre, aXML)
 
         Catch ex As Exception
             TrataErrorSTATIC(ex, aCom, "Guardar_EsquemaXML(" & Nombre & ")")
